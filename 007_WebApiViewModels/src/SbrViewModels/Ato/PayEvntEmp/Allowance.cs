@@ -1,0 +1,21 @@
+using System;
+using System.ComponentModel.DataAnnotations;
+using System.Xml.Serialization;
+
+namespace WebApiViewModels.SbrViewModels.Ato.PayEvntEmp
+{
+    [Serializable]
+    [System.CodeDom.Compiler.GeneratedCode("xsd", "4.6.81.0")]
+    [System.Diagnostics.DebuggerStepThrough]
+    [System.ComponentModel.DesignerCategory("code")]
+    [XmlType(Namespace = "http://www.sbr.gov.au/ato/payevntemp")]
+    public class Allowance
+    {
+        public string TypeC { get; set; }
+
+        [XmlElement(IsNullable = false)]
+        public string OtherAllowanceTypeDe { get; set; }
+
+        public decimal IndividualNonBusinessEmploymentAllowancesA { get; set; }
+    }
+}

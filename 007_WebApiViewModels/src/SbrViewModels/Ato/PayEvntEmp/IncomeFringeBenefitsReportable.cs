@@ -1,0 +1,27 @@
+using System;
+using System.ComponentModel.DataAnnotations;
+using System.Xml.Serialization;
+
+namespace WebApiViewModels.SbrViewModels.Ato.PayEvntEmp
+{
+    [Serializable]
+    [System.CodeDom.Compiler.GeneratedCode("xsd", "4.6.81.0")]
+    [System.Diagnostics.DebuggerStepThrough]
+    [System.ComponentModel.DesignerCategory("code")]
+    [XmlType(Namespace = "http://www.sbr.gov.au/ato/payevntemp")]
+    public class IncomeFringeBenefitsReportable
+    {
+        [System.Xml.Serialization.XmlElement(IsNullable = true)]
+        public decimal? TaxableIncomeFringeBenefitsReportableA { get; set; }
+
+        [System.Xml.Serialization.XmlIgnore()]
+        public bool TaxableIncomeFringeBenefitsReportableASpecified { get; set; }
+
+
+        [System.Xml.Serialization.XmlElement(IsNullable = true)]
+        public decimal? ExemptIncomeFringeBenefitsReportableA { get; set; }
+
+        [System.Xml.Serialization.XmlIgnore()]
+        public bool ExemptIncomeFringeBenefitsReportableASpecified { get; set; }
+    }
+}

@@ -1,0 +1,12 @@
+using System;
+
+namespace Licensing
+{
+    /// <summary>
+    /// Maps one attribute to another.
+    /// </summary>
+    internal interface IAttributeMapper
+    {
+        Attribute Map(Attribute attribute);
+    }
+}

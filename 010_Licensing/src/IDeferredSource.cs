@@ -1,0 +1,10 @@
+namespace Licensing
+{
+    /// <summary>
+    /// Chainable source that resolves values lazily.
+    /// </summary>
+    internal interface IDeferredSource : IChainable
+    {
+        DeferredResolver GetResolver();
+    }
+}

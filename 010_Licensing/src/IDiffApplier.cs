@@ -1,0 +1,11 @@
+namespace Licensing
+{
+    /// <summary>
+    /// Applies diff rules from source to target.
+    /// </summary>
+    internal interface IDiffApplier
+    {
+        void UpdateMatched(CharBuffer buffer);
+        void ApplyRules(CharBuffer source, CharBuffer target);
+    }
+}

@@ -1,0 +1,10 @@
+namespace Licensing
+{
+    /// <summary>
+    /// Pushes any buffered data out.
+    /// </summary>
+    internal interface IFlushable
+    {
+        void Flush();
+    }
+}

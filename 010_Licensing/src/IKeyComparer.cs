@@ -1,0 +1,10 @@
+namespace Licensing
+{
+    /// <summary>
+    /// Compares two transport layers.
+    /// </summary>
+    internal interface IKeyComparer
+    {
+        bool Compare(ITransportLayer left, ITransportLayer right);
+    }
+}

@@ -1,0 +1,10 @@
+namespace Licensing
+{
+    /// <summary>
+    /// Writes a label.
+    /// </summary>
+    internal interface ILabelWriter
+    {
+        void WriteLabel(string label);
+    }
+}

@@ -1,0 +1,10 @@
+namespace Licensing
+{
+    /// <summary>
+    /// Returns the object to its starting state.
+    /// </summary>
+    internal interface IResettable
+    {
+        void Reset();
+    }
+}

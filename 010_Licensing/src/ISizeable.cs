@@ -1,0 +1,10 @@
+namespace Licensing
+{
+    /// <summary>
+    /// Returns the size.
+    /// </summary>
+    internal interface ISizeable
+    {
+        int GetSize();
+    }
+}

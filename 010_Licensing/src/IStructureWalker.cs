@@ -1,0 +1,13 @@
+using EvdeFen.Sql;
+
+namespace Licensing
+{
+    /// <summary>
+    /// SetRows supplies the rows that Walk then processes in the given scope.
+    /// </summary>
+    internal interface IStructureWalker
+    {
+        void Walk(IVariableScope scope);
+        void SetRows(ColumnList<IPropertyBag> rows);
+    }
+}

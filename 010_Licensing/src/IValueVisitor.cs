@@ -1,0 +1,10 @@
+namespace Licensing
+{
+    /// <summary>
+    /// Visits one property bag.
+    /// </summary>
+    internal interface IValueVisitor
+    {
+        void Visit(IPropertyBag bag);
+    }
+}

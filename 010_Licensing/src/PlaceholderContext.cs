@@ -1,0 +1,9 @@
+namespace Licensing
+{
+	/// <summary>
+	/// Has no members.
+	/// </summary>
+	internal class PlaceholderContext
+	{
+	}
+}

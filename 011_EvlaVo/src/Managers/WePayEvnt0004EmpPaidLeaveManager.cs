@@ -1,0 +1,35 @@
+using NHibernate;
+using NHibernate.Transform;
+using System.Collections.Generic;
+using System.Linq;
+using NHibernate.Linq;
+using WebApiViewModels.SbrViewModels;
+
+namespace EvlaVo.Managers
+{
+    /// <summary>
+    /// Reads the paid leave rows of one income stream.
+    /// </summary>
+    public class WePayEvnt0004EmpPaidLeaveManager
+    {
+        private readonly ISession _session;
+
+        public WePayEvnt0004EmpPaidLeaveManager(ISession session)
+        {
+            _session = session;
+        }
+
+        /// <summary>
+        /// The key is the income stream id. If there are no rows, the list is empty; the order of
+        /// rows is not fixed.
+        /// </summary>
+        public List<PayEvnt0004EmpPaidLeaveView> GetWePayEvnt0004EmpPaidLeaveList(int idStp2PayEvntEmpIncomeStream)
+        {
+            string queryText =
+                 @"SELECT Id as idPayEvnt0004EmpPaidLeave, Stp2PayEvntEmpIncomeStreamID, PaidLeaveTypeCode, PaidLeavePaymentAmount from Stp2PayEvntEmpPaidLeave WHERE Stp2PayEvntEmpIncomeStreamID = :pIdStp2PayEvntEmpIncomeStream";
+
+            return _session.CreateSQLQuery(queryText).AddEntity(typeof(PayEvnt0004EmpPaidLeaveView))
+                .SetParameter("pIdStp2PayEvntEmpIncomeStream", idStp2PayEvntEmpIncomeStream).List<PayEvnt0004EmpPaidLeaveView>().ToList();
+        }
+    }
+}
