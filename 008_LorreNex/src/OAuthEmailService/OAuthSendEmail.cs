@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Configuration;
 using System.IO;
 using System.Linq;
 using System.Net;
@@ -201,7 +202,7 @@ namespace OAuthEmailService
 			string requestData = "client_id=" + Uri.EscapeDataString(ClientId) + "&client_secret=" + Uri.EscapeDataString(ClientSecret) + "&scope=https://graph.microsoft.com/.default&grant_type=client_credentials";
 			// The tenant id is placed in the path unescaped, so it must already be a valid path
 			// segment.
-			string authorityUri = "https://login.microsoftonline.com/" + TenantId + "/oauth2/v2.0/token";
+			string authorityUri = (ConfigurationManager.AppSettings["SignInAuthority"] ?? "https://login.microsoftonline.com/") + TenantId + "/oauth2/v2.0/token";
 			string accessTokenRequest = PostString(authorityUri, requestData);
 			if (accessTokenRequest == "False")
 			{
@@ -214,7 +215,7 @@ namespace OAuthEmailService
 			oresp.Load(accessTokenRequest);
 			// Graph sends as the user named in this path, so the sender address selects the
 			// mailbox used.
-			SmtpServer oServer = new SmtpServer("https://graph.microsoft.com/v1.0/users/" + userAccount.Address + "/sendMail");
+			SmtpServer oServer = new SmtpServer((ConfigurationManager.AppSettings["GraphBaseUrl"] ?? "https://graph.microsoft.com/v1.0/") + "users/" + userAccount.Address + "/sendMail");
 			oServer.Protocol = ServerProtocol.ExchangeGraphApi;
 			oServer.AuthType = SmtpAuthType.XOAUTH2;
 			oServer.ConnectType = SmtpConnectType.ConnectSTARTTLS;
