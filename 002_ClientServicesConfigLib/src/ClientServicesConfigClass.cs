@@ -153,7 +153,7 @@ namespace ClientServicesConfigLib
 
                     DbListArray.Add(new DbListTable(dbListRows["DBListId"].ToString(),
                                                     dbListRows["DBDescription"].ToString(),
-                                                    dbListRows["DBType"].ToString() == "Meridian" ? DbTypeEnum.DbtypeMeridian : DbTypeEnum.DbtypeFenteVik,
+                                                    dbListRows["DBType"].ToString() == "Meridian" ? DbTypeEnum.Meridian : DbTypeEnum.DbtypeFenteVik,
                                                     string.IsNullOrEmpty(dbListRows["IntegrationTypes"].ToString()) ? IntegrationTypeEnum.WebAPI.ToString() : dbListRows["IntegrationTypes"].ToString(),
                                                     dbListRows["DBString"].ToString(),
                                                     dbListRows["DBServerName"].ToString(),
@@ -545,11 +545,15 @@ namespace ClientServicesConfigLib
     {
         MeError,
         MeLog,
+        Error = MeError,
+        Information = MeLog,
     }
 
     public enum DbTypeEnum
     {
-        DbtypeMeridian,
+        // The SQL Server payroll database, for both gateways; its name is the --dbtype text and
+        // the DBType text of the config file.
+        Meridian,
         DbtypeFenteVik,
     }
 

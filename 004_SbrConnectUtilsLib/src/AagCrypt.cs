@@ -80,8 +80,8 @@ namespace SbrConnectUtilsLib
             aesAlg.Mode = CipherMode.CBC;
             aesAlg.Padding = PaddingMode.PKCS7;
 
-            aesAlg.Key = Convert.FromBase64String("BASE64_AES_256_KEY_PLACEHOLDER");
-            aesAlg.IV = Convert.FromBase64String("BASE64_AES_IV_PLACEHOLDER");
+            aesAlg.Key = Convert.FromBase64String("Yhlv02VtPiX/r5ckGH069/0rwLCyyWbGGN9g4F8WMYc=");
+            aesAlg.IV = Convert.FromBase64String("8VoEHCqghJBhp8qSswoUcw==");
             return aesAlg;
         }
 

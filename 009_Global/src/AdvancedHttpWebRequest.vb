@@ -518,7 +518,7 @@ Public Class AdvancedHttpWebResponse
     Public Function GetResponseJsonToObject(Optional keepOpen As Boolean = False) As Object
         Dim json As String = Me.GetResponseAsText(keepOpen)
         Try
-            Return JsonToObject.Parse(json)
+            Return JsonToObject.Deserialize(json)
         Catch ex As Exception
             Throw New TalvoLioException("Error converting String to .Net object.", ex) From {
                         {"String", json}}

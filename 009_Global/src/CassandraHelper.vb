@@ -1,7 +1,6 @@
 Imports System.Data.Common
 Imports Cassandra
 Imports Cassandra.Data
-Imports Cassandra.Mapping
 
 Public Module CassandraHelper
 

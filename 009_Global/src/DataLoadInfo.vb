@@ -2,7 +2,7 @@ Imports System.Data.Common
 Imports System.IO
 Imports System.Threading.Tasks
 Imports System.Xml.Serialization
-Imports Devart.Data.MySql
+Imports MySqlConnector
 
 #If (CSV = False) Then
 
@@ -252,7 +252,7 @@ Public Class DataLoadInfo
 
 			Case "mysql"
 				Dim lConnectionStringBuilder As New MySqlConnectionStringBuilder() With {
-					.Host = Me.Server,
+					.Server = Me.Server,
 					.Port = Me.Port,
 					.UserId = Me.AuthUser,
 					.Password = Me.AuthPassword,

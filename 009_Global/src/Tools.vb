@@ -103,6 +103,9 @@ Namespace Enums
 		Regular
 		[Error]
 		Internal
+		Bold
+		Foreground_Yellow
+		None = Regular
 	End Enum
 
 	''' <summary>

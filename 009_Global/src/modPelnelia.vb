@@ -217,10 +217,10 @@ End Class
 Public Module ApacheHive1Helper
 
 	Public Function GetDatabases(pDataLoadInfo As DataLoadInfo) As List(Of String)
-		Using cn As CData.ApacheHive.ApacheHiveConnection = GetConnection(pDataLoadInfo)
-			Using cmd As New CData.ApacheHive.ApacheHiveCommand("SELECT SchemaName from sys_schemas;", cn) With {.CommandTimeout = pDataLoadInfo.CommandTimeout}
+		Using cn As System.Data.CData.ApacheHive.ApacheHiveConnection = GetConnection(pDataLoadInfo)
+			Using cmd As New System.Data.CData.ApacheHive.ApacheHiveCommand("SELECT SchemaName from sys_schemas;", cn) With {.CommandTimeout = pDataLoadInfo.CommandTimeout}
 				DataLoadHelper.TryOpenConnection(cn)
-				Using reader As CData.ApacheHive.ApacheHiveDataReader = cmd.ExecuteReader()
+				Using reader As System.Data.CData.ApacheHive.ApacheHiveDataReader = cmd.ExecuteReader()
 					Dim databases As New List(Of String)
 					While reader.Read()
 						databases.Add(reader.GetString(0))
@@ -232,10 +232,10 @@ Public Module ApacheHive1Helper
 	End Function
 
 	Public Function GetTables(pDataLoadInfo As DataLoadInfo) As List(Of String)
-		Using cn As CData.ApacheHive.ApacheHiveConnection = GetConnection(pDataLoadInfo)
-			Using cmd As New CData.ApacheHive.ApacheHiveCommand("SELECT SchemaName, TableName FROM sys_tables", cn) With {.CommandTimeout = pDataLoadInfo.CommandTimeout}
+		Using cn As System.Data.CData.ApacheHive.ApacheHiveConnection = GetConnection(pDataLoadInfo)
+			Using cmd As New System.Data.CData.ApacheHive.ApacheHiveCommand("SELECT SchemaName, TableName FROM sys_tables", cn) With {.CommandTimeout = pDataLoadInfo.CommandTimeout}
 				DataLoadHelper.TryOpenConnection(cn)
-				Using reader As CData.ApacheHive.ApacheHiveDataReader = cmd.ExecuteReader()
+				Using reader As System.Data.CData.ApacheHive.ApacheHiveDataReader = cmd.ExecuteReader()
 					Dim tables As New List(Of String)
 					While reader.Read()
 						tables.Add(String.Format("`{0}`.`{1}`", reader.GetString("SchemaName"), reader.GetString("TableName")))
@@ -247,8 +247,8 @@ Public Module ApacheHive1Helper
 	End Function
 
 	Public Function GetTableColumns(pDataLoadInfo As DataLoadInfo) As List(Of DataTableColumnInfo)
-		Using cn As CData.ApacheHive.ApacheHiveConnection = GetConnection(pDataLoadInfo)
-			Using cmd As New CData.ApacheHive.ApacheHiveCommand(String.Format("SELECT * FROM {0}", pDataLoadInfo.Table), cn) With {.CommandTimeout = pDataLoadInfo.CommandTimeout}
+		Using cn As System.Data.CData.ApacheHive.ApacheHiveConnection = GetConnection(pDataLoadInfo)
+			Using cmd As New System.Data.CData.ApacheHive.ApacheHiveCommand(String.Format("SELECT * FROM {0}", pDataLoadInfo.Table), cn) With {.CommandTimeout = pDataLoadInfo.CommandTimeout}
 				DataLoadHelper.TryOpenConnection(cn)
 				Dim dataTable As DataTable = DataLoadHelper.GetDataTableFromCommand(cmd, 0, Nothing, False, False)
 
@@ -267,7 +267,7 @@ Public Module ApacheHive1Helper
 	End Function
 
 	Public Sub TestConnection(pDataLoadInfo As DataLoadInfo)
-		Using cn As CData.ApacheHive.ApacheHiveConnection = GetConnection(pDataLoadInfo)
+		Using cn As System.Data.CData.ApacheHive.ApacheHiveConnection = GetConnection(pDataLoadInfo)
 			DataLoadHelper.TryOpenConnection(cn)
 			Using cn.GetSchema("Tables")
 
@@ -276,16 +276,16 @@ Public Module ApacheHive1Helper
 	End Sub
 
 	Public Function GetDataTable(pDataLoadInfo As DataLoadInfo, pRowCount As Integer, ByRef pResult As DataLoaderResult) As DataTable
-		Using cn As CData.ApacheHive.ApacheHiveConnection = GetConnection(pDataLoadInfo)
-			Using cmd As New CData.ApacheHive.ApacheHiveCommand(pDataLoadInfo.Query, cn) With {.CommandTimeout = pDataLoadInfo.CommandTimeout}
+		Using cn As System.Data.CData.ApacheHive.ApacheHiveConnection = GetConnection(pDataLoadInfo)
+			Using cmd As New System.Data.CData.ApacheHive.ApacheHiveCommand(pDataLoadInfo.Query, cn) With {.CommandTimeout = pDataLoadInfo.CommandTimeout}
 				DataLoadHelper.TryOpenConnection(cn)
 				Return DataLoadHelper.GetDataTableFromCommand(cmd, pRowCount, pResult, True, True)
 			End Using
 		End Using
 	End Function
 
-	Public Function GetConnection(pDataLoadInfo As DataLoadInfo, Optional ByVal pAdditionalParameters As String = Nothing) As CData.ApacheHive.ApacheHiveConnection
-		return New CData.ApacheHive.ApacheHiveConnection(
+	Public Function GetConnection(pDataLoadInfo As DataLoadInfo, Optional ByVal pAdditionalParameters As String = Nothing) As System.Data.CData.ApacheHive.ApacheHiveConnection
+		return New System.Data.CData.ApacheHive.ApacheHiveConnection(
 			pDataLoadInfo.GetConnectionString(False),
 			"YOUR_CDATA_RUNTIME_KEY")
 	End Function

@@ -368,8 +368,8 @@ Namespace DataLoaderServiceCore
         End Sub
 
         Public Shared Sub LogWindowsEvent(pMessage As String,
-                                   pException As Exception,
-                                   pSeverity As EventLogEntryType)
+                                   Optional pException As Exception = Nothing,
+                                   Optional pSeverity As EventLogEntryType = EventLogEntryType.Information)
 
             Try
 

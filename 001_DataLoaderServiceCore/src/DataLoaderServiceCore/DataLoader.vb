@@ -1,5 +1,5 @@
-Imports DataLoaderServiceCore.Global
-Imports DataLoaderServiceCore.Global.Enums
+Imports [Global]
+Imports [Global].Enums
 Imports System.IO
 Imports System.Net
 Imports System.ServiceModel.Web
@@ -423,7 +423,7 @@ Public Class DataLoader
                     End If
                     ' lColumnNames holds the names of the earlier columns, so each column is
                     ' checked only against the ones before it.
-                    lColumn.ColumnName.BuildValidColumnName(lColumnNames, True)
+                    SqlTools.BuildValidColumnName(lColumn.ColumnName, lColumnNames, True)
                     lColumnNames.Add(lColumn.ColumnName)
                 Next
                 lPelneliaTable = PelneliaTable.FromDataTable(lData)
@@ -655,7 +655,7 @@ Public Class DataLoader
             DataLoadTable = lRequest.GetResponseAsText().Trim(""""c)
             ' DataLoadTable is assigned before the comparison. On a mismatch, later reports still
             ' use the name the server returned.
-            If DataLoadTable <> DataLoadInfo.DataLoadTable Then Throw New TalvoLioException("DataLoadTable name does not match.", 101)
+            If DataLoadTable <> DataLoadInfo.DataLoadTable Then Throw New TalvoLioException("DataLoadTable name does not match.", 101, Nothing)
             Result.OutputLog.Write("OK")
         Catch ex As Exception When TypeOf ex IsNot TalvoLioException
             Throw New TalvoLioException(101, ex)

@@ -3,14 +3,14 @@ Option Explicit On
 Option Infer Off
 
 Imports System.Data.SqlClient
-Imports DataLoaderService
-Imports Logging.Server
+Imports DataLoaderServiceCore
+Imports DataLoaderServiceCore.Logging.Server
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports System.Data.Odbc
 Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.Linq
-Imports Devart.Data.MySql
+Imports MySqlConnector
 Imports [Global].Enums
 Imports [Global]
 

@@ -3,8 +3,8 @@ Option Explicit On
 Option Infer Off
 
 Imports System.Data.SqlClient
-Imports DataLoaderService
-Imports Logging.Server
+Imports DataLoaderServiceCore
+Imports DataLoaderServiceCore.Logging.Server
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports System.Data.Odbc
@@ -213,7 +213,7 @@ Public Module DataSourceOdbc
 						For Each drFolder As DataRow In dtSchema.Rows
 							' The type is mapped from the .NET type name. String columns also
 							' carry ColumnSize as their length.
-							Dim intType As InternalType = InternalType.FromDotNet(drFolder("DataType").ToString)
+							Dim intType As [Global].InternalType = [Global].InternalType.FromDotNet(drFolder("DataType").ToString)
 							If drFolder("DataType") Is GetType(String) Then
 								intType = intType.WithLength(DirectCast(drFolder("ColumnSize"), Integer))
 							End If

@@ -1,4 +1,4 @@
-Imports Enums
+Imports [Global].Enums
 Imports System.Data.SqlClient
 
 Namespace DataLoaderServiceCore
@@ -158,7 +158,7 @@ Public Module DataSourceSQLServer
 
   Public Function GetDatabases(pDataLoadInfo As DataLoadInfo) As List(Of String)
     Try
-      Return Global.SqlServerHelper.GetDatabases(pDataLoadInfo)
+      Return [Global].SqlServerHelper.GetDatabases(pDataLoadInfo)
     Catch ex As SqlClient.SqlException
       Throw
     Catch ex As Exception
@@ -169,7 +169,7 @@ Public Module DataSourceSQLServer
 
   Public Sub TestConnection(pDataLoadInfo As DataLoadInfo)
     Try
-      Global.SqlServerHelper.TestConnection(pDataLoadInfo)
+      [Global].SqlServerHelper.TestConnection(pDataLoadInfo)
     Catch ex As SqlClient.SqlException
       Throw
     Catch ex As Exception
@@ -180,12 +180,12 @@ Public Module DataSourceSQLServer
 
   Public Function PreviewData(pDataLoadInfo As DataLoadInfo, ByRef pResult As DataLoaderResult) As DataTable
     ' MaxRows is nullable. When it is Nothing, the preview is limited to 200 rows.
-    Return Global.SqlServerHelper.GetDataTable(pDataLoadInfo, If(pDataLoadInfo.MaxRows, 200), pResult)
+    Return [Global].SqlServerHelper.GetDataTable(pDataLoadInfo, If(pDataLoadInfo.MaxRows, 200), pResult)
   End Function
 
   Public Function GetTables(pDataLoadInfo As DataLoadInfo) As List(Of String)
     Try
-      Return Global.SqlServerHelper.GetTables(pDataLoadInfo)
+      Return [Global].SqlServerHelper.GetTables(pDataLoadInfo)
     Catch ex As SqlClient.SqlException
       Throw
     Catch ex As Exception
@@ -196,7 +196,7 @@ Public Module DataSourceSQLServer
 
   Public Function GetTableColumns(pDataLoadInfo As DataLoadInfo) As List(Of DataTableColumnInfo)
     Try
-      Return Global.SqlServerHelper.GetTableColumns(pDataLoadInfo)
+      Return [Global].SqlServerHelper.GetTableColumns(pDataLoadInfo)
     Catch ex As SqlClient.SqlException
       Throw
     Catch ex As Exception

@@ -9,7 +9,7 @@ Public Module Logging
 	''' </summary>
 	Public Class Client
     Private Shared _AssemblyPath As String = IO.Path.GetDirectoryName([System].Reflection.Assembly.GetExecutingAssembly().Location)
-    Private Shared _LogFilePath As String = _AssemblyPath + "\log.xml"
+    Private Shared _LogFilePath As String = IO.Path.Combine(_AssemblyPath, "log.xml")
 
     Public Shared Sub AddLogEntry(pDataLoadInfo As [Global].DataLoadInfo, pKey As String)
       ' Any failure here, including an unreadable log file, is swallowed, so a logging error does
@@ -84,7 +84,7 @@ Public Module Logging
     ''' The member name and file path default to the caller's when omitted. Any send failure is
     ''' swallowed.
     ''' </summary>
-    Public Shared Sub AddLogEntry(pSessionKey As String, pMessage As String, pException As Exception, pSeverity As Enums.LogSeverity, <Runtime.CompilerServices.CallerMemberName> Optional pMemberName As String = Nothing, <Runtime.CompilerServices.CallerFilePath> Optional pSourceFilename As String = Nothing)
+    Public Shared Sub AddLogEntry(pSessionKey As String, pMessage As String, pException As Exception, Optional pSeverity As Enums.LogSeverity = Enums.LogSeverity.Error, <Runtime.CompilerServices.CallerMemberName> Optional pMemberName As String = Nothing, <Runtime.CompilerServices.CallerFilePath> Optional pSourceFilename As String = Nothing)
       Try
         Dim lSerializer As Script.Serialization.JavaScriptSerializer = New Script.Serialization.JavaScriptSerializer()
         Dim lJson As String = lSerializer.Serialize(New With {.Message = pMessage,

@@ -35,7 +35,7 @@ Public Module SingleSignOn
 
         ' Reading NativeObject forces the bind with the given credentials, so a bad password is
         ' reported here as a known error.
-        Dim nativeObject As Object = entry.NativeObject
+        entry.RefreshCache() ' binds as NativeObject does; Mono implements no NativeObject
       Catch exNativeObject As Exception
         Throw New CustomException(exNativeObject.Message)
       End Try

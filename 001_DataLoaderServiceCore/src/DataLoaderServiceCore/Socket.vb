@@ -154,9 +154,12 @@ Public Class Socket
                 Catch exc As Exception
                     success = False
 
-                    Dim exFault As WebFaultException = TryCast(exc, WebFaultException)
-                    If exFault IsNot Nothing Then
-                        Select Case exFault.StatusCode
+                    ' The service answers a missing or invalid token with HTTP 435/436, which
+                    ' AdvancedHttpWebRequest raises as a WebException carrying the response.
+                    Dim exFault As WebException = TryCast(exc, WebException)
+                    Dim exFaultResponse As HttpWebResponse = If(exFault Is Nothing, Nothing, TryCast(exFault.Response, HttpWebResponse))
+                    If exFaultResponse IsNot Nothing Then
+                        Select Case exFaultResponse.StatusCode
                             ' Codes 435 and 436 mark the token invalid and leave the loop at once.
                             ' The stop and the 2-second pause below are skipped and the function
                             ' returns False.

@@ -37,7 +37,7 @@ namespace DorriRex.Controllers {
             var childXmls = new List<string>();
             var PayEvntEmpIDs = new List<int>();
 
-            var sbrController = new SbrController( _ctx );
+            using var sbrController = new SbrController( _ctx );
             // The header is not null-checked, so an unknown id fails with a null reference when
             // SbrDocumentId is read below.
             var sbrHeader = sbrController.GetSbrHeaderById( sbrHeaderId );
@@ -63,19 +63,19 @@ namespace DorriRex.Controllers {
             // The receipt for this payload is later reported per location, which
             // SaveResponseToPayEvent maps back to a pay event employee id.
             return AagPayloadHelper.CreateLodgePayload(
-                parentXml: parentXml ,
-                childXmls: childXmls ,
-                eDocID: Convert.ToInt64( sbrHeader.SbrDocumentId ) ,
-                PayEvntEmpIDs: PayEvntEmpIDs ,
-                StartModulo: startModulo , //request driven
+                payevnt: parentXml ,
+                payeventEmpList: childXmls ,
+                payevntId: sbrHeader.SbrDocumentId ,
+                payevntempIdList: PayEvntEmpIDs ,
+                formYear: startModulo , //request driven
                 action: actionType , //request driven
                 bmsName: bmsName ,
                 bmsVendor: bmsVendor ,
                 bmsVersion: bmsVersion ,
                 productId: productId ,
                 softwareSubscriptionId: softwareSubscriptionId ,
-                identifierScheme: "ABN" ,
-                identifierValue: abn );
+                ownerRole: "ABN" ,
+                businessId: abn );
         }
         
         /// <summary>
@@ -139,8 +139,8 @@ namespace DorriRex.Controllers {
         /// </summary>
         public void SavePayEvntExportMsgToPayEvent( int sbrHeaderId , string msg )
         {
-            var payEvntController = new PayEvnt0003Controller( _ctx );
-            var sbrController = new SbrController( _ctx );
+            using var payEvntController = new PayEvnt0003Controller( _ctx );
+            using var sbrController = new SbrController( _ctx );
             var sbrHeader = sbrController.GetSbrHeaderById( sbrHeaderId );
             if( sbrHeader == null )
             {
@@ -155,8 +155,8 @@ namespace DorriRex.Controllers {
         public void SaveResponseToPayEvent( int sbrHeaderId , BatchLodgeQueryResult batchLodgeQueryResult )
         {
             //if error clean report message is of length 0 then a pay event entity error is reported
-            var payEvntController = new PayEvnt0003Controller( _ctx );
-            var sbrController = new SbrController( _ctx );
+            using var payEvntController = new PayEvnt0003Controller( _ctx );
+            using var sbrController = new SbrController( _ctx );
             var sbrHeader = sbrController.GetSbrHeaderById( sbrHeaderId );
 
             if( sbrHeader == null )

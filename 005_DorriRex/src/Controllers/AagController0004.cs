@@ -33,7 +33,7 @@ namespace DorriRex.Controllers {
             var childXmls = new List<string>();
             var PayEvntEmpIDs = new List<int>();
 
-            var sbrController = new SbrController( _ctx );
+            using var sbrController = new SbrController( _ctx );
             // The header is not null-checked, so an unknown id fails when SbrDocumentId is read
             // below.
             var sbrHeader = sbrController.GetSbrHeaderById( sbrHeaderId );
@@ -57,19 +57,19 @@ namespace DorriRex.Controllers {
             string actionType = isUpdate ? "Update" : "Submit";
 
             return AagPayloadHelper.CreateLodgePayload(
-                parentXml: parentXml ,
-                childXmls: childXmls ,
-                eDocID: Convert.ToInt64( sbrHeader.SbrDocumentId ) ,
-                PayEvntEmpIDs: PayEvntEmpIDs ,
-                StartModulo: startModulo , //request driven
+                payevnt: parentXml ,
+                payeventEmpList: childXmls ,
+                payevntId: sbrHeader.SbrDocumentId ,
+                payevntempIdList: PayEvntEmpIDs ,
+                formYear: startModulo , //request driven
                 action: actionType , //request driven
                 bmsName: bmsName ,
                 bmsVendor: bmsVendor ,
                 bmsVersion: bmsVersion ,
                 productId: productId ,
                 softwareSubscriptionId: softwareSubscriptionId ,
-                identifierScheme: "ABN" ,
-                identifierValue: abn );
+                ownerRole: "ABN" ,
+                businessId: abn );
         }
         
         public void SaveExceptionToSbrHeader( int sbrHeaderId , string shortError , string detailedError , string payloadJson )
@@ -122,8 +122,8 @@ namespace DorriRex.Controllers {
         public void SaveResponseToPayEvent( int sbrHeaderId , BatchLodgeQueryResult batchLodgeQueryResult )
         {
             //if error clean report message is of length 0 then a pay event entity error is reported
-            var payEvntController = new PayEvnt0004Controller( _ctx );
-            var sbrController = new SbrController( _ctx );
+            using var payEvntController = new PayEvnt0004Controller( _ctx );
+            using var sbrController = new SbrController( _ctx );
             var sbrHeader = sbrController.GetSbrHeaderById( sbrHeaderId );
 
             if( sbrHeader == null )

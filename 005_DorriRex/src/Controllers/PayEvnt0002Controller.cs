@@ -9,6 +9,8 @@ using WebApiViewModels.SbrViewModels;
 using WebApiViewModels.SbrViewModels.Ato;
 using WebApiViewModels.SbrViewModels.Ato.PayEvnt;
 using WebApiViewModels.SbrViewModels.Ato.PayEvntEmp;
+using PayEvnt = WebApiViewModels.SbrViewModels.Ato.PayEvnt;
+using PayEvntEmp = WebApiViewModels.SbrViewModels.Ato.PayEvntEmp;
 using NHibernate;
 
 namespace DorriRex.Controllers

@@ -13,7 +13,7 @@ namespace DorriRex.Controllers
     /// Reads a 0003 pay event into XML payloads and writes gateway messages back, through a session
     /// this instance opens and owns.
     /// </summary>
-    public class PayEvnt0003Controller
+    public class PayEvnt0003Controller : IDisposable
     {
 
         public readonly MeridianDbContext MeridianDbContext;

@@ -2,10 +2,6 @@ using NHibernate;
 using System.Collections.Generic;
 using WebApiViewModels.SbrViewModels;
 using DorriRex.Managers;
-using WebApiViewModels.SbrViewModels.Ato.PayEvnt0003;
-using WebApiViewModels.SbrViewModels.Ato.PayEvnt0003Emp;
-using FluentNHibernate.Maps;
-using WebApiViewModels.Entities;
 using DorriRex.Utils;
 
 namespace DorriRex.Controllers

@@ -5,8 +5,6 @@ using WebApiViewModels.SbrViewModels;
 using DorriRex.Managers;
 using WebApiViewModels.SbrViewModels.Ato.PayEvnt0004;
 using WebApiViewModels.SbrViewModels.Ato.PayEvnt0004Emp;
-using FluentNHibernate.Maps;
-using WebApiViewModels.Entities;
 using DorriRex.Utils;
 using SbrConnectUtilsLib;
 using NHibernate.Transform;
@@ -18,7 +16,7 @@ namespace DorriRex.Controllers
     /// Builds the 0004 pay event XML for one event and its employees, and stores returned error
     /// messages. Owns one session; child controllers used while building get their own sessions.
     /// </summary>
-    public class PayEvnt0004Controller
+    public class PayEvnt0004Controller : IDisposable
     {
         public readonly MeridianDbContext MeridianDbContext;
 

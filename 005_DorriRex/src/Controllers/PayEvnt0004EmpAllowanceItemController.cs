@@ -4,8 +4,6 @@ using WebApiViewModels.SbrViewModels;
 using DorriRex.Managers;
 using WebApiViewModels.SbrViewModels.Ato.PayEvnt0004;
 using WebApiViewModels.SbrViewModels.Ato.PayEvnt0004Emp;
-using FluentNHibernate.Maps;
-using WebApiViewModels.Entities;
 using DorriRex.Utils;
 
 namespace DorriRex.Controllers

@@ -5,7 +5,6 @@ using System;
 using System.Collections.Generic;
 using System.Text;
 using WebApiViewModels.PayrollViewModels;
-using WebApiViewModels.Payroll.Helpers;
 using System.Xml.Serialization;
 using SbrConnectUtilsLib;
 using WebApiViewModels.Utils;
@@ -61,6 +60,8 @@ namespace DorriRex.Controllers
                     return SbrEnums.SbrHeaderStatus.Sending;
                 case (messageStatus.INBOUND_MESSAGE_END):
                     return SbrEnums.SbrHeaderStatus.ResponseReceived;
+                case (messageStatus.EXPORTED_FOR_SUBMISSION):
+                    return SbrEnums.SbrHeaderStatus.PayEvntExported;
                 // Any status not listed here, including future enum values, becomes UnknownError.
                 default:
                     return SbrEnums.SbrHeaderStatus.UnknownError;
@@ -85,7 +86,7 @@ namespace DorriRex.Controllers
             List<string> payEvntEmpFrag = new List<string>();
             List<int> empIds = new List<int>();
 
-            SbrController sbrController = new SbrController(_ctx);
+            using SbrController sbrController = new SbrController(_ctx);
             // A missing header is not checked, so reading SbrDocumentId below throws.
             SbrHeader sbrHeader = sbrController.GetSbrHeaderById(sbrHeaderId);
             PayEvnt0003Controller payEvnt0003Controller = new PayEvnt0003Controller(sbrController.MeridianDbContext);
@@ -95,7 +96,7 @@ namespace DorriRex.Controllers
             }
             finally
             {
-                // Only this controller is disposed; the SbrController opened above stays open.
+                // This controller is disposed here; the SbrController above is disposed on return.
                 payEvnt0003Controller.Dispose();
             }
 
@@ -185,9 +186,9 @@ namespace DorriRex.Controllers
         /// </summary>
         public void SavePayEvntExportMsgToPayEvent(int sbrHeaderId, string msg)
         {
-            SbrController mainSbrController = new SbrController(_ctx);
-            PayEvnt0003Controller payEvnt0003Controller = new PayEvnt0003Controller(_ctx);
-            SbrController sbrController = new SbrController(_ctx);
+            using SbrController mainSbrController = new SbrController(_ctx);
+            using PayEvnt0003Controller payEvnt0003Controller = new PayEvnt0003Controller(_ctx);
+            using SbrController sbrController = new SbrController(_ctx);
             SbrHeader sbrHeader = sbrController.GetSbrHeaderById(sbrHeaderId);
             if (sbrHeader == null)
             {
@@ -199,9 +200,9 @@ namespace DorriRex.Controllers
         }
         public void SaveResponseToPayEvent(int sbrHeaderId, payrollReportingResponse response)
         {
-            SbrController mainSbrController = new SbrController(_ctx);
-            PayEvnt0003Controller payEvnt0003Controller = new PayEvnt0003Controller(_ctx);
-            SbrController sbrController = new SbrController(_ctx);
+            using SbrController mainSbrController = new SbrController(_ctx);
+            using PayEvnt0003Controller payEvnt0003Controller = new PayEvnt0003Controller(_ctx);
+            using SbrController sbrController = new SbrController(_ctx);
             SbrHeader sbrHeader = sbrController.GetSbrHeaderById(sbrHeaderId);
             string msg = "";
             if (sbrHeader == null)

@@ -3,7 +3,6 @@ using NHibernate;
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using WebApiViewModels.CalcViewModels;
 using WebApiViewModels.SbrViewModels;
 
 namespace DorriRex.Managers

@@ -2,7 +2,6 @@ using DorriRex.Utils;
 using NHibernate;
 using System.Collections.Generic;
 using System.Linq;
-using WebApiViewModels.CalcViewModels;
 using WebApiViewModels.SbrViewModels;
 
 namespace DorriRex.Managers

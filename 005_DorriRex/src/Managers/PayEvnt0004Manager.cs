@@ -1,6 +1,5 @@
 using DorriRex.Utils;
 using NHibernate;
-using WebApiViewModels.CalcViewModels;
 using WebApiViewModels.SbrViewModels;
 
 namespace DorriRex.Managers

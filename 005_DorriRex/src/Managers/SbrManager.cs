@@ -3,7 +3,6 @@ using NHibernate.Linq;
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using WebApiViewModels.CalcViewModels;
 using WebApiViewModels.PayrollViewModels;
 
 namespace DorriRex.Managers

@@ -4,7 +4,6 @@ using FluentNHibernate.Conventions.Helpers;
 using FluentNHibernate.Conventions.Inspections;
 using NHibernate;
 using System.Reflection;
-using WebApiViewModels.KioskViewModels;
 using WebApiViewModels.SbrViewModels;
 using WebApiViewModels.PayrollViewModels;
 using DorriRex.Utils;

@@ -6,7 +6,6 @@ using NHibernate;
 using WebApiViewModels.PayrollViewModels;
 using DorriRex.Utils;
 using NHibernate.Criterion;
-using SbrConnectUtilsLib.Enums;
 
 namespace DorriRex.Mappings
 {

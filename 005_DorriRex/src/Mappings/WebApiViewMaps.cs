@@ -6,7 +6,6 @@ using NHibernate;
 using WebApiViewModels.SbrViewModels;
 using DorriRex.Utils;
 using WebApiViewModels.PayrollViewModels;
-using WebApiViewModels.KioskViewModels;
 
 namespace DorriRex.Mappings
 {

@@ -2,7 +2,6 @@ using System;
 using WebApiViewModels.Utils;
 using WebApiViewModels.Validation;
 using WebApiViewModels.FenteVikViewModels;
-using WebApiViewModels.FenteVikViewModels.Validation;
 
 namespace WebApiViewModels.FenteVikValidation 
 {

@@ -1,5 +1,5 @@
 using System;
-using WebApiViewModels.Utils.EmployeeEnums;
+using static WebApiViewModels.Utils.EmployeeEnums;
 
 namespace WebApiViewModels.PayrollViewModels
 {

@@ -77,7 +77,8 @@ namespace WebApiViewModels.Utils
             PickUpFailed = 2,
             Implemented = 3,
             Rejected = 4,
-            Suppressed = 5
+            Suppressed = 5,
+            Error = 6
         }
         
 

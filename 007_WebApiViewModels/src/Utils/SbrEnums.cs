@@ -28,7 +28,8 @@ namespace WebApiViewModels.Utils
             PAYEVNT0003,
             PAYEVNT0003U,
             PAYEVNT0004,
-            PAYEVNT0004U
+            PAYEVNT0004U,
+            PAYEVNT0001
         }
 
 
@@ -66,7 +67,32 @@ namespace WebApiViewModels.Utils
             AtoErrorFull,
             AtoErrorPartial,
             Error,
-            PayEvntExported
+            PayEvntExported,
+
+            // Names the gateway workflows use. Each aliases the stored number it means: 0, 5 and 7
+            // are the statuses still outstanding (polled again), 10 the data error.
+            Created = Pending,
+            Uploaded = Pending,
+            Submitted = ReceiptPending,
+            InProcess = ReceiptPending,
+            Failed = RetryPending,
+            PendingResponse = RetryPending,
+            PoorData = Error,
+            AtoSuccess = Success,
+            AtoRejected = AtoErrorFull,
+            AtoPartiallyAccepted = AtoErrorPartial,
+            InvalidData = ValidationError,
+            // SuperChoice results that still await the gateway's answer.
+            SbrConnected = InProcess,
+            Sending = InProcess,
+            Sent = PendingResponse,
+            SentWithWarnings = PendingResponse,
+            // Final outcomes, not polled.
+            SbrConnectError = 12,
+            StpInformationError,
+            ResponseReceived,
+            UnknownError,
+            SubmissionError
         }
     }
 }

@@ -51,7 +51,7 @@ namespace WebApiViewModels.Validation
                 errors.Add(new ValidationError("PostalState", string.Format("PostalState cannot be longer than {0} characters", MeridianConstants.StateLength)));
 
             if (onBoardingView.PostalCountry != null && onBoardingView.PostalCountry.Length > MeridianConstants.CountryLength)
-                errors.Add(new ValidationError("PostalCountry", string.Format("Country cannot be longer than {0} characters", MeridianConstants.CountryLength)));
+                errors.Add(new ValidationError("PostalCountry", string.Format("PostalCountry cannot be longer than {0} characters", MeridianConstants.CountryLength)));
 
             if (onBoardingView.PersonalEmail != null && onBoardingView.PersonalEmail.Length > MeridianConstants.EmailLength)
                 errors.Add(new ValidationError("DefaultEmail", string.Format("DefaultEmail cannot be longer than {0} characters", MeridianConstants.EmailLength)));

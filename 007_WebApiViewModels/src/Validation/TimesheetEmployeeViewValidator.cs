@@ -27,7 +27,7 @@ namespace WebApiViewModels.Validation
                 // as missing. The error is added only when ExternalBatchId is also null or empty.
                 if (timesheetEmployeeView.TimesheetBatchId.GetValueOrDefault() == 0)
                 {
-                    errors.Add(new ValidationError("TimesheetEmployeeView", "Both TimesheetPeriodId and TimesheetBatchId can Not be null. At least one of them is required."));
+                    errors.Add(new ValidationError("TimesheetEmployeeView", "Both ExternalBatchId and TimesheetBatchId can Not be null. At least one of them is required."));
                 }
             }
 

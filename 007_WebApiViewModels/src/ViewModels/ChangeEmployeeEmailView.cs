@@ -2,7 +2,7 @@ using System.Collections.Generic;
 using System.ComponentModel.DataAnnotations;
 using System.Linq;
 using System.Runtime.Serialization;
-using WebApiViewModels.Utils.EmployeeEnums;
+using static WebApiViewModels.Utils.EmployeeEnums;
 
 namespace WebApiViewModels.ViewModels
 {

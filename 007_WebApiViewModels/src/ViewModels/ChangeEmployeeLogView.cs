@@ -1,7 +1,7 @@
 using System;
 using System.ComponentModel.DataAnnotations;
 using System.Runtime.Serialization;
-using WebApiViewModels.Utils.EmployeeEnums;
+using static WebApiViewModels.Utils.EmployeeEnums;
 
 namespace WebApiViewModels.ViewModels
 {

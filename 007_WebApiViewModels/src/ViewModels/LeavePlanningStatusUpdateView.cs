@@ -2,7 +2,7 @@ using System;
 using System.Diagnostics.CodeAnalysis;
 using System.Runtime.Serialization;
 using System.ComponentModel.DataAnnotations;
-using WebApiViewModels.Utils.EmployeeEnums;
+using static WebApiViewModels.Utils.EmployeeEnums;
 
 namespace WebApiViewModels.ViewModels
 {

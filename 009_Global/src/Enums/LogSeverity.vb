@@ -12,6 +12,8 @@ Namespace Enums
 		<EnumMember()> Critical = 3
 		<EnumMember()> Warning = 2
 		<EnumMember()> Information = 1
+		''' <summary>Errors are posted as critical entries.</summary>
+		[Error] = Critical
 	End Enum
 
 #Enable Warning IDE1006 ' Naming Styles

@@ -291,19 +291,9 @@ namespace EvlaVo.Controllers
                 // with all its messages.
                 foreach (var errorMessages in batchLodgeQueryResult.EmployeeErrorList)
                 {
-                    int empID;
-                    int pos = 0;
-                    // Location must parse as an int employee id; one bad Location throws and
-                    // leaves every employee row unwritten, though pay event messages above may
-                    // already be saved.
-                    if (Int32.TryParse(errorMessages.Location, out empID))
-                    {
-                        pos = empID;
-                    }
-                    else
-                    {
-                        throw new ArgumentException("The pay event employee ID was not found.");
-                    }
+                    // Location is "<payEvntId>.<empId>"; one bad Location throws and leaves every
+                    // employee row unwritten, though pay event messages above may already be saved.
+                    int pos = BatchLodgeQueryResponseHelper.GetEmployeeFromLocation(errorMessages.Location);
                     bool posExists = false;
                     foreach (var msg in uniqueEmployeeIDs)
                     {

@@ -69,7 +69,7 @@ namespace EvlaVo.Managers
                     // The connection is inserted by raw SQL, so it is not tracked by the session
                     // and its own fields are not refreshed from the database.
                     IQuery query = _session.CreateSQLQuery(
-                        "INSERT INTO SbrConnection (SbrHeaderId, ConnectionTime, ConnectionStatus, RetryAttempt, Response, DetailedResponse, XbrlRequest, XbrlResponse, ReceiptId, ReceiptPayload) VALUES (:sbrHeaderId, :connectionTime, :connectionStatus, :attempt, :response, :detailedResponse, :xbrRequest, :xbrResponse, :receiptId, :reciptPayload)");
+                        "INSERT INTO SbrConnection (SbrHeaderId, ConnectionTime, ConnectionStatus, Attempt, Response, DetailedResponse, XbrlRequest, XbrlResponse, ReceiptId, ReceiptPayload) VALUES (:sbrHeaderId, :connectionTime, :connectionStatus, :attempt, :response, :detailedResponse, :xbrRequest, :xbrResponse, :receiptId, :reciptPayload)");
                     query.SetParameter("sbrHeaderId",   sbrConnection.SbrHeaderId);
                     // DateTimeNoMs drops milliseconds before the value is written.
                     query.SetParameter("connectionTime",     sbrConnection.ConnectionTime, NHibernateUtil.DateTimeNoMs);

@@ -4,7 +4,6 @@ using System.Linq;
 using WebApiViewModels.PayrollViewModels;
 using System.Xml.Serialization;
 using System.Reflection;
-using EvlaVo.Repositories;
 using FluentNHibernate;
 
 namespace EvlaVo.Mappings

@@ -4,7 +4,6 @@ using System.Linq;
 using WebApiViewModels.SbrViewModels;
 using System.Xml.Serialization;
 using System.Reflection;
-using EvlaVo.Repositories;
 using FluentNHibernate;
 
 namespace EvlaVo.Mappings

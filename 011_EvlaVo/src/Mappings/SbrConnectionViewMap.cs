@@ -3,7 +3,6 @@ using System;
 using System.Linq;
 using System.Xml.Serialization;
 using System.Reflection;
-using EvlaVo.Repositories;
 using FluentNHibernate;
 using WebApiViewModels.PayrollViewModels;
 

@@ -2,7 +2,6 @@ using FluentNHibernate.Mapping;
 using System.Linq;
 using System.Xml.Serialization;
 using System.Reflection;
-using EvlaVo.Repositories;
 using FluentNHibernate;
 using WebApiViewModels.PayrollViewModels;
 

@@ -3,26 +3,22 @@ using System;
 using System.Linq;
 using System.Xml.Serialization;
 using System.Reflection;
-using EvlaVo.Repositories;
 using FluentNHibernate;
 using WebApiViewModels.PayrollViewModels;
 
 namespace EvlaVo.Mappings
 {
     /// <summary>
-    /// Maps lodgement header rows onto SbrHeader. The query is unfiltered, so callers restrict the
-    /// rows.
+    /// Maps lodgement header rows onto SbrHeader. The table is mapped (not a subselect) because
+    /// headers are saved through the session; callers restrict the rows.
     /// </summary>
     public class SbrHeaderViewMap : ClassMap<SbrHeader>
     {
 
         public SbrHeaderViewMap()
         {
-            // Each alias must match an SbrHeader property, and a new property needs a column here.
-            string Query = "SELECT Id as idSbrHeader, DateCreated, StatusDate, Status, AttemptCount, Response, DetailedResponse, " +
-                           " ServiceType, ServiceParameters, ReceiptId, ReceiptPayload, SbrDocumentId from SbrHeader ";
-
-            Subselect(Query);
+            // Each property maps to the SbrHeader column of the same name; the key is column Id.
+            Table("SbrHeader");
             
             var properties = typeof(SbrHeader).GetProperties();
 
@@ -30,7 +26,7 @@ namespace EvlaVo.Mappings
             foreach (PropertyInfo property in properties)
             {
                 if(property.Name.StartsWith("id"))
-                    Id(Reveal.Member<SbrHeader>(property.Name));
+                    Id(Reveal.Member<SbrHeader>(property.Name)).Column("Id");
                 else
                     Map(Reveal.Member<SbrHeader>(property.Name));
             }

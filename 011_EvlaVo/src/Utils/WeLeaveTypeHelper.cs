@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using AuthorizationLib.Models.IdentityViewModel;
 using EvlaVo.Utils;
 using WebApiViewModels.FenteVikPayrollViewModels;
 

@@ -133,9 +133,9 @@ namespace System.Data.CData.ApacheHive {
           return connString;
 
         // Parse
-        ConnectionInfo connString = ConnectionPoolManager.GetInstance().GetConnectionInfo(_connectionString);
-        if (connString != null && connString.Settings != null) {
-          this.connString = (ApacheHiveConnectionStringBuilder)connString.Settings;
+        ConnectionInfo info = ConnectionPoolManager.GetInstance().GetConnectionInfo(_connectionString);
+        if (info != null && info.Settings != null) {
+          this.connString = (ApacheHiveConnectionStringBuilder)info.Settings;
           return this.connString;
         }
 

@@ -1,0 +1,325 @@
+// ADO.NET base layer the public façade (System/Data/CData/ApacheHive) derives from, written for this
+// build from the façade's calls.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.Data;
+using System.Data.CData.ApacheHive;
+using System.Data.Common;
+using System.Globalization;
+using CData.Sql;
+
+namespace Licensing
+{
+	public abstract class ConnectionBase : DbConnection
+	{
+		public delegate void LogEventHandler(object sender, string message);
+
+		internal string _connectionString;
+		internal Dictionary<string, object> properties = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+		internal HiveConnection netConnection;
+		internal LogEventHandler log;
+		internal SyncTransformEventHandler syncSchemaTransform;
+		internal SyncTransformEventHandler syncRowTransform;
+
+		internal abstract DbConnectionStringBuilder ConnString { get; }
+		internal abstract HiveConnection DataConnection { get; }
+
+		public override void Open()
+		{
+			DataConnection.Open();
+		}
+
+		public override void Close()
+		{
+			if (netConnection != null)
+				netConnection.Close();
+		}
+
+		/// <summary>Drops the native connection and its settings (the connection string changed).</summary>
+		internal void Destroy()
+		{
+			Close();
+			netConnection = null;
+			properties.Clear();
+		}
+
+		/// <summary>Result details of the last statement; none has run in this build.</summary>
+		internal Hashtable GetLastResultPlus()
+		{
+			return new Hashtable();
+		}
+
+		internal void TestConnectionCore()
+		{
+			Open();
+			Close();
+		}
+
+		internal DataTable GetSchemaInternal(string collection, string[] restrictions)
+		{
+			return DataConnection.GetSchema(collection, restrictions);
+		}
+
+		/// <summary>Applies the given settings to the connection; returns the settings not known.</summary>
+		internal string ConfigurationTest(ConfigParser config)
+		{
+			List<string> unknown = new List<string>();
+			foreach (KeyValuePair<string, string> pair in config.Settings)
+			{
+				if (ConnString.ContainsKey(pair.Key))
+					properties[ExpressionUtil.ToCorePropertyName(pair.Key)] = pair.Value;
+				else
+					unknown.Add(pair.Key);
+			}
+			return string.Join(",", unknown.ToArray());
+		}
+	}
+
+	public abstract class DataReaderBase : DbDataReader
+	{
+		private IResultSet results;
+		private string schemaTableName;
+		private CommandBehavior behavior;
+		private bool closed;
+		private bool started;
+		private bool pending;
+		private bool onRow;
+		protected EventHandler asn;
+
+		internal DataReaderBase(IResultSet results, string schemaTableName, int behavior)
+		{
+			this.results = results;
+			this.schemaTableName = schemaTableName;
+			this.behavior = (CommandBehavior)behavior;
+		}
+
+		internal int C() { return 0; }
+		internal int g() { return results.GetColumnCount(); }
+		internal bool K() { return closed; }
+		internal int i() { return results.GetRowsAffected(); }
+
+		/// <summary>HasRows: looks one row ahead and keeps it for the next Read.</summary>
+		internal bool l()
+		{
+			if (!started)
+			{
+				started = true;
+				pending = Fetch();
+			}
+			return pending || onRow;
+		}
+
+		private bool Fetch()
+		{
+			if (closed || (behavior & CommandBehavior.SchemaOnly) != 0)
+				return false;
+			return results.Next();
+		}
+
+		public override bool Read()
+		{
+			if (!started)
+			{
+				started = true;
+				onRow = Fetch();
+			}
+			else if (pending)
+			{
+				pending = false;
+				onRow = true;
+			}
+			else
+			{
+				onRow = Fetch();
+			}
+			return onRow;
+		}
+
+		public override bool NextResult() { return false; }
+
+		public override void Close()
+		{
+			if (closed)
+				return;
+			closed = true;
+			results.Close();
+			if (asn != null)
+				asn(this, EventArgs.Empty);
+		}
+
+		public override DataTable GetSchemaTable()
+		{
+			DataTable table = new DataTable(schemaTableName);
+			table.Columns.Add("ColumnName", typeof(string));
+			table.Columns.Add("ColumnOrdinal", typeof(int));
+			table.Columns.Add("ColumnSize", typeof(int));
+			table.Columns.Add("NumericPrecision", typeof(int));
+			table.Columns.Add("NumericScale", typeof(int));
+			table.Columns.Add("DataType", typeof(Type));
+			table.Columns.Add("DataTypeName", typeof(string));
+			table.Columns.Add("IsKey", typeof(bool));
+			table.Columns.Add("IsUnique", typeof(bool));
+			ColumnInfo[] columns = results.GetMetadata();
+			for (int k = 0; k < columns.Length; k++)
+			{
+				ColumnInfo c = columns[k];
+				table.Rows.Add(c.GetColumnName(), k, c.GetColumnSize(), c.GetPrecision(), c.GetScale(), c.GetDataType(), c.GetDataType().Name, c.GetIsKey(), c.GetIsKey());
+			}
+			return table;
+		}
+
+		public override string GetName(int ordinal) { return results.GetMetadata()[ordinal].GetColumnName(); }
+
+		public override int GetOrdinal(string name)
+		{
+			ColumnInfo[] columns = results.GetMetadata();
+			for (int k = 0; k < columns.Length; k++)
+				if (string.Equals(columns[k].GetColumnName(), name, StringComparison.OrdinalIgnoreCase))
+					return k;
+			throw new IndexOutOfRangeException(name);
+		}
+
+		public override Type GetFieldType(int ordinal) { return results.GetMetadata()[ordinal].GetDataType(); }
+		public override string GetDataTypeName(int ordinal) { return GetFieldType(ordinal).Name; }
+
+		public override object GetValue(int ordinal)
+		{
+			object value = results.GetValue(ordinal);
+			return value ?? DBNull.Value;
+		}
+
+		public override int GetValues(object[] values)
+		{
+			int n = Math.Min(values.Length, g());
+			for (int k = 0; k < n; k++)
+				values[k] = GetValue(k);
+			return n;
+		}
+
+		public override bool IsDBNull(int ordinal) { return GetValue(ordinal) == DBNull.Value; }
+		public override bool GetBoolean(int ordinal) { return Convert.ToBoolean(GetValue(ordinal), CultureInfo.InvariantCulture); }
+		public override byte GetByte(int ordinal) { return Convert.ToByte(GetValue(ordinal), CultureInfo.InvariantCulture); }
+		public override char GetChar(int ordinal) { return Convert.ToChar(GetValue(ordinal), CultureInfo.InvariantCulture); }
+		public override DateTime GetDateTime(int ordinal) { return Convert.ToDateTime(GetValue(ordinal), CultureInfo.InvariantCulture); }
+		public override decimal GetDecimal(int ordinal) { return Convert.ToDecimal(GetValue(ordinal), CultureInfo.InvariantCulture); }
+		public override double GetDouble(int ordinal) { return Convert.ToDouble(GetValue(ordinal), CultureInfo.InvariantCulture); }
+		public override float GetFloat(int ordinal) { return Convert.ToSingle(GetValue(ordinal), CultureInfo.InvariantCulture); }
+		public override short GetInt16(int ordinal) { return Convert.ToInt16(GetValue(ordinal), CultureInfo.InvariantCulture); }
+		public override int GetInt32(int ordinal) { return Convert.ToInt32(GetValue(ordinal), CultureInfo.InvariantCulture); }
+		public override long GetInt64(int ordinal) { return Convert.ToInt64(GetValue(ordinal), CultureInfo.InvariantCulture); }
+		public override string GetString(int ordinal) { return Convert.ToString(GetValue(ordinal), CultureInfo.InvariantCulture); }
+
+		public override Guid GetGuid(int ordinal)
+		{
+			object value = GetValue(ordinal);
+			return value is Guid ? (Guid)value : new Guid(Convert.ToString(value, CultureInfo.InvariantCulture));
+		}
+
+		internal TimeSpan W(int ordinal)
+		{
+			object value = GetValue(ordinal);
+			return value is TimeSpan ? (TimeSpan)value : TimeSpan.Parse(Convert.ToString(value, CultureInfo.InvariantCulture), CultureInfo.InvariantCulture);
+		}
+
+		internal BigDecimalValue q(int ordinal) { return new BigDecimalValue(GetDecimal(ordinal)); }
+
+		public override long GetBytes(int ordinal, long dataOffset, byte[] buffer, int bufferOffset, int length)
+		{
+			byte[] data = (byte[])GetValue(ordinal);
+			if (buffer == null)
+				return data.Length;
+			int n = (int)Math.Max(0, Math.Min(length, data.Length - dataOffset));
+			Array.Copy(data, dataOffset, buffer, bufferOffset, n);
+			return n;
+		}
+
+		public override long GetChars(int ordinal, long dataOffset, char[] buffer, int bufferOffset, int length)
+		{
+			string data = GetString(ordinal);
+			if (buffer == null)
+				return data.Length;
+			int n = (int)Math.Max(0, Math.Min(length, data.Length - dataOffset));
+			data.CopyTo((int)dataOffset, buffer, bufferOffset, n);
+			return n;
+		}
+
+		public override IEnumerator GetEnumerator() { return new DbEnumerator(this); }
+	}
+
+	/// <summary>A decimal value as the reader returns it (GetBigDecimal).</summary>
+	internal sealed class BigDecimalValue
+	{
+		private readonly decimal value;
+		internal BigDecimalValue(decimal value) { this.value = value; }
+		internal int X() { return (decimal.GetBits(value)[3] >> 16) & 0xFF; }
+		internal int K() { return decimal.Truncate(Math.Abs(value)).ToString(CultureInfo.InvariantCulture).TrimStart('0').Length + X(); }
+		internal bool p() { return value >= 0; }
+		internal string M() { return value.ToString(CultureInfo.InvariantCulture); }
+	}
+
+	public abstract class DataAdapterBase : DbDataAdapter
+	{
+		private int updateBatchSize = 1;
+		internal int h() { return updateBatchSize; }
+		internal void X(int size) { updateBatchSize = size; }
+		protected abstract ConnectionBase GetConnection();
+	}
+
+	public abstract class DbParameterBase : DbParameter
+	{
+		private DbType dbType;
+		internal bool ast;
+		private ParameterDirection direction = ParameterDirection.Input;
+		private bool isNullable;
+		private string parameterName = "";
+		private int size;
+		private string sourceColumn = "";
+		private bool sourceColumnNullMapping;
+		private DataRowVersion sourceVersion = DataRowVersion.Current;
+		private object value;
+
+		/// <summary>A parameter name is marked by '@'.</summary>
+		internal static bool V(string name) { return name != null && name.StartsWith("@"); }
+
+		public override void ResetDbType() { dbType = DbType.String; ast = false; }
+		internal void F(DbType type, bool typeSet) { dbType = type; ast = typeSet; }
+
+		internal DbType X() { return dbType; }
+		internal void q(DbType type) { dbType = type; ast = true; }
+		internal ParameterDirection K() { return direction; }
+		internal void h(ParameterDirection value) { direction = value; }
+		internal bool p() { return isNullable; }
+		internal void l(bool value) { isNullable = value; }
+		internal string M() { return parameterName; }
+		internal void n(string value) { parameterName = value; }
+		internal int e() { return size; }
+		internal void Y(int value) { size = value; }
+		internal string h() { return sourceColumn; }
+		internal void g(string value) { sourceColumn = value; }
+		internal bool b() { return sourceColumnNullMapping; }
+		internal void r(bool value) { sourceColumnNullMapping = value; }
+		internal DataRowVersion q() { return sourceVersion; }
+		internal void u(DataRowVersion value) { sourceVersion = value; }
+		internal object T() { return value; }
+		internal void p(object value) { this.value = value; }
+	}
+
+	public abstract class DbParameterCollectionBase : DbParameterCollection
+	{
+	}
+
+	public abstract class DbProviderFactoryBase : DbProviderFactory
+	{
+	}
+
+	public abstract class TypeEditorBase : System.Drawing.Design.UITypeEditor
+	{
+		/// <summary>The About text is read-only: the editor hands the value back unchanged.</summary>
+		internal object OpenStringEditor(int kind, ITypeDescriptorContext context, IServiceProvider provider, object value)
+		{
+			return value;
+		}
+	}
+}

@@ -1,0 +1,30 @@
+-- Test data for the stand-in FenteVik database (made from stubs/NHibernate.JetDriver/schema.sql):
+-- one PAYEVNT 0003 pay event (EmpPayEvnt 1) and one 0004 pay event (Stp2PayEvnt 2), two employees
+-- each, and a lodgement header for each (ReceiptId: the SuperChoice message id).
+INSERT INTO SbrHeader (Id, DateCreated, StatusDate, Status, AttemptCount, ServiceType, ReceiptId, SbrDocumentId) VALUES
+ (1, '2024-07-08 09:00:00', '2024-07-08 09:00:00', 0, 0, 'PAYEVNT0003', 'FV-MSG-1', 1),
+ (2, '2024-07-08 09:00:00', '2024-07-08 09:00:00', 0, 0, 'PAYEVNT0004', 'FV-MSG-2', 2);
+
+INSERT INTO EmpPayEvnt (Id, IsUpdateEvent, BmsId, PayerAbn, PayerBranchCode, PayerOrganisationName, PayerContactName, PayerEmailAddress, PayerBusinessHoursPhoneNumber, PayerAddressLine1, PayerSuburbOrTown, PayerStateOrTerritory, PayerPostcode, PayerCountryCode, PayUpdateDate, PayeeRecordCount, RunDateTimeStamp, SubmissionId, FullFileReplacementIndicator, PayerTotalPaygwAmount, PayerTotalGrossPayments, PayerTotalATOGrossPayments, RpPayerDeclarerIdentifier, RpPayerDeclarationDate, RpPayerDeclarationAcceptanceIndicator, IntRegisteredAgentDeclarationDate, IntRegisteredAgentDeclarationAcceptanceIndicator, PPE, PayFrequency, NetPay)
+ VALUES (1, 0, 'FV-BMS-1', '51824753556', '1', 'Harbour Joinery Pty Ltd', 'Ann Lee', 'pay@harbourjoinery.example', '0299990000', '1 Quay St', 'Sydney', 'NSW', '2000', 'au', '2024-07-05 00:00:00', 2, '2024-07-05 10:30:00', 'S0003-1', 0, 640.00, 3100.00, 3100.00, 'Ann Lee', '2024-07-05 00:00:00', 1, '2024-07-05 00:00:00', 0, '2024-07-05 00:00:00', 'W', 2460.00);
+
+INSERT INTO EmpPayEvntEmp (Id, EmpPayEvntID, EmployeeID, PayeeTFN, PayeePayrollID, PayeeFamilyName, PayeeFirstName, PayeeDayofBirth, PayeeMonthofBirth, PayeeYearofBirth, PayeeAddressLine1, PayeeSuburbOrTown, PayeeStateOrTerritory, PayeePostcode, PayeeCountryCode, PayeeCommencementDate, PeriodStartDate, PeriodEndDate, FinalEventIndicator, InbPayeeGrossPayments, InbPayeeTotalInbPaygwAmount, SuperGuaranteeAmount, OteAmount)
+ VALUES (11, 1, 101, '123456782', 'E101', 'Nguyen', 'Mai', 4, 3, 1990, '5 Elm Rd', 'Newtown', 'NSW', '2042', 'au', '2020-02-01 00:00:00', '2024-07-01 00:00:00', '2024-07-05 00:00:00', 0, 1800.00, 380.00, 198.00, 1800.00),
+        (12, 1, 102, '876543210', 'E102', 'Smith', 'Joe', 21, 11, 1985, '9 Oak Ave', 'Glebe', 'NSW', '2037', 'au', '2019-06-15 00:00:00', '2024-07-01 00:00:00', '2024-07-05 00:00:00', 0, 1300.00, 260.00, 143.00, 1300.00);
+INSERT INTO EmpPayEvntEmpAllowanceItem (EmpPayEvntEmpID, AllowanceType, PayeeAllowanceAmount) VALUES (11, 'CD', 45.50);
+INSERT INTO EmpPayEvntEmpDeductionItem (EmpPayEvntEmpID, DeductionType, PayeeDeductionAmount) VALUES (12, 'F', 20.00);
+
+INSERT INTO Stp2PayEvnt (Id, IsUpdateEvent, BmsId, PayerAbn, PayerBranchCode, PayerOrganisationName, PayerContactName, PayerEmailAddress, PayerBusinessHoursPhoneNumber, PayerPostcode, PayerCountryCode, PayUpdateDate, PayeeRecordCount, RunDateTimeStamp, SubmissionId, FullFileReplacementIndicator, PayerTotalPaygwAmount, PayerTotalGrossPaymentsAmount, RpPayerDeclarerIdentifier, RpPayerDeclarationDate, RpPayerDeclarationAcceptanceIndicator, IntRegisteredAgentDeclarationDate, IntRegisteredAgentDeclarationAcceptanceIndicator, PPE, PayFrequency, NetPay)
+ VALUES (2, 0, 'FV-BMS-2', '51824753556', 1, 'Harbour Joinery Pty Ltd', 'Ann Lee', 'pay@harbourjoinery.example', '0299990000', '2000', 'au', '2024-07-12 00:00:00', 2, '2024-07-12 10:30:00', 'S0004-2', 0, 655.00, 3175.00, 'Ann Lee', '2024-07-12 00:00:00', 1, '2024-07-12 00:00:00', 0, '2024-07-12 00:00:00', 'W', 2520.00);
+
+INSERT INTO Stp2PayEvntEmp (Id, Stp2PayEvntID, EmployeeID, PayeeTFN, PayeePayrollID, PayeeFamilyName, PayeeFirstName, PayeeDayofBirth, PayeeMonthofBirth, PayeeYearofBirth, PayeeAddressLine1, PayeeSuburbOrTown, PayeeStateOrTerritory, PayeePostcode, PayeeCountryCode, PayeeCommencementDate, EmploymentBasisCode, TaxTreatmentCode, PeriodStartDate, PeriodEndDate, FinalEventIndicator)
+ VALUES (21, 2, 101, '123456782', 'E101', 'Nguyen', 'Mai', 4, 3, 1990, '5 Elm Rd', 'Newtown', 'NSW', '2042', 'au', '2020-02-01 00:00:00', 'F', 'RTXXXX', '2024-07-01 00:00:00', '2024-07-12 00:00:00', 0),
+        (22, 2, 102, '876543210', 'E102', 'Smith', 'Joe', 21, 11, 1985, '9 Oak Ave', 'Glebe', 'NSW', '2037', 'au', '2019-06-15 00:00:00', 'P', 'RTXXXX', '2024-07-01 00:00:00', '2024-07-12 00:00:00', 0);
+INSERT INTO Stp2PayEvntEmpIncomeStream (Id, Stp2PayEvntEmpID, IncomeStreamTypeCode, CountryCode, PaygwAmount, GrossAmount) VALUES
+ (31, 21, 'SAW', 'au', 395.00, 1850.00),
+ (32, 22, 'SAW', 'au', 260.00, 1325.00);
+INSERT INTO Stp2PayEvntEmpAllowanceItem (Stp2PayEvntEmpIncomeStreamID, AllowanceTypeCode, PayeeAllowanceAmount) VALUES (31, 'CD', 45.50);
+INSERT INTO Stp2PayEvntEmpPaidLeave (Stp2PayEvntEmpIncomeStreamID, PaidLeaveTypeCode, PaidLeavePaymentAmount) VALUES (32, 'O', 212.40);
+INSERT INTO Stp2PayEvntEmpSuperEntitlementYTD (Stp2PayEvntEmpID, SuperEntitlementTypeCode, SuperEntitlementAmount) VALUES (21, 'L', 203.50), (22, 'L', 145.75);
+INSERT INTO Stp2PayEvntEmpDeductionItem (Stp2PayEvntEmpID, DeductionType, PayeeDeductionAmount) VALUES (22, 'F', 20.00);
+INSERT INTO Stp2PayEvntEmpRFB (Stp2PayEvntEmpID, RfbExemptionStatusCode, PayeeRfbAmount) VALUES (21, 'T', 1200.00);
