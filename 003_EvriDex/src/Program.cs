@@ -114,16 +114,16 @@ namespace EvriDex
                         .As("abn")
                         .SetDefault("");
                     p.Setup(arg => arg.CmnDbServerName)
-                        .As("")
+                        .As("cmndbserver")
                         .SetDefault("");
                     p.Setup(arg => arg.CmnDbName)
-                        .As("")
+                        .As("cmndbname")
                         .SetDefault("");
                     p.Setup(arg => arg.CmnDbUserName)
-                        .As("")
+                        .As("cmndbuser")
                         .SetDefault("");
                     p.Setup(arg => arg.CmnDbPassword)
-                        .As("")
+                        .As("cmndbpass")
                         .SetDefault("");
 
                     ICommandLineParserResult ret = p.Parse(args);

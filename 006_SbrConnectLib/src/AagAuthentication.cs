@@ -24,9 +24,9 @@ namespace SbrConnectLib
 
             try
             {
-                // Only the MsSqlServer database type reads or stores credentials here; for any
+                // Only the Meridian (SQL Server) database type reads or stores credentials here; for any
                 // other type the method returns null and sets no subscription id.
-                if (aagParams.DbType == DbTypeEnum.MsSqlServer.ToString())
+                if (aagParams.DbType == DbTypeEnum.Meridian.ToString())
                 {
                     aagDb = new AagDbManager(new MeridianDbContext
                     {
@@ -110,7 +110,7 @@ namespace SbrConnectLib
             {
                 // Only the SQL Server branch creates a manager, and the null check covers a
                 // failure that happens before construction.
-                if (aagParams.DbType == DbTypeEnum.MsSqlServer.ToString()) aagDb?.Dispose();
+                if (aagParams.DbType == DbTypeEnum.Meridian.ToString()) aagDb?.Dispose();
             }
 
             return aagRegistrationCredentials;

@@ -29,7 +29,7 @@ namespace SbrConnectLib
         {
 
             SbrHeader sbrheaderrec = null;
-            if (AagParams.DbType == DbTypeEnum.MsSqlServer.ToString())
+            if (AagParams.DbType == DbTypeEnum.Meridian.ToString())
             {
                 var sbrController = new SbrController(ctx);
                 sbrheaderrec = sbrController.GetSbrHeaderById(headerId);
@@ -95,7 +95,7 @@ namespace SbrConnectLib
             {
                 throw new Exception("Access ATO Gateway (AAG) doesn't support exporting payloads.");
             }
-            if(AagParams.DbType == DbTypeEnum.MsSqlServer.ToString()) {
+            if(AagParams.DbType == DbTypeEnum.Meridian.ToString()) {
                 ctx = new MeridianDbContext()
                 {
                     PayrollDatabaseName = aagParams.DbName, 
@@ -221,7 +221,7 @@ namespace SbrConnectLib
         /// </summary>
         string GetPayloadFromSbrHeaderId(int headerId, Boolean isUpdate)
         {
-            if (AagParams.DbType == DbTypeEnum.MsSqlServer.ToString())
+            if (AagParams.DbType == DbTypeEnum.Meridian.ToString())
             {
                 switch (AagParams.SbrPayEventType)
                 {
@@ -296,7 +296,7 @@ namespace SbrConnectLib
         {
             if (sbrHeaderId > 0)
             {
-                if (AagParams.DbType == DbTypeEnum.MsSqlServer.ToString())
+                if (AagParams.DbType == DbTypeEnum.Meridian.ToString())
                 {
                     switch (AagParams.SbrPayEventType)
                     {
@@ -347,7 +347,7 @@ namespace SbrConnectLib
             // A null response message means nothing is saved.
             if (sbrHeaderId > 0 && response != null)
             {
-                if (AagParams.DbType == DbTypeEnum.MsSqlServer.ToString())
+                if (AagParams.DbType == DbTypeEnum.Meridian.ToString())
                 {
                     // Header responses always go through the 0004 controller whatever the event
                     // type, so header saving is assumed to be shared.
@@ -369,7 +369,7 @@ namespace SbrConnectLib
         {
             if (sbrHeaderId > 0 && batchLodgeQueryResult.BatchLodgeQueryResponsePayload != null)
             {
-                if (AagParams.DbType == DbTypeEnum.MsSqlServer.ToString())
+                if (AagParams.DbType == DbTypeEnum.Meridian.ToString())
                 {
                     switch (AagParams.SbrPayEventType)
                     {

@@ -31,14 +31,17 @@ namespace SbrConnectLib
         SubmitReport,
         SubmitUpdate,
         GetResult,
-        ExportXMLReport
+        ExportXMLReport,
+        SubmitDelete,
+        ExportPayload
     }
 
     public enum SbrGateway
     {
         Unknown,
         SC,
-        AAG
+        AAG,
+        Access = AAG
     }
 
     /// <summary>

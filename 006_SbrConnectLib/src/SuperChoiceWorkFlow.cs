@@ -255,7 +255,7 @@ namespace SbrConnectLib
         }
 
         /// <summary>
-        /// Update service types use the 0004 controller; every other type uses the 0003 controller.
+        /// The 0004 event types use the 0004 controller; every other type uses the 0003 controller.
         /// </summary>
         public string GetPayloadFromSbrHeaderId(int headerId, bool isUpdate)
         {
@@ -263,7 +263,7 @@ namespace SbrConnectLib
             {
                 switch (this.SuperChoiceParams.SbrPayEventType)
                 {
-                    case SbrEnums.SbrPayEventTypes.PAYEVNT0003U:
+                    case SbrEnums.SbrPayEventTypes.PAYEVNT0004:
                     case SbrEnums.SbrPayEventTypes.PAYEVNT0004U:
                         return new DorriRex.Controllers.SuperChoiceController0004(this.ctx).GetPayEvnt0004BySbrHeaderId(headerId, isUpdate);
                     default:
@@ -275,7 +275,7 @@ namespace SbrConnectLib
             {
                 switch (this.SuperChoiceParams.SbrPayEventType)
                 {
-                    case SbrEnums.SbrPayEventTypes.PAYEVNT0003U:
+                    case SbrEnums.SbrPayEventTypes.PAYEVNT0004:
                     case SbrEnums.SbrPayEventTypes.PAYEVNT0004U:
                         return new EvlaVo.Controllers.WeSuperChoiceController0004(this.weCtx).GetPayEvnt0004BySbrHeaderId(headerId, isUpdate);
                     default:
@@ -352,7 +352,7 @@ namespace SbrConnectLib
                 {
                     switch (this.SuperChoiceParams.SbrPayEventType)
                     {
-                        case SbrEnums.SbrPayEventTypes.PAYEVNT0003U:
+                        case SbrEnums.SbrPayEventTypes.PAYEVNT0004:
                         case SbrEnums.SbrPayEventTypes.PAYEVNT0004U:
                             new DorriRex.Controllers.SuperChoiceController0004(this.ctx).SaveExceptionToSbrHeader(sbrHeaderId, shortError, detailedError, payload);
                             break;
@@ -365,7 +365,7 @@ namespace SbrConnectLib
                 {
                     switch (this.SuperChoiceParams.SbrPayEventType)
                     {
-                        case SbrEnums.SbrPayEventTypes.PAYEVNT0003U:
+                        case SbrEnums.SbrPayEventTypes.PAYEVNT0004:
                         case SbrEnums.SbrPayEventTypes.PAYEVNT0004U:
                             new EvlaVo.Controllers.WeSuperChoiceController0004(this.weCtx).SaveExceptionToSbrHeader(sbrHeaderId, shortError, detailedError, payload);
                             break;
@@ -382,8 +382,8 @@ namespace SbrConnectLib
         {
             if (sbrHeaderId > 0 && response != null)
             {
-                // For the Meridian database this always uses the 0003 controller, even for update
-                // service types, unlike the other save methods.
+                // For the Meridian database this always uses the 0003 controller, even for the 0004
+                // event types, unlike the other save methods.
                 if (this.SuperChoiceParams.DbType == DbTypeEnum.Meridian.ToString())
                 {
                     new DorriRex.Controllers.SuperChoiceController(this.ctx).SaveResponseToSbrHeader(sbrHeaderId, response, payload);
@@ -392,7 +392,7 @@ namespace SbrConnectLib
                 {
                     switch (this.SuperChoiceParams.SbrPayEventType)
                     {
-                        case SbrEnums.SbrPayEventTypes.PAYEVNT0003U:
+                        case SbrEnums.SbrPayEventTypes.PAYEVNT0004:
                         case SbrEnums.SbrPayEventTypes.PAYEVNT0004U:
                             new EvlaVo.Controllers.WeSuperChoiceController0004(this.weCtx).SaveResponseToSbrHeader(sbrHeaderId, response, payload);
                             break;
@@ -413,7 +413,7 @@ namespace SbrConnectLib
                 {
                     switch (this.SuperChoiceParams.SbrPayEventType)
                     {
-                        case SbrEnums.SbrPayEventTypes.PAYEVNT0003U:
+                        case SbrEnums.SbrPayEventTypes.PAYEVNT0004:
                         case SbrEnums.SbrPayEventTypes.PAYEVNT0004U:
                             new DorriRex.Controllers.SuperChoiceController0004(this.ctx).SaveResponseToPayEvent(sbrHeaderId, response);
                             break;
@@ -426,7 +426,7 @@ namespace SbrConnectLib
                 {
                     switch (this.SuperChoiceParams.SbrPayEventType)
                     {
-                        case SbrEnums.SbrPayEventTypes.PAYEVNT0003U:
+                        case SbrEnums.SbrPayEventTypes.PAYEVNT0004:
                         case SbrEnums.SbrPayEventTypes.PAYEVNT0004U:
                             new EvlaVo.Controllers.WeSuperChoiceController0004(this.weCtx).SaveResponseToPayEvent(sbrHeaderId, response);
                             break;
@@ -450,7 +450,7 @@ namespace SbrConnectLib
                 {
                     switch (this.SuperChoiceParams.SbrPayEventType)
                     {
-                        case SbrEnums.SbrPayEventTypes.PAYEVNT0003U:
+                        case SbrEnums.SbrPayEventTypes.PAYEVNT0004:
                         case SbrEnums.SbrPayEventTypes.PAYEVNT0004U:
                             new DorriRex.Controllers.SuperChoiceController0004(this.ctx).SavePayEvntExportMsgToPayEvent(sbrHeaderId, msg);
                             break;

@@ -1,6 +1,8 @@
 // Stand-in for the outside gateways the back end calls (not the real services): an HttpListener
-// on 127.0.0.1 that plays the Microsoft sign-in token endpoint and Graph sendMail for 008_LorreNex.
-//   GatewayStandIn.exe <port> <clientId> <clientSecret> <outputFolder>
+// on 127.0.0.1 that plays the Microsoft sign-in token endpoint and Graph sendMail for 008_LorreNex,
+// and the SuperChoice STP service for 006_SbrConnectLib (SuperChoice.cs).
+//   GatewayStandIn.exe <port> <clientId> <clientSecret> <outputFolder> [<scUser> <scPassword>]
+// Without scUser/scPassword every SuperChoice call is refused as unauthorised.
 // Each request is dispatched on method and path through the Routes table; a new endpoint is one
 // more entry there and one handler method.
 using System;
@@ -15,7 +17,7 @@ using Newtonsoft.Json.Linq;
 
 namespace GatewayStandIn
 {
-    class Program
+    partial class Program
     {
         static string clientId, clientSecret, outputFolder;
         static readonly HashSet<string> issuedTokens = new HashSet<string>();
@@ -27,18 +29,27 @@ namespace GatewayStandIn
         {
             ("POST", new Regex("^/([^/]+)/oauth2/v2.0/token$"), Token),
             ("POST", new Regex("/users/([^/]+)/sendMail$"), SendMail),
+            ("GET", new Regex("/authenticateCredential$"), ScAuthenticateCredential),
+            ("POST", new Regex("/payrollReporting$"), ScPayrollReporting),
+            ("POST", new Regex("/payrollReportingUpdate$"), ScPayrollReportingUpdate),
+            ("GET", new Regex("/payrollReportingResult$"), ScPayrollReportingResult),
         };
 
         static int Main(string[] args)
         {
             if (args.Length < 4 || !int.TryParse(args[0], out int port))
             {
-                Console.Error.WriteLine("usage: GatewayStandIn.exe <port> <clientId> <clientSecret> <outputFolder>");
+                Console.Error.WriteLine("usage: GatewayStandIn.exe <port> <clientId> <clientSecret> <outputFolder> [<scUser> <scPassword>]");
                 return 1;
             }
             clientId = args[1];
             clientSecret = args[2];
             outputFolder = Path.GetFullPath(args[3]);
+            if (args.Length >= 6)
+            {
+                scUser = args[4];
+                scPassword = args[5];
+            }
             Directory.CreateDirectory(outputFolder);
 
             var listener = new HttpListener();
