@@ -5,7 +5,9 @@ Imports System.Data.CData.MongoDB
 
 ''' <summary>
 ''' What the database helpers below share: a list read from the first column of a query, the
-''' columns of a table and a preview of a query, on a connection the helper builds.
+''' columns of a table and a preview of a query, on a connection the helper builds. Connections
+''' are opened directly, so the driver's own exception reaches the DataSource callers, which let it
+''' through as is.
 ''' </summary>
 Friend Module SourceHelperCommon
 
@@ -14,7 +16,7 @@ Friend Module SourceHelperCommon
 			Using cmd As IDbCommand = pConnection.CreateCommand()
 				cmd.CommandText = pSql
 				cmd.CommandTimeout = pDataLoadInfo.CommandTimeout
-				DataLoadHelper.TryOpenConnection(pConnection)
+				pConnection.Open()
 				Using reader As IDataReader = cmd.ExecuteReader()
 					Dim values As New List(Of String)
 					While reader.Read()
@@ -31,7 +33,7 @@ Friend Module SourceHelperCommon
 			Using cmd As IDbCommand = pConnection.CreateCommand()
 				cmd.CommandText = String.Format("SELECT * FROM {0}", pDataLoadInfo.Table)
 				cmd.CommandTimeout = pDataLoadInfo.CommandTimeout
-				DataLoadHelper.TryOpenConnection(pConnection)
+				pConnection.Open()
 				Dim dataTable As DataTable = DataLoadHelper.GetDataTableFromCommand(cmd, 0, Nothing, False, False)
 				Dim dataTableColumnInfo As New List(Of DataTableColumnInfo)
 				For Each dataCol As DataColumn In dataTable.Columns
@@ -51,7 +53,7 @@ Friend Module SourceHelperCommon
 			Using cmd As IDbCommand = pConnection.CreateCommand()
 				cmd.CommandText = pDataLoadInfo.Query
 				cmd.CommandTimeout = pDataLoadInfo.CommandTimeout
-				DataLoadHelper.TryOpenConnection(pConnection)
+				pConnection.Open()
 				Return DataLoadHelper.GetDataTableFromCommand(cmd, pRowCount, pResult, True, True)
 			End Using
 		End Using
@@ -174,7 +176,7 @@ Public Module MongoDBHelper
 
 	Public Function GetTables(pDataLoadInfo As DataLoadInfo) As List(Of String)
 		Using cn As MongoDBConnection = GetConnection(pDataLoadInfo)
-			DataLoadHelper.TryOpenConnection(cn)
+			cn.Open()
 			Using schema As DataTable = cn.GetSchema("Tables")
 				Return schema.Rows.Cast(Of DataRow).Select(Function(row) CStr(row("TABLE_NAME"))).ToList()
 			End Using

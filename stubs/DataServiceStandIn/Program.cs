@@ -226,7 +226,7 @@ namespace DataServiceStandIn
             File.WriteAllText(TablePath(table, ".columns.json"), (p["TableMetaData"] ?? new JObject()).ToString());
             File.WriteAllText(TablePath(table, ".rows.jsonl"), "");
             lock (Sync) TableRows[table] = 0;
-            var cols = p["TableMetaData"]?["Columns"]?.Select(c => (string)c["ColumnName"] + " " + (string)c["DataTypeName"]);
+            var cols = (p["TableMetaData"] as JObject)?["Columns"]?.Select(c => (string)c["ColumnName"] + " " + (string)c["DataTypeName"]);
             Console.WriteLine($"[load] initialize job {job} -> table {table} ({(cols == null ? "no columns" : string.Join(", ", cols))}); database {(string)p["DatabaseVersion"]}");
             Json(ctx, table);
         }

@@ -49,10 +49,17 @@ Public Class DataLoaderFixture
 		_StandIn = Start(Path.Combine(root, "stubs", "DataServiceStandIn", "bin", "Release", "net48", "DataServiceStandIn.exe"), $"{Port} ""{Path.Combine(WorkDir, "data")}"" {Token}")
 		_Loader = Start(Path.Combine(loaderDir, "DataLoaderServiceCore.exe"), "")
 		Dim deadline = DateTime.Now.AddSeconds(60)
-		While CType(Admin("status", Nothing)("registrations"), JArray).Count = 0
-			If DateTime.Now > deadline Then Throw New TimeoutException("The data loader did not register with the stand-in.")
+		Do
+			Try
+				If CType(Admin("status", Nothing)("registrations"), JArray).Count > 0 Then Exit Do
+			Catch ex As WebException ' the stand-in is still starting
+			End Try
+			If DateTime.Now > deadline Then
+				Dispose()
+				Throw New TimeoutException("The data loader did not register with the stand-in.")
+			End If
 			Thread.Sleep(500)
-		End While
+		Loop
 	End Sub
 
 	Private Shared Function Start(exe As String, args As String) As Process

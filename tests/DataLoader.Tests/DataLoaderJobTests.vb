@@ -1,3 +1,4 @@
+Imports System.IO
 Imports System.Threading
 Imports Newtonsoft.Json.Linq
 Imports Xunit
@@ -119,19 +120,82 @@ Public Class DataLoaderJobTests
 
 	<Fact>
 	Public Sub D11_SingleSignOn_BindsAgainstLdap()
-		Dim login = "login-" & Guid.NewGuid().ToString("N")
-		Dim info = JObject.FromObject(New With {.LDAPPath = "LDAP://127.0.0.1:389/ou=people,dc=example,dc=org", .Domain = "example", .Username = "jdoe", .Password = "secret",
-											 .AttributeEmail = "mail", .AttributeFirstName = "givenName", .AttributeLastName = "sn", .AttributeLogon = "uid", .LoginHubConnectionId = login})
-		F.Admin("push", New JArray(info).ToString(), "method=SingleSignOn")
-		Dim answers As JArray = Nothing
-		For i = 1 To 60
-			answers = F.Admin("answers", Nothing, "endpoint=SingleSignOnCallback")
-			If answers.Any(Function(a) CStr(a("Answer")("LoginHubConnectionId")) = login) Then Exit For
-			Thread.Sleep(500)
-		Next
-		Dim result = Enumerable.First(answers, Function(a) CStr(a("Answer")("LoginHubConnectionId")) = login)("Answer")("result")
-		' slapd answers the bind itself: the known-error branch, not an unknown error.
-		Assert.False(CBool(result("ErrorIsUnknown")))
+		Dim good = SingleSignOn("secret")
+		Assert.True(CBool(good("IsAuthenticated")))
+		Assert.Equal({"John", "Doe", "jdoe@example.org"}, {CStr(good("FirstName")), CStr(good("LastName")), CStr(good("Email"))})
+		Dim wrong = SingleSignOn("wrong")
+		Assert.False(CBool(wrong("IsAuthenticated")))
+		Assert.False(CBool(wrong("ErrorIsUnknown")))
+		Assert.Equal("Invalid Credentials", CStr(wrong("ErrorMessage")))
 	End Sub
 
+	''' <summary>
+	''' Without a Domain the username is the bind DN, and entryDN finds the same entry. The entry has
+	''' no description, so the optional CanSignIn attribute is absent.
+	''' </summary>
+	Private Function SingleSignOn(password As String) As JToken
+		Dim login = "login-" & Guid.NewGuid().ToString("N")
+		Dim info = JObject.FromObject(New With {.LDAPPath = "LDAP://127.0.0.1:389/ou=people,dc=example,dc=org", .Username = "uid=jdoe,ou=people,dc=example,dc=org", .Password = password,
+											 .AttributeLogon = "entryDN", .AttributeFirstName = "givenName", .AttributeLastName = "sn", .AttributeEmail = "mail", .AttributeCanSignIn = "description", .LoginHubConnectionId = login})
+		F.Admin("push", New JArray(info).ToString(), "method=SingleSignOn")
+		For i = 1 To 60
+			Dim answer = CType(F.Admin("answers", Nothing, "endpoint=SingleSignOnCallback"), JArray).FirstOrDefault(Function(a) CStr(a("Answer")("LoginHubConnectionId")) = login)
+			If answer IsNot Nothing Then Return answer("Answer")("result")
+			Thread.Sleep(500)
+		Next
+		Return Nothing
+	End Function
+
+End Class
+
+''' <summary>
+''' Jobs that leave the service unusable afterwards (a token turned invalid, an update in progress),
+''' each class against a service and stand-in of its own.
+''' </summary>
+Public Class DataLoaderTokenTests
+	Implements IClassFixture(Of DataLoaderFixture)
+
+	Private ReadOnly F As DataLoaderFixture
+
+	Public Sub New(fixture As DataLoaderFixture)
+		F = fixture
+	End Sub
+
+	<Fact>
+	Public Sub D1_NoticesAnInvalidToken()
+		Dim connection As String = F.Admin("status", Nothing)("registrations").Last()("ConnectionId")
+		F.Admin("tokens", Nothing, "remove=" & DataLoaderFixture.Token)
+		Dim request As JToken = F.Admin("run", DataLoaderFixture.PgInfo(), "method=LoadData")
+		Dim answer = F.WaitAnswer($"job={request("request")("JobWorkerTaskRecId")}&endpoint=ReportFailure", 60)
+		Assert.Equal(118, CInt(answer("ErrorCode")))
+		Assert.Equal("DataLoader security token is not valid.", CStr(answer("Message")))
+		Assert.True(SpinWait.SpinUntil(Function() CBool(Enumerable.First(F.Admin("status", Nothing)("connections"), Function(c) CStr(c("Id")) = connection)("Aborted")), 30000))
+	End Sub
+End Class
+
+Public Class DataLoaderUpdateTests
+	Implements IClassFixture(Of DataLoaderFixture)
+
+	Private ReadOnly F As DataLoaderFixture
+
+	Public Sub New(fixture As DataLoaderFixture)
+		F = fixture
+	End Sub
+
+	<Fact>
+	Public Sub LoadData_RefusedWhileUpdating()
+		' The updater is not in the repo: a shell stand-in in the loader's folder holds the update until the hold file goes.
+		Dim updater = Path.Combine(F.WorkDir, "loader", "DataLoaderServiceUpdater.exe"), hold = Path.Combine(F.WorkDir, "updating")
+		File.WriteAllText(updater, $"#!/bin/sh{vbLf}touch '{hold}'{vbLf}while [ -e '{hold}' ]; do sleep 0.2; done{vbLf}")
+		Process.Start("chmod", $"+x ""{updater}""").WaitForExit()
+		F.Admin("push", "[]", "method=Update")
+		Assert.True(SpinWait.SpinUntil(Function() File.Exists(hold), 30000))
+		Try
+			Dim request As JToken = F.Admin("run", DataLoaderFixture.PgInfo(), "method=LoadData")
+			Dim answer = F.WaitAnswer($"job={request("request")("JobWorkerTaskRecId")}&endpoint=ReportFailure", 60)
+			Assert.Equal(127, CInt(answer("ErrorCode")))
+		Finally
+			File.Delete(hold)
+		End Try
+	End Sub
 End Class

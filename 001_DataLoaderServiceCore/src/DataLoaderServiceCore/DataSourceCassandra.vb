@@ -128,10 +128,10 @@ Public Module DataSourceCassandra
 
 			' The error code depends on whether DataLoadTable was set before the failure.
 			If dataLoader.DataLoadTable Is Nothing Then
-				Throw New Exception(113, ex)
+				Throw New Exception(125, ex)
 			End If
 
-			Throw New Exception(114, ex)
+			Throw New Exception(126, ex)
 		End Try
 	End Function
 

@@ -51,7 +51,7 @@ Public Module DataSourceMySql
 						dataLoader.Result.OutputLog.Write("OK")
 						' Metadata is built and the load initialized from the open reader before
 						' the first Read, so the target exists before any batch is sent.
-						Dim dt As DataTable = DataLoadHelper.GetDataTableFromReader(reader, , dataLoader.Result)
+						Dim dt As DataTable = DataLoadHelper.GetDataTableFromReader(reader, 0, dataLoader.Result)
 						dataldParams.TableMetaData = DataLoadHelper.GetTableMetaData(dt)
 						dataLoader.InitializeDataLoad(dataldParams)
 						dataLoader.Result.OutputLog.NewLine("Copying...", True)

@@ -41,7 +41,7 @@ Public Module DataSourceOdbc
 
 					Using reader As OdbcDataReader = odbccmd.ExecuteReader()
 						dataLoader.Result.OutputLog.Write("OK")
-						Dim dt As DataTable = DataLoadHelper.GetDataTableFromReader(reader, , dataLoader.Result)
+						Dim dt As DataTable = DataLoadHelper.GetDataTableFromReader(reader, 0, dataLoader.Result)
 						dataldParams.TableMetaData = DataLoadHelper.GetTableMetaData(dt)
 						dataLoader.InitializeDataLoad(dataldParams)
 						dataLoader.Result.OutputLog.NewLine("Copying...", True)
@@ -184,7 +184,7 @@ Public Module DataSourceOdbc
 			' No ConnectionTimeout is set here, so the default applies.
 			Using odbcCon As New OdbcConnection(pDataLoadInfo.GetConnectionString())
 				DataLoadHelper.TryOpenConnection(odbcCon)
-				dtSchema = odbcCon.GetSchema("Tables")
+				dtSchema = GetTablesSchema(pDataLoadInfo.GetConnectionString())
 				For Each drFolder As DataRow In dtSchema.Rows
 					' Column 2 of the ODBC Tables schema is the table name. Catalog and schema are
 					' dropped, so the same name in two schemas appears twice.
@@ -198,6 +198,58 @@ Public Module DataSourceOdbc
 			Throw New Exception("An unknown error occurred while listing the tables/views.", ex)
 		End Try
 		Return returnValue
+	End Function
+
+	Private Declare Ansi Function SQLAllocHandle Lib "odbc32.dll" (handleType As Short, inputHandle As IntPtr, ByRef outputHandle As IntPtr) As Short
+	Private Declare Ansi Function SQLSetEnvAttr Lib "odbc32.dll" (env As IntPtr, attribute As Integer, value As IntPtr, length As Integer) As Short
+	<Runtime.InteropServices.DllImport("odbc32.dll", CharSet:=Runtime.InteropServices.CharSet.Ansi)>
+	Private Function SQLDriverConnect(dbc As IntPtr, hwnd As IntPtr, inConnection As String, inLength As Short, outConnection As IntPtr, outMax As Short, ByRef outLength As Short, completion As UShort) As Short
+	End Function
+	<Runtime.InteropServices.DllImport("odbc32.dll", CharSet:=Runtime.InteropServices.CharSet.Ansi)>
+	Private Function SQLTables(stmt As IntPtr, catalog As String, catalogLength As Short, schema As String, schemaLength As Short, table As String, tableLength As Short, tableType As String, tableTypeLength As Short) As Short
+	End Function
+	Private Declare Ansi Function SQLFetch Lib "odbc32.dll" (stmt As IntPtr) As Short
+	Private Declare Ansi Function SQLGetData Lib "odbc32.dll" (stmt As IntPtr, column As UShort, targetType As Short, buffer As Byte(), bufferLength As IntPtr, ByRef indicator As IntPtr) As Short
+	Private Declare Ansi Function SQLDisconnect Lib "odbc32.dll" (dbc As IntPtr) As Short
+	Private Declare Ansi Function SQLFreeHandle Lib "odbc32.dll" (handleType As Short, handle As IntPtr) As Short
+
+	''' <summary>
+	''' The ODBC Tables schema (TABLE_CAT, TABLE_SCHEM, TABLE_NAME, TABLE_TYPE, REMARKS) read with
+	''' SQLTables, which is what OdbcConnection.GetSchema("Tables") asks the driver; Mono's
+	''' GetSchema cannot run (its System.Data lacks the ODBC metadata resource).
+	''' </summary>
+	Private Function GetTablesSchema(pConnectionString As String) As DataTable
+		Dim env, dbc, stmt As IntPtr
+		Dim outLength As Short
+		Try
+			SQLAllocHandle(1, IntPtr.Zero, env)
+			SQLSetEnvAttr(env, 200, New IntPtr(3), 0)
+			SQLAllocHandle(2, env, dbc)
+			If SQLDriverConnect(dbc, IntPtr.Zero, pConnectionString, -3, IntPtr.Zero, 0, outLength, 0) > 1 Then Throw New Exception("The ODBC driver refused the connection.")
+			SQLAllocHandle(3, dbc, stmt)
+			If SQLTables(stmt, Nothing, 0, Nothing, 0, Nothing, 0, "TABLE", -3) > 1 Then Throw New Exception("The ODBC driver could not list the tables.")
+			Dim table As New DataTable("Tables")
+			For Each name As String In {"TABLE_CAT", "TABLE_SCHEM", "TABLE_NAME", "TABLE_TYPE", "REMARKS"}
+				table.Columns.Add(name, GetType(String))
+			Next
+			Dim buffer(4095) As Byte
+			Dim indicator As IntPtr
+			While SQLFetch(stmt) <= 1
+				Dim row As DataRow = table.NewRow()
+				For i As Integer = 0 To 4
+					' A negative indicator is SQL_NULL_DATA: the cell stays DBNull.
+					If SQLGetData(stmt, CUShort(i + 1), 1, buffer, New IntPtr(buffer.Length), indicator) <= 1 AndAlso indicator.ToInt64() >= 0 Then
+						row(i) = Text.Encoding.UTF8.GetString(buffer, 0, CInt(Math.Min(indicator.ToInt64(), buffer.Length - 1)))
+					End If
+				Next
+				table.Rows.Add(row)
+			End While
+			Return table
+		Finally
+			If stmt <> IntPtr.Zero Then SQLFreeHandle(3, stmt)
+			If dbc <> IntPtr.Zero Then SQLDisconnect(dbc) : SQLFreeHandle(2, dbc)
+			If env <> IntPtr.Zero Then SQLFreeHandle(1, env)
+		End Try
 	End Function
 
 	Public Function GetTableColumns(pDataLoadInfo As DataLoadInfo) As List(Of DataTableColumnInfo)

@@ -20,9 +20,10 @@ Public Module SingleSignOn
     End If
 
     Try
+      ' Mono makes a simple bind with the name as given: without a domain the username is the bind DN.
       Dim entry As New System.DirectoryServices.DirectoryEntry(
                     LDAPPath,
-                    pSingleSignOnInfo.Domain & "\" & pSingleSignOnInfo.Username,
+                    If(String.IsNullOrEmpty(pSingleSignOnInfo.Domain), pSingleSignOnInfo.Username, pSingleSignOnInfo.Domain & "\" & pSingleSignOnInfo.Username),
                     pSingleSignOnInfo.Password)
 
       entry.AuthenticationType = System.DirectoryServices.AuthenticationTypes.Secure
@@ -110,7 +111,7 @@ Public Module SingleSignOn
       result.IsAuthenticated = True
 
       ' CanSignIn is optional and stays unset when the attribute is absent.
-      If searchResult.Properties(pSingleSignOnInfo.AttributeCanSignIn).Count > 0 Then
+      If searchResult.Properties.Contains(pSingleSignOnInfo.AttributeCanSignIn) AndAlso searchResult.Properties(pSingleSignOnInfo.AttributeCanSignIn).Count > 0 Then ' Mono gives Nothing for an absent one
         result.CanSignIn = CType(searchResult.Properties(pSingleSignOnInfo.AttributeCanSignIn)(0), String)
       End If
 
