@@ -59,58 +59,18 @@ Public Module PostgreSqlHelper
 	End Function
 
 	Public Function GetDatabases(pDataLoadInfo As DataLoadInfo, pIsRedshift As Boolean) As List(Of String)
-		Return ExecuteAction(pDataLoadInfo, Function(server, port)
-												Using cn As NpgsqlConnection = GetConnection(pDataLoadInfo, server, port, True, pIsRedshift)
-													Using cmd As New NpgsqlCommand("SELECT datname FROM pg_database WHERE NOT datistemplate ORDER BY datname", cn) With {.CommandTimeout = pDataLoadInfo.CommandTimeout}
-														DataLoadHelper.TryOpenConnection(cn)
-														Using reader As NpgsqlDataReader = cmd.ExecuteReader()
-															Dim databases As New List(Of String)
-															While reader.Read()
-																databases.Add(reader.GetString(0))
-															End While
-															Return databases
-														End Using
-													End Using
-												End Using
-											End Function)
+		Return ExecuteAction(pDataLoadInfo, Function(server, port) SourceHelperCommon.ReadList(GetConnection(pDataLoadInfo, server, port, True, pIsRedshift),
+			"SELECT datname FROM pg_database WHERE NOT datistemplate ORDER BY datname", pDataLoadInfo, Function(r) r.GetString(0), True))
 	End Function
 
 	Public Function GetTables(pDataLoadInfo As DataLoadInfo, pIsRedshift As Boolean) As List(Of String)
-		Return ExecuteAction(pDataLoadInfo, Function(server, port)
-												Using cn As NpgsqlConnection = GetConnection(pDataLoadInfo, server, port, False, pIsRedshift)
-													Using cmd As New NpgsqlCommand("SELECT table_schema, table_name FROM information_schema.tables WHERE table_schema NOT IN ('pg_catalog', 'information_schema') ORDER BY table_schema, table_name", cn) With {.CommandTimeout = pDataLoadInfo.CommandTimeout}
-														DataLoadHelper.TryOpenConnection(cn)
-														Using reader As NpgsqlDataReader = cmd.ExecuteReader()
-															Dim tables As New List(Of String)
-															While reader.Read()
-																tables.Add(String.Format("""{0}"".""{1}""", reader.GetString(0).Replace("""", """"""), reader.GetString(1).Replace("""", """""")))
-															End While
-															Return tables
-														End Using
-													End Using
-												End Using
-											End Function)
+		Return ExecuteAction(pDataLoadInfo, Function(server, port) SourceHelperCommon.ReadList(GetConnection(pDataLoadInfo, server, port, False, pIsRedshift),
+			"SELECT table_schema, table_name FROM information_schema.tables WHERE table_schema NOT IN ('pg_catalog', 'information_schema') ORDER BY table_schema, table_name", pDataLoadInfo,
+			Function(r) String.Format("""{0}"".""{1}""", r.GetString(0).Replace("""", """"""), r.GetString(1).Replace("""", """""")), True))
 	End Function
 
 	Public Function GetTableColumns(pDataLoadInfo As DataLoadInfo, pIsRedshift As Boolean) As List(Of DataTableColumnInfo)
-		Return ExecuteAction(pDataLoadInfo, Function(server, port)
-												Using cn As NpgsqlConnection = GetConnection(pDataLoadInfo, server, port, False, pIsRedshift)
-													Using cmd As New NpgsqlCommand(String.Format("SELECT * FROM {0}", pDataLoadInfo.Table), cn) With {.CommandTimeout = pDataLoadInfo.CommandTimeout}
-														DataLoadHelper.TryOpenConnection(cn)
-														Dim dataTable As DataTable = DataLoadHelper.GetDataTableFromCommand(cmd, 0, Nothing, False, False)
-
-														Dim dataTableColumnInfo As New List(Of DataTableColumnInfo)
-														For Each dataCol As DataColumn In dataTable.Columns
-															dataTableColumnInfo.Add(New DataTableColumnInfo() With {
-																.ColumnName = dataCol.ColumnName,
-																.InternalType = dataCol.GetInternalType.ToString(),
-																.IsPrimaryKey = True.Equals(dataCol.ExtendedProperties("UniqueKey"))
-															})
-														Next
-														Return dataTableColumnInfo
-													End Using
-												End Using
-											End Function)
+		Return ExecuteAction(pDataLoadInfo, Function(server, port) SourceHelperCommon.GetTableColumns(GetConnection(pDataLoadInfo, server, port, False, pIsRedshift), pDataLoadInfo, True))
 	End Function
 
 	Public Sub TestConnection(pDataLoadInfo As DataLoadInfo, pIsRedshift As Boolean)
@@ -127,16 +87,7 @@ Public Module PostgreSqlHelper
 
 	Public Function GetDataTable(pDataLoadInfo As DataLoadInfo, pRowCount As Integer, ByRef pResult As DataLoaderResult, pIsRedshift As Boolean) As DataTable
 		Dim lResult As DataLoaderResult = pResult
-		Dim lTable As DataTable = ExecuteAction(pDataLoadInfo, Function(server, port)
-																   Using cn As NpgsqlConnection = GetConnection(pDataLoadInfo, server, port, False, pIsRedshift)
-																	   Using cmd As New NpgsqlCommand(pDataLoadInfo.Query, cn) With {.CommandTimeout = pDataLoadInfo.CommandTimeout}
-																		   DataLoadHelper.TryOpenConnection(cn)
-																		   Return DataLoadHelper.GetDataTableFromCommand(cmd, pRowCount, lResult, True, True)
-																	   End Using
-																   End Using
-															   End Function)
-		pResult = lResult
-		Return lTable
+		Return ExecuteAction(pDataLoadInfo, Function(server, port) SourceHelperCommon.GetDataTable(GetConnection(pDataLoadInfo, server, port, False, pIsRedshift), pDataLoadInfo, pRowCount, lResult, True))
 	End Function
 
 End Module

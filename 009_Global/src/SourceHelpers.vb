@@ -4,19 +4,24 @@ Imports Devart.Data.Oracle
 Imports System.Data.CData.MongoDB
 
 ''' <summary>
-''' What the database helpers below share: a list read from the first column of a query, the
+''' What the database helpers share: a list read from the first column of a query, the
 ''' columns of a table and a preview of a query, on a connection the helper builds. Connections
 ''' are opened directly, so the driver's own exception reaches the DataSource callers, which let it
-''' through as is.
+''' through as is; with pTryOpen (the PostgreSQL helper) they are opened through
+''' DataLoadHelper.TryOpenConnection instead.
 ''' </summary>
 Friend Module SourceHelperCommon
 
-	Friend Function ReadList(pConnection As IDbConnection, pSql As String, pDataLoadInfo As DataLoadInfo, pFormat As Func(Of IDataRecord, String)) As List(Of String)
+	Private Sub Open(pConnection As IDbConnection, pTryOpen As Boolean)
+		If pTryOpen Then DataLoadHelper.TryOpenConnection(pConnection) Else pConnection.Open()
+	End Sub
+
+	Friend Function ReadList(pConnection As IDbConnection, pSql As String, pDataLoadInfo As DataLoadInfo, pFormat As Func(Of IDataRecord, String), Optional pTryOpen As Boolean = False) As List(Of String)
 		Using pConnection
 			Using cmd As IDbCommand = pConnection.CreateCommand()
 				cmd.CommandText = pSql
 				cmd.CommandTimeout = pDataLoadInfo.CommandTimeout
-				pConnection.Open()
+				Open(pConnection, pTryOpen)
 				Using reader As IDataReader = cmd.ExecuteReader()
 					Dim values As New List(Of String)
 					While reader.Read()
@@ -28,12 +33,12 @@ Friend Module SourceHelperCommon
 		End Using
 	End Function
 
-	Friend Function GetTableColumns(pConnection As IDbConnection, pDataLoadInfo As DataLoadInfo) As List(Of DataTableColumnInfo)
+	Friend Function GetTableColumns(pConnection As IDbConnection, pDataLoadInfo As DataLoadInfo, Optional pTryOpen As Boolean = False) As List(Of DataTableColumnInfo)
 		Using pConnection
 			Using cmd As IDbCommand = pConnection.CreateCommand()
 				cmd.CommandText = String.Format("SELECT * FROM {0}", pDataLoadInfo.Table)
 				cmd.CommandTimeout = pDataLoadInfo.CommandTimeout
-				pConnection.Open()
+				Open(pConnection, pTryOpen)
 				Dim dataTable As DataTable = DataLoadHelper.GetDataTableFromCommand(cmd, 0, Nothing, False, False)
 				Dim dataTableColumnInfo As New List(Of DataTableColumnInfo)
 				For Each dataCol As DataColumn In dataTable.Columns
@@ -48,12 +53,12 @@ Friend Module SourceHelperCommon
 		End Using
 	End Function
 
-	Friend Function GetDataTable(pConnection As IDbConnection, pDataLoadInfo As DataLoadInfo, pRowCount As Integer, pResult As DataLoaderResult) As DataTable
+	Friend Function GetDataTable(pConnection As IDbConnection, pDataLoadInfo As DataLoadInfo, pRowCount As Integer, pResult As DataLoaderResult, Optional pTryOpen As Boolean = False) As DataTable
 		Using pConnection
 			Using cmd As IDbCommand = pConnection.CreateCommand()
 				cmd.CommandText = pDataLoadInfo.Query
 				cmd.CommandTimeout = pDataLoadInfo.CommandTimeout
-				pConnection.Open()
+				Open(pConnection, pTryOpen)
 				Return DataLoadHelper.GetDataTableFromCommand(cmd, pRowCount, pResult, True, True)
 			End Using
 		End Using

@@ -81,39 +81,16 @@ namespace Cassandra
 
 namespace Cassandra.Data
 {
-    public class CqlConnection : DbConnection
+    public class CqlConnection : StubDb.ClosedConnection
     {
-        private ConnectionState _state = ConnectionState.Closed;
-        public CqlConnection() { }
-        public CqlConnection(string connectionString) { ConnectionString = connectionString; }
-        public override string ConnectionString { get; set; }
+        public CqlConnection(string connectionString) : base(connectionString) { }
         public override string Database => new CassandraConnectionStringBuilder { ConnectionString = ConnectionString }.DefaultKeyspace;
         public override string DataSource => ConnectionString;
-        public override string ServerVersion => throw new InvalidOperationException("Connection is not open.");
-        public override ConnectionState State => _state;
-        public override void ChangeDatabase(string databaseName) => throw new InvalidOperationException("Connection is not open.");
-        public override void Close() { _state = ConnectionState.Closed; }
-        public override void Open() => throw new CassandraConnectionStringBuilder { ConnectionString = ConnectionString }.Unreachable();
-        protected override DbTransaction BeginDbTransaction(IsolationLevel isolationLevel) => throw new InvalidOperationException("Connection is not open.");
+        protected override Exception Unreachable() => new CassandraConnectionStringBuilder { ConnectionString = ConnectionString }.Unreachable();
         protected override DbCommand CreateDbCommand() => new CqlCommand { Connection = this };
     }
 
-    public class CqlCommand : DbCommand
+    public class CqlCommand : StubDb.ClosedCommand<CqlConnection>
     {
-        public override string CommandText { get; set; }
-        public override int CommandTimeout { get; set; } = 30;
-        public override CommandType CommandType { get; set; } = CommandType.Text;
-        public override bool DesignTimeVisible { get; set; }
-        public override UpdateRowSource UpdatedRowSource { get; set; }
-        protected override DbConnection DbConnection { get; set; }
-        protected override DbParameterCollection DbParameterCollection => throw new NotSupportedException();
-        protected override DbTransaction DbTransaction { get; set; }
-        public override void Cancel() { }
-        public override void Prepare() { }
-        private void NotOpen() => throw new InvalidOperationException("Connection is not open.");
-        public override int ExecuteNonQuery() { NotOpen(); return 0; }
-        public override object ExecuteScalar() { NotOpen(); return null; }
-        protected override DbParameter CreateDbParameter() => throw new NotSupportedException();
-        protected override DbDataReader ExecuteDbDataReader(CommandBehavior behavior) { NotOpen(); return null; }
     }
 }

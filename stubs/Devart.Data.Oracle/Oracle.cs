@@ -32,48 +32,24 @@ namespace Devart.Data.Oracle
         public OracleException(string message) : base(message) { }
     }
 
-    public class OracleConnection : DbConnection
+    public class OracleConnection : StubDb.ClosedConnection
     {
-        private ConnectionState _state = ConnectionState.Closed;
-        public OracleConnection() { }
-        public OracleConnection(string connectionString) { ConnectionString = connectionString; }
-        public override string ConnectionString { get; set; }
+        public OracleConnection(string connectionString) : base(connectionString) { }
         public override string Database => new OracleConnectionStringBuilder { ConnectionString = ConnectionString }.ServiceName;
         public override string DataSource => new OracleConnectionStringBuilder { ConnectionString = ConnectionString }.Server;
-        public override string ServerVersion => throw new InvalidOperationException("Connection is not open.");
-        public override ConnectionState State => _state;
-        public override void ChangeDatabase(string databaseName) => throw new InvalidOperationException("Connection is not open.");
-        public override void Close() { _state = ConnectionState.Closed; }
-        public override void Open()
+        protected override Exception Unreachable()
         {
             var b = new OracleConnectionStringBuilder { ConnectionString = ConnectionString };
-            throw new OracleException("ORA-12541: " + StubDbOracle.Reach.Why("Oracle", b.Server, b.Port));
+            return new OracleException("ORA-12541: " + StubDb.Reach.Why("Oracle", b.Server, b.Port));
         }
-        protected override DbTransaction BeginDbTransaction(IsolationLevel isolationLevel) => throw new InvalidOperationException("Connection is not open.");
         protected override DbCommand CreateDbCommand() => new OracleCommand { Connection = this };
     }
 
-    public class OracleCommand : DbCommand
+    public class OracleCommand : StubDb.ClosedCommand<OracleConnection>
     {
         public OracleCommand() { }
         public OracleCommand(string commandText, OracleConnection connection) { CommandText = commandText; Connection = connection; }
-        public override string CommandText { get; set; }
-        public override int CommandTimeout { get; set; } = 30;
-        public override CommandType CommandType { get; set; } = CommandType.Text;
-        public override bool DesignTimeVisible { get; set; }
-        public override UpdateRowSource UpdatedRowSource { get; set; }
-        public new OracleConnection Connection { get; set; }
-        protected override DbConnection DbConnection { get => Connection; set => Connection = (OracleConnection)value; }
-        protected override DbParameterCollection DbParameterCollection => throw new NotSupportedException();
-        protected override DbTransaction DbTransaction { get; set; }
-        public override void Cancel() { }
-        public override void Prepare() { }
-        private void NotOpen() => throw new InvalidOperationException("Connection is not open.");
-        public override int ExecuteNonQuery() { NotOpen(); return 0; }
-        public override object ExecuteScalar() { NotOpen(); return null; }
-        public new OracleDataReader ExecuteReader() { NotOpen(); return null; }
-        protected override DbParameter CreateDbParameter() => throw new NotSupportedException();
-        protected override DbDataReader ExecuteDbDataReader(CommandBehavior behavior) { NotOpen(); return null; }
+        public new OracleDataReader ExecuteReader() => throw StubDb.ClosedConnection.NotOpen();
     }
 
     /// <summary>Reader type named by the callers; no instance exists, since no connection opens.</summary>

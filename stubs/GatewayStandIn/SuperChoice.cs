@@ -39,7 +39,7 @@ namespace GatewayStandIn
 
         class ScMessage
         {
-            public string Endpoint, ClientId, ProductId;
+            public string Endpoint;
             public List<ScDocument> Documents;
         }
 
@@ -173,11 +173,7 @@ namespace GatewayStandIn
                 ReplyScResponse(context, 400, "OUTBOUND_MESSAGE_FAILED", employerErrors, documentErrors, null);
                 return;
             }
-            scMessages[messageId] = new ScMessage
-            {
-                Endpoint = endpoint, Documents = documents,
-                ClientId = context.Request.Headers["X-Client-ID"], ProductId = context.Request.Headers["X-Product-ID"]
-            };
+            scMessages[messageId] = new ScMessage { Endpoint = endpoint, Documents = documents };
             Console.WriteLine($"SuperChoice: {endpoint} message {messageId} accepted: {string.Join(", ", documents.Select(d => d.DocumentName + " " + d.DocumentId))}; stored in {file}");
             context.Response.Headers["X-Message-ID"] = messageId;
             ReplyScResponse(context, 200, "OUTBOUND_MESSAGE_START", null, null, null);

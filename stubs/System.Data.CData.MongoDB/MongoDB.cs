@@ -46,49 +46,25 @@ namespace System.Data.CData.MongoDB
         public MongoDBException(string message) : base(message) { }
     }
 
-    public class MongoDBConnection : DbConnection
+    public class MongoDBConnection : StubDb.ClosedConnection
     {
-        private ConnectionState _state = ConnectionState.Closed;
-        public MongoDBConnection() { }
-        public MongoDBConnection(string connectionString) { ConnectionString = connectionString; }
-        public override string ConnectionString { get; set; }
+        public MongoDBConnection(string connectionString) : base(connectionString) { }
         public override string Database => new MongoDBConnectionStringBuilder { ConnectionString = ConnectionString }.Database;
         public override string DataSource => new MongoDBConnectionStringBuilder { ConnectionString = ConnectionString }.Server;
-        public override string ServerVersion => throw new InvalidOperationException("Connection is not open.");
-        public override ConnectionState State => _state;
-        public override void ChangeDatabase(string databaseName) => throw new InvalidOperationException("Connection is not open.");
-        public override void Close() { _state = ConnectionState.Closed; }
-        public override void Open()
+        protected override Exception Unreachable()
         {
             var b = new MongoDBConnectionStringBuilder { ConnectionString = ConnectionString };
             int port; if (!int.TryParse(b.Port, out port) || port == 0) port = 27017;
-            throw new MongoDBException(StubDbMongo.Reach.Why("MongoDB", b.Server, port));
+            return new MongoDBException(StubDb.Reach.Why("MongoDB", b.Server, port));
         }
-        public override DataTable GetSchema(string collectionName) => throw new InvalidOperationException("Connection is not open.");
-        protected override DbTransaction BeginDbTransaction(IsolationLevel isolationLevel) => throw new InvalidOperationException("Connection is not open.");
+        public override DataTable GetSchema(string collectionName) => throw StubDb.ClosedConnection.NotOpen();
         protected override DbCommand CreateDbCommand() => new MongoDBCommand(null, this);
     }
 
-    public class MongoDBCommand : DbCommand
+    public class MongoDBCommand : StubDb.ClosedCommand<MongoDBConnection>
     {
         public MongoDBCommand(string commandText, MongoDBConnection connection) { CommandText = commandText; Connection = connection; }
-        public override string CommandText { get; set; }
-        public override int CommandTimeout { get; set; } = 30;
-        public override CommandType CommandType { get; set; } = CommandType.Text;
-        public override bool DesignTimeVisible { get; set; }
-        public override UpdateRowSource UpdatedRowSource { get; set; }
-        public new MongoDBConnection Connection { get; set; }
-        protected override DbConnection DbConnection { get => Connection; set => Connection = (MongoDBConnection)value; }
-        protected override DbParameterCollection DbParameterCollection => throw new NotSupportedException();
-        protected override DbTransaction DbTransaction { get; set; }
-        public override void Cancel() { }
-        public override void Prepare() { }
-        private void NotOpen() => throw new InvalidOperationException("Connection is not open.");
-        public override int ExecuteNonQuery() { NotOpen(); return 0; }
-        public override object ExecuteScalar() { NotOpen(); return null; }
-        public new MongoDBDataReader ExecuteReader() { NotOpen(); return null; }
-        protected override DbParameter CreateDbParameter() => throw new NotSupportedException();
-        protected override DbDataReader ExecuteDbDataReader(CommandBehavior behavior) { NotOpen(); return null; }
+        public new MongoDBDataReader ExecuteReader() => throw StubDb.ClosedConnection.NotOpen();
     }
 
     /// <summary>Reader type named by the callers; no instance exists, since no connection opens.</summary>

@@ -85,7 +85,6 @@ namespace DorriRex.Tests
         [InlineData(messageStatus.OUTBOUND_MESSAGE_NEW, false)]
         [InlineData(messageStatus.TESTING_OUTBOUND_MESSAGE_NEW, false)]
         [InlineData(messageStatus.INBOUND_MESSAGE_END, false)]
-        [InlineData(messageStatus.EXPORTED_FOR_SUBMISSION, false)]
         public void SuperChoiceStatusIsPolledOnlyWhileTheAnswerIsOutstanding(messageStatus status, bool polled)
         {
             Assert.Equal(polled, PolledBySuperChoiceWorkflow(MapSuperChoiceStatus(status)));

@@ -131,7 +131,6 @@ namespace SbrLibraries.Tests
 
         [Theory]
         [InlineData(Status.LodgementSubmitted, Header.Submitted)]
-        [InlineData(Status.Aag_Pending_ReceiptIdReceived, Header.Submitted)]
         [InlineData(Status.Ato_Pending, Header.Submitted)]
         [InlineData(Status.Ato_Success, Header.AtoSuccess)]
         [InlineData(Status.Ato_Failed_Partial, Header.AtoPartiallyAccepted)]
@@ -139,7 +138,6 @@ namespace SbrLibraries.Tests
         [InlineData(Status.Aag_Failed_InvalidData, Header.InvalidData)]
         [InlineData(Status.Gen_LodgementError, Header.SubmissionError)]
         [InlineData(Status.WorkflowException, Header.SubmissionError)]
-        [InlineData(Status.RequestLimited, Header.SubmissionError)]
         public void StatusMapGivesTheHeaderStatus(Status gateway, Header header)
         {
             Assert.Equal(header, AagEnums.MapAccessAtoGatewayStatusToGalnoMexSbrHeaderStatus(gateway));

@@ -8,8 +8,7 @@ using WebApiViewModels.PayrollViewModels;
 namespace DorriRex.Controllers
 {
     /// <summary>
-    /// The only controller here that implements IDisposable, so callers can wrap it in a using
-    /// block.
+    /// Implements IDisposable, so callers can wrap it in a using block.
     /// </summary>
     public class SbrController:IDisposable
     {

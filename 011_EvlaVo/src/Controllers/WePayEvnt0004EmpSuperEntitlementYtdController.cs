@@ -17,10 +17,6 @@ namespace EvlaVo.Controllers
         public WePayEvnt0004EmpSuperEntitlementYtdManager WePayEvnt0004EmpSuperEntitlementYtdManager;
         public readonly ISession Session;
 
-        public WePayEvnt0004EmpSuperEntitlementYtdController()
-        {
-        }
-
         /// <summary>
         /// Opens its own session factory and session, released by Dispose.
         /// </summary>

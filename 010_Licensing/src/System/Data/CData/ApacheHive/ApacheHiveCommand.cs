@@ -9,7 +9,7 @@ namespace System.Data.CData.ApacheHive {
   /// <summary>
   /// A SQL statement to run against Apache Hive through an ApacheHiveConnection.
   /// </summary>
-  public class ApacheHiveCommand : DbCommand, ICloneable {
+  public class ApacheHiveCommand : DbCommand {
     private string commandText;
     private int commandTimeout = 30;
     private CommandType commandType = CommandType.Text;
@@ -18,7 +18,6 @@ namespace System.Data.CData.ApacheHive {
     private readonly ApacheHiveParameterCollection parameters = new ApacheHiveParameterCollection();
 
     public ApacheHiveCommand() : this("", null) { }
-    public ApacheHiveCommand(string commandText) : this(commandText, null) { }
     public ApacheHiveCommand(string commandText, ApacheHiveConnection connection) {
       this.commandText = commandText;
       this.connection = connection;
@@ -31,18 +30,8 @@ namespace System.Data.CData.ApacheHive {
     public override UpdateRowSource UpdatedRowSource { get; set; }
     public new ApacheHiveConnection Connection { get { return connection; } set { connection = value; } }
     protected override DbConnection DbConnection { get { return connection; } set { connection = (ApacheHiveConnection)value; } }
-    public new ApacheHiveParameterCollection Parameters { get { return parameters; } }
     protected override DbParameterCollection DbParameterCollection { get { return parameters; } }
     protected override DbTransaction DbTransaction { get { return transaction; } set { transaction = (ApacheHiveTransaction)value; } }
-
-    public object Clone() {
-      ApacheHiveCommand clone = new ApacheHiveCommand(commandText, connection);
-      clone.commandTimeout = commandTimeout;
-      clone.commandType = commandType;
-      foreach (ApacheHiveParameter p in parameters)
-        clone.parameters.Add(p.Clone());
-      return clone;
-    }
 
     /// <summary>
     /// Nothing runs on the server until a statement executes, so there is nothing to cancel before.
