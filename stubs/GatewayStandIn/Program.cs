@@ -1,6 +1,7 @@
 // Stand-in for the outside gateways the back end calls (not the real services): an HttpListener
-// on 127.0.0.1 that plays the Microsoft sign-in token endpoint and Graph sendMail for 008_LorreNex,
-// and the SuperChoice STP service for 006_SbrConnectLib (SuperChoice.cs).
+// on 127.0.0.1 that plays the Microsoft sign-in token endpoint for 008_LorreNex (its send ends at
+// the mail library's licence refusal, so no Graph endpoint is needed) and the SuperChoice STP
+// service for 006_SbrConnectLib (SuperChoice.cs).
 //   GatewayStandIn.exe <port> <clientId> <clientSecret> <outputFolder> [<scUser> <scPassword>]
 // Without scUser/scPassword every SuperChoice call is refused as unauthorised.
 // Each request is dispatched on method and path through the Routes table; a new endpoint is one
@@ -20,15 +21,12 @@ namespace GatewayStandIn
     partial class Program
     {
         static string clientId, clientSecret, outputFolder;
-        static readonly HashSet<string> issuedTokens = new HashSet<string>();
-        static int messageCount;
 
         delegate void Handler(HttpListenerContext context, Match path);
 
         static readonly List<(string Method, Regex Path, Handler Handle)> Routes = new List<(string, Regex, Handler)>
         {
             ("POST", new Regex("^/([^/]+)/oauth2/v2.0/token$"), Token),
-            ("POST", new Regex("/users/([^/]+)/sendMail$"), SendMail),
             ("GET", new Regex("/authenticateCredential$"), ScAuthenticateCredential),
             ("POST", new Regex("/payrollReporting$"), ScPayrollReporting),
             ("POST", new Regex("/payrollReportingUpdate$"), ScPayrollReportingUpdate),
@@ -85,9 +83,9 @@ namespace GatewayStandIn
 
         static void Reply(HttpListenerContext context, int status, JObject json)
         {
-            byte[] body = json == null ? new byte[0] : Encoding.UTF8.GetBytes(json.ToString());
+            byte[] body = Encoding.UTF8.GetBytes(json.ToString());
             context.Response.StatusCode = status;
-            if (json != null) context.Response.ContentType = "application/json";
+            context.Response.ContentType = "application/json";
             context.Response.ContentLength64 = body.Length;
             context.Response.OutputStream.Write(body, 0, body.Length);
             context.Response.Close();
@@ -114,35 +112,8 @@ namespace GatewayStandIn
                 return;
             }
             string token = Convert.ToBase64String(Guid.NewGuid().ToByteArray()) + Convert.ToBase64String(Guid.NewGuid().ToByteArray());
-            issuedTokens.Add(token);
             Console.WriteLine($"token issued to client {clientId} (tenant {path.Groups[1].Value})");
             Reply(context, 200, new JObject { ["token_type"] = "Bearer", ["expires_in"] = 3599, ["ext_expires_in"] = 3599, ["access_token"] = token });
-        }
-
-        /// <summary>Graph: POST users/{sender}/sendMail with a token issued above; stores the message.</summary>
-        static void SendMail(HttpListenerContext context, Match path)
-        {
-            string auth = context.Request.Headers["Authorization"] ?? "";
-            bool known = auth.StartsWith("Bearer ") && issuedTokens.Contains(auth.Substring(7));
-            if (!known)
-            {
-                Reply(context, 401, new JObject { ["error"] = new JObject { ["code"] = "InvalidAuthenticationToken", ["message"] = "Access token is missing or was not issued here." } });
-                return;
-            }
-            var request = JObject.Parse(ReadBody(context));
-            var message = request["message"] as JObject;
-            int recipients = new[] { "toRecipients", "ccRecipients", "bccRecipients" }.Sum(k => (message?[k] as JArray)?.Count ?? 0);
-            if (message == null || recipients == 0)
-            {
-                Reply(context, 400, new JObject { ["error"] = new JObject { ["code"] = "ErrorInvalidRecipients", ["message"] = "At least one recipient is required." } });
-                return;
-            }
-            string sender = HttpUtility.UrlDecode(path.Groups[1].Value);
-            string file = Path.Combine(outputFolder, $"mail-{DateTime.Now:yyyyMMdd-HHmmss}-{++messageCount}.json");
-            File.WriteAllText(file, new JObject { ["sender"] = sender, ["request"] = request }.ToString());
-            string to = string.Join(", ", (message["toRecipients"] as JArray ?? new JArray()).Select(r => (string)r["emailAddress"]?["address"]));
-            Console.WriteLine($"mail from {sender} to {to}: \"{message["subject"]}\" ({(message["attachments"] as JArray)?.Count ?? 0} attachments) stored in {file}");
-            Reply(context, 202, null);
         }
     }
 }

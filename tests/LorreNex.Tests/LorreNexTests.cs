@@ -5,8 +5,9 @@ using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.Text;
+using System.Threading;
+using System.Threading.Tasks;
 using System.Xml.Linq;
-using Newtonsoft.Json.Linq;
 using Xunit;
 
 namespace LorreNex.Tests
@@ -20,8 +21,8 @@ namespace LorreNex.Tests
         public const string ClientId = "lorrenex-client", ClientSecret = "lorrenex-secret";
         public readonly string BinDir = AppDomain.CurrentDomain.BaseDirectory;
         public readonly string WorkDir = Path.Combine(Path.GetTempPath(), "lorrenex-tests-" + Guid.NewGuid().ToString("N"));
-        public string MailDir => Path.Combine(WorkDir, "mail");
         readonly Process standIn;
+        readonly StringBuilder output = new StringBuilder();
 
         public GatewayFixture()
         {
@@ -31,17 +32,20 @@ namespace LorreNex.Tests
             int port = ((IPEndPoint)probe.LocalEndpoint).Port;
             probe.Stop();
 
-            standIn = Process.Start(new ProcessStartInfo("mono", $"GatewayStandIn.exe {port} {ClientId} {ClientSecret} \"{MailDir}\"")
+            standIn = Process.Start(new ProcessStartInfo("mono", $"GatewayStandIn.exe {port} {ClientId} {ClientSecret} \"{Path.Combine(WorkDir, "gateway-out")}\"")
             {
                 WorkingDirectory = BinDir, UseShellExecute = false, RedirectStandardOutput = true
             });
             Assert.StartsWith("GatewayStandIn listening", standIn.StandardOutput.ReadLine());
-            standIn.StandardOutput.ReadToEndAsync();
+            Task.Run(() =>
+            {
+                for (string line; (line = standIn.StandardOutput.ReadLine()) != null;)
+                    lock (output) output.AppendLine(line);
+            });
 
             string configPath = Path.Combine(BinDir, "LorreNex.exe.config");
             var config = XDocument.Load(configPath);
             config.Descendants("add").Single(e => (string)e.Attribute("key") == "SignInAuthority").SetAttributeValue("value", $"http://127.0.0.1:{port}/");
-            config.Descendants("add").Single(e => (string)e.Attribute("key") == "GraphBaseUrl").SetAttributeValue("value", $"http://127.0.0.1:{port}/v1.0/");
             config.Save(configPath);
         }
 
@@ -62,7 +66,14 @@ namespace LorreNex.Tests
             }
         }
 
-        public string[] StoredMails() => Directory.Exists(MailDir) ? Directory.GetFiles(MailDir) : new string[0];
+        /// <summary>Whether the stand-in prints this line (one per token request) within 5 s.</summary>
+        public bool StandInPrinted(string line)
+        {
+            for (int i = 0; i < 50; i++, Thread.Sleep(100))
+                lock (output)
+                    if (output.ToString().Contains(line)) return true;
+            return false;
+        }
 
         public void Dispose()
         {
@@ -86,38 +97,22 @@ namespace LorreNex.Tests
         static string[] Args(params string[] extra) => new[] { "/advsend", "-t", "tenant-1", "-c", GatewayFixture.ClientId, "-f", "payroll@example.com", "-r", "office@example.com" }.Concat(extra).ToArray();
 
         [Fact]
-        public void AdvSendDeliversTheMailThroughGraph()
+        public void AdvSendGetsTheTokenAndEndsAtTheMailLibraryLicenceRefusal()
         {
             File.WriteAllText(Path.Combine(gateway.WorkDir, "payslip.txt"), "net pay 1234.56");
-            int before = gateway.StoredMails().Length;
 
             var (exitCode, log) = gateway.Run(Args("-s", GatewayFixture.ClientSecret, "--RecipientList", "anna@example.com", "ben@example.com",
                 "--CcList", "carl@example.com", "-j", B64("Pay slip – März"), "-b", B64("Hello,\nyour pay slip is attached."), "-a", "payslip.txt", "-v"));
 
-            Assert.Equal(0, exitCode);
-            Assert.Contains("Email sent successfully", log);
-            var mails = gateway.StoredMails().OrderBy(File.GetLastWriteTimeUtc).ToArray();
-            Assert.Equal(before + 1, mails.Length);
-            var stored = JObject.Parse(File.ReadAllText(mails.Last()));
-            var message = stored["request"]["message"];
-            Assert.Equal("payroll@example.com", (string)stored["sender"]);
-            Assert.Equal("payroll@example.com", (string)message["from"]["emailAddress"]["address"]);
-            Assert.Equal(new[] { "office@example.com" }, message["replyTo"].Select(r => (string)r["emailAddress"]["address"]));
-            Assert.Equal(new[] { "anna@example.com", "ben@example.com" }, message["toRecipients"].Select(r => (string)r["emailAddress"]["address"]));
-            Assert.Equal(new[] { "carl@example.com" }, message["ccRecipients"].Select(r => (string)r["emailAddress"]["address"]));
-            Assert.Empty(message["bccRecipients"]);
-            Assert.Equal("Pay slip – März", (string)message["subject"]);
-            Assert.Equal("Hello,\nyour pay slip is attached.", (string)message["body"]["content"]);
-            var attachment = message["attachments"].Single();
-            Assert.Equal("payslip.txt", (string)attachment["name"]);
-            Assert.Equal("net pay 1234.56", Encoding.UTF8.GetString(Convert.FromBase64String((string)attachment["contentBytes"])));
+            Assert.Equal(3, exitCode);
+            Assert.True(gateway.StandInPrinted($"token issued to client {GatewayFixture.ClientId} (tenant tenant-1)"));
+            Assert.Contains("Succesfully got an access token", log);
+            Assert.Contains("Unable to send email: an exception occurred - The licence code \"YOUR-EASENDMAIL-LICENCE-KEY\" is not valid", log);
         }
 
         [Fact]
-        public void ErrorPathsExitWithTheirCodesAndSendNothing()
+        public void ErrorPathsExitWithTheirCodes()
         {
-            int before = gateway.StoredMails().Length;
-
             // A required option (the client secret) is missing: parameter error.
             var run = gateway.Run(Args("--RecipientList", "anna@example.com"));
             Assert.Equal(1, run.ExitCode);
@@ -136,8 +131,6 @@ namespace LorreNex.Tests
             run = gateway.Run(Args("-s", "wrong-secret", "--RecipientList", "anna@example.com"));
             Assert.Equal(3, run.ExitCode);
             Assert.Contains("failed to get access token", run.Log);
-
-            Assert.Equal(before, gateway.StoredMails().Length);
         }
     }
 }

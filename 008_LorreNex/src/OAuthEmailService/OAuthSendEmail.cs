@@ -215,7 +215,7 @@ namespace OAuthEmailService
 			oresp.Load(accessTokenRequest);
 			// Graph sends as the user named in this path, so the sender address selects the
 			// mailbox used.
-			SmtpServer oServer = new SmtpServer((ConfigurationManager.AppSettings["GraphBaseUrl"] ?? "https://graph.microsoft.com/v1.0/") + "users/" + userAccount.Address + "/sendMail");
+			SmtpServer oServer = new SmtpServer("https://graph.microsoft.com/v1.0/users/" + userAccount.Address + "/sendMail");
 			oServer.Protocol = ServerProtocol.ExchangeGraphApi;
 			oServer.AuthType = SmtpAuthType.XOAUTH2;
 			oServer.ConnectType = SmtpConnectType.ConnectSTARTTLS;
