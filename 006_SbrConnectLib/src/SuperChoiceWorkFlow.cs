@@ -181,7 +181,7 @@ namespace SbrConnectLib
             // uncaught. A result poll sends no payload, and a zero id, as used for credential
             // checks, builds nothing.
             if (this.SuperChoiceParams.ServiceType != SuperChoiceServiceTypes.GetResult && this.SuperChoiceParams.SbrHeaderId > 0)
-                submittingPayload = GetPayloadFromSbrHeaderId(this.SuperChoiceParams.SbrHeaderId, this.SuperChoiceParams.ServiceType == SuperChoiceServiceTypes.SubmitUpdate);
+                submittingPayload = GetPayloadFromSbrHeaderId(this.SuperChoiceParams.SbrHeaderId, this.SuperChoiceParams.SbrPayEventType == SbrEnums.SbrPayEventTypes.PAYEVNT0003U || this.SuperChoiceParams.SbrPayEventType == SbrEnums.SbrPayEventTypes.PAYEVNT0004U);
 
             try
             {

@@ -17,11 +17,6 @@ namespace Fclp
         string ErrorText { get; }
     }
 
-    public class InvalidOptionNameException : ArgumentException
-    {
-        public InvalidOptionNameException(string message) : base(message) { }
-    }
-
     class CommandLineParserResult : ICommandLineParserResult
     {
         public List<string> Errors = new List<string>();
@@ -95,11 +90,6 @@ namespace Fclp
 
         internal CommandLineOption<T> Add<T>(char? shortOption, string longOption)
         {
-            if (string.IsNullOrEmpty(longOption)) longOption = null;
-            if ((shortOption == null || char.IsWhiteSpace(shortOption.Value)) && longOption == null)
-                throw new InvalidOptionNameException("An option must have a short or a long name.");
-            if (longOption != null && longOption.Any(char.IsWhiteSpace))
-                throw new InvalidOptionNameException($"Option name '{longOption}' contains white space.");
             var option = new CommandLineOption<T> { ShortName = shortOption, LongName = longOption };
             options.Add(option);
             return option;

@@ -204,6 +204,10 @@ namespace EvriDex.Tests
             Assert.Equal(new[] { "1.0", "1.11", "1.12" }, DocumentIds(payload));
             Assert.Contains("<tns:IndividualNonBusiness", payload);   // the PAYEVNTEMP 0003 layout
             Assert.Contains("Nguyen", payload);
+            // Header 2 is an update (PAYEVNT0003U): its PAYEVNT leaves the payroll totals out; a submit keeps them.
+            Assert.DoesNotContain("IncomeTaxAndRemuneration", payload.Substring(0, payload.IndexOf("DocumentID=\"1.11\"")));
+            Assert.Equal(0, gateway.Run(dir, $"/sbr /o StpProcess /s 1 /f export1.xml {Sc} {Login}").ExitCode);
+            Assert.Contains("IncomeTaxAndRemuneration", File.ReadAllText(Path.Combine(dir, "export1.xml")));
             Assert.Equal(new object[] { "Exported For Submission", payload },
                 gateway.Query(dir, "SELECT Response, XbrlRequest FROM SbrConnection WHERE SbrHeaderId = 2").Single());
             Assert.Equal(received, Directory.Exists(gateway.ReceivedDir) ? Directory.GetFiles(gateway.ReceivedDir).Length : 0);
