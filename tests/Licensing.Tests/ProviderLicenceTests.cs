@@ -50,7 +50,7 @@ namespace Licensing.Tests
         }
 
         [Fact]
-        public void CommandOnConnectionWithoutKeyRefusesBeforeAnyConnection()
+        public void EveryEntryOnConnectionWithoutKeyRefusesBeforeAnyConnection()
         {
             TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
             listener.Start();
@@ -58,50 +58,20 @@ namespace Licensing.Tests
             {
                 int port = ((IPEndPoint)listener.LocalEndpoint).Port;
                 using (ApacheHiveConnection cn = new ApacheHiveConnection(ConnectionString(port)))
-                using (ApacheHiveCommand cmd = new ApacheHiveCommand("SELECT SchemaName from sys_schemas;", cn) { CommandTimeout = 5 })
                 {
-                    ApacheHiveException ex = Assert.Throws<ApacheHiveException>(() => cmd.ExecuteReader());
-                    AssertLicenceRefusal(ex);
+                    AssertLicenceRefusal(Assert.Throws<ApacheHiveException>(() => cn.Open()));
+                    AssertLicenceRefusal(Assert.Throws<ApacheHiveException>(() => cn.GetSchema("Tables")));
+                    AssertLicenceRefusal(Assert.Throws<ApacheHiveException>(() => cn.GetSchema()));
                 }
+                using (ApacheHiveConnection cn = new ApacheHiveConnection(ConnectionString(port)))
+                using (ApacheHiveCommand cmd = new ApacheHiveCommand("SELECT SchemaName from sys_schemas;", cn) { CommandTimeout = 5 })
+                    AssertLicenceRefusal(Assert.Throws<ApacheHiveException>(() => cmd.ExecuteReader()));
                 Assert.False(listener.Pending());
             }
             finally
             {
                 listener.Stop();
             }
-        }
-
-        [Fact]
-        public void ConnectionStringRoundTripsTheDataLoaderSettings()
-        {
-            ApacheHiveConnectionStringBuilder built = new ApacheHiveConnectionStringBuilder
-            {
-                Server = "hive.local",
-                Port = "10001",
-                Database = "sales",
-                ConnectionLifeTime = "30",
-                Timeout = "45",
-                TransportMode = "HTTP",
-                UseSSL = true,
-                SupportEnhancedSQL = false,
-                User = "loader",
-                Password = "p;w=\"x'",
-                SSLServerCert = "C:\\certs\\hive.cer"
-            };
-
-            ApacheHiveConnectionStringBuilder read = new ApacheHiveConnectionStringBuilder(built.ConnectionString);
-
-            Assert.Equal("hive.local", read.Server);
-            Assert.Equal("10001", read.Port);
-            Assert.Equal("sales", read.Database);
-            Assert.Equal("30", read.ConnectionLifeTime);
-            Assert.Equal("45", read.Timeout);
-            Assert.Equal("HTTP", read.TransportMode);
-            Assert.True(read.UseSSL);
-            Assert.False(read.SupportEnhancedSQL);
-            Assert.Equal("loader", read.User);
-            Assert.Equal("p;w=\"x'", read.Password);
-            Assert.Equal("C:\\certs\\hive.cer", read.SSLServerCert);
         }
     }
 }

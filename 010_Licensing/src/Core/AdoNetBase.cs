@@ -26,9 +26,19 @@ namespace Licensing
 		internal abstract DbConnectionStringBuilder ConnString { get; }
 		internal abstract HiveConnection DataConnection { get; }
 
+		/// <summary>The native connection, after the licence check (CheckTrialLimits) has passed:
+		/// every entry that would reach the server comes through here, so none is attempted without
+		/// a licence.</summary>
+		internal HiveConnection LicensedConnection()
+		{
+			HiveConnection connection = DataConnection;
+			((ApacheHiveConnection)this).CheckTrialLimits();
+			return connection;
+		}
+
 		public override void Open()
 		{
-			DataConnection.Open();
+			LicensedConnection().Open();
 		}
 
 		public override void Close()
@@ -59,7 +69,7 @@ namespace Licensing
 
 		internal DataTable GetSchemaInternal(string collection, string[] restrictions)
 		{
-			return DataConnection.GetSchema(collection, restrictions);
+			return LicensedConnection().GetSchema(collection, restrictions);
 		}
 
 		/// <summary>Applies the given settings to the connection; returns the settings not known.</summary>
@@ -77,65 +87,31 @@ namespace Licensing
 		}
 	}
 
+	/// <summary>The reader over a result set. No result set reaches a reader in this build (the query
+	/// engine is not part of it), so what needs column metadata or reading ahead is not built.</summary>
 	public abstract class DataReaderBase : DbDataReader
 	{
 		private IResultSet results;
-		private string schemaTableName;
-		private CommandBehavior behavior;
 		private bool closed;
-		private bool started;
-		private bool pending;
-		private bool onRow;
 		protected EventHandler asn;
 
 		internal DataReaderBase(IResultSet results, string schemaTableName, int behavior)
 		{
 			this.results = results;
-			this.schemaTableName = schemaTableName;
-			this.behavior = (CommandBehavior)behavior;
+		}
+
+		private static NotSupportedException NotInBuild()
+		{
+			return new NotSupportedException("Column metadata and reading ahead need the query engine, which is not part of this build.");
 		}
 
 		internal int C() { return 0; }
 		internal int g() { return results.GetColumnCount(); }
 		internal bool K() { return closed; }
 		internal int i() { return results.GetRowsAffected(); }
+		internal bool l() { throw NotInBuild(); }
 
-		/// <summary>HasRows: looks one row ahead and keeps it for the next Read.</summary>
-		internal bool l()
-		{
-			if (!started)
-			{
-				started = true;
-				pending = Fetch();
-			}
-			return pending || onRow;
-		}
-
-		private bool Fetch()
-		{
-			if (closed || (behavior & CommandBehavior.SchemaOnly) != 0)
-				return false;
-			return results.Next();
-		}
-
-		public override bool Read()
-		{
-			if (!started)
-			{
-				started = true;
-				onRow = Fetch();
-			}
-			else if (pending)
-			{
-				pending = false;
-				onRow = true;
-			}
-			else
-			{
-				onRow = Fetch();
-			}
-			return onRow;
-		}
+		public override bool Read() { return !closed && results.Next(); }
 
 		public override bool NextResult() { return false; }
 
@@ -149,40 +125,11 @@ namespace Licensing
 				asn(this, EventArgs.Empty);
 		}
 
-		public override DataTable GetSchemaTable()
-		{
-			DataTable table = new DataTable(schemaTableName);
-			table.Columns.Add("ColumnName", typeof(string));
-			table.Columns.Add("ColumnOrdinal", typeof(int));
-			table.Columns.Add("ColumnSize", typeof(int));
-			table.Columns.Add("NumericPrecision", typeof(int));
-			table.Columns.Add("NumericScale", typeof(int));
-			table.Columns.Add("DataType", typeof(Type));
-			table.Columns.Add("DataTypeName", typeof(string));
-			table.Columns.Add("IsKey", typeof(bool));
-			table.Columns.Add("IsUnique", typeof(bool));
-			ColumnInfo[] columns = results.GetMetadata();
-			for (int k = 0; k < columns.Length; k++)
-			{
-				ColumnInfo c = columns[k];
-				table.Rows.Add(c.GetColumnName(), k, c.GetColumnSize(), c.GetPrecision(), c.GetScale(), c.GetDataType(), c.GetDataType().Name, c.GetIsKey(), c.GetIsKey());
-			}
-			return table;
-		}
-
-		public override string GetName(int ordinal) { return results.GetMetadata()[ordinal].GetColumnName(); }
-
-		public override int GetOrdinal(string name)
-		{
-			ColumnInfo[] columns = results.GetMetadata();
-			for (int k = 0; k < columns.Length; k++)
-				if (string.Equals(columns[k].GetColumnName(), name, StringComparison.OrdinalIgnoreCase))
-					return k;
-			throw new IndexOutOfRangeException(name);
-		}
-
-		public override Type GetFieldType(int ordinal) { return results.GetMetadata()[ordinal].GetDataType(); }
-		public override string GetDataTypeName(int ordinal) { return GetFieldType(ordinal).Name; }
+		public override DataTable GetSchemaTable() { throw NotInBuild(); }
+		public override string GetName(int ordinal) { throw NotInBuild(); }
+		public override int GetOrdinal(string name) { throw NotInBuild(); }
+		public override Type GetFieldType(int ordinal) { throw NotInBuild(); }
+		public override string GetDataTypeName(int ordinal) { throw NotInBuild(); }
 
 		public override object GetValue(int ordinal)
 		{
@@ -210,40 +157,11 @@ namespace Licensing
 		public override int GetInt32(int ordinal) { return Convert.ToInt32(GetValue(ordinal), CultureInfo.InvariantCulture); }
 		public override long GetInt64(int ordinal) { return Convert.ToInt64(GetValue(ordinal), CultureInfo.InvariantCulture); }
 		public override string GetString(int ordinal) { return Convert.ToString(GetValue(ordinal), CultureInfo.InvariantCulture); }
-
-		public override Guid GetGuid(int ordinal)
-		{
-			object value = GetValue(ordinal);
-			return value is Guid ? (Guid)value : new Guid(Convert.ToString(value, CultureInfo.InvariantCulture));
-		}
-
-		internal TimeSpan W(int ordinal)
-		{
-			object value = GetValue(ordinal);
-			return value is TimeSpan ? (TimeSpan)value : TimeSpan.Parse(Convert.ToString(value, CultureInfo.InvariantCulture), CultureInfo.InvariantCulture);
-		}
-
+		public override Guid GetGuid(int ordinal) { return (Guid)GetValue(ordinal); }
+		internal TimeSpan W(int ordinal) { return (TimeSpan)GetValue(ordinal); }
 		internal BigDecimalValue q(int ordinal) { return new BigDecimalValue(GetDecimal(ordinal)); }
-
-		public override long GetBytes(int ordinal, long dataOffset, byte[] buffer, int bufferOffset, int length)
-		{
-			byte[] data = (byte[])GetValue(ordinal);
-			if (buffer == null)
-				return data.Length;
-			int n = (int)Math.Max(0, Math.Min(length, data.Length - dataOffset));
-			Array.Copy(data, dataOffset, buffer, bufferOffset, n);
-			return n;
-		}
-
-		public override long GetChars(int ordinal, long dataOffset, char[] buffer, int bufferOffset, int length)
-		{
-			string data = GetString(ordinal);
-			if (buffer == null)
-				return data.Length;
-			int n = (int)Math.Max(0, Math.Min(length, data.Length - dataOffset));
-			data.CopyTo((int)dataOffset, buffer, bufferOffset, n);
-			return n;
-		}
+		public override long GetBytes(int ordinal, long dataOffset, byte[] buffer, int bufferOffset, int length) { throw NotInBuild(); }
+		public override long GetChars(int ordinal, long dataOffset, char[] buffer, int bufferOffset, int length) { throw NotInBuild(); }
 
 		public override IEnumerator GetEnumerator() { return new DbEnumerator(this); }
 	}

@@ -126,27 +126,19 @@ namespace Licensing
 		internal DbConnectionStringBuilder Settings;
 	}
 
-	/// <summary>Pools of open connections by connection string. No connection opens in this build,
-	/// so no pool entry is ever made.</summary>
+	/// <summary>Pools of open connections by connection string. No connection opens in this build, so
+	/// no pool exists: there is nothing to find or clear.</summary>
 	internal sealed class ConnectionPoolManager
 	{
 		private static readonly ConnectionPoolManager instance = new ConnectionPoolManager();
-		private readonly Dictionary<string, ConnectionInfo> pools = new Dictionary<string, ConnectionInfo>();
 
 		internal static ConnectionPoolManager GetInstance() { return instance; }
 
-		internal ConnectionInfo GetConnectionInfo(string connectionString)
-		{
-			lock (pools)
-			{
-				ConnectionInfo info;
-				return pools.TryGetValue(connectionString ?? "", out info) ? info : null;
-			}
-		}
+		internal ConnectionInfo GetConnectionInfo(string connectionString) { return null; }
 
-		internal void ClearPool(string connectionString) { lock (pools) pools.Remove(connectionString ?? ""); }
+		internal void ClearPool(string connectionString) { }
 
-		internal void ClearAll() { lock (pools) pools.Clear(); }
+		internal void ClearAll() { }
 	}
 
 	internal static class SchemaCollections

@@ -6,13 +6,11 @@ using System.Globalization;
 
 namespace Licensing
 {
+	/// <summary>The provider's messages are in English only, so the language set is not kept.</summary>
 	internal static class LocaleSettings
 	{
-		internal static string Language = "en";
-
 		internal static void SetLanguage(string language)
 		{
-			Language = language;
 		}
 	}
 

@@ -15,8 +15,6 @@ namespace Licensing
 		public int retryCount = -1;
 		private readonly string edition;
 		private Dictionary<string, object> connectionProperties = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
-		private object logSink;
-		private CommandOptions commandOptions;
 
 		protected HiveConnection(string edition)
 		{
@@ -57,8 +55,9 @@ namespace Licensing
 			return false;
 		}
 
-		public void SetLogSink(object sink) { logSink = sink; }
-		public void SetCommandOptions(CommandOptions options) { commandOptions = options; }
+		/// <summary>The log and the schema definition serve queries, which this build cannot run.</summary>
+		public void SetLogSink(object sink) { }
+		public void SetCommandOptions(CommandOptions options) { }
 
 		private LogException NotInBuild(string operation)
 		{
@@ -89,24 +88,18 @@ namespace Licensing
 	/// reads, so their defaults apply.</summary>
 	internal sealed class DbOptionBuilder
 	{
-		private readonly Dictionary<CData.Sql.DbOptions, object> options = new Dictionary<CData.Sql.DbOptions, object>();
-
 		internal bool GetConfigAsBoolean(CData.Sql.DbOptions option, bool defaultValue)
 		{
-			object value;
-			return options.TryGetValue(option, out value) ? Convert.ToBoolean(value, CultureInfo.InvariantCulture) : defaultValue;
+			return defaultValue;
 		}
 	}
 
-	/// <summary>User functions registered for the provider's queries.</summary>
+	/// <summary>User functions registered for the provider's queries. No query runs in this build, so
+	/// no function would ever be called: none is kept.</summary>
 	internal static class FunctionRegistry
 	{
-		private static readonly Dictionary<string, CData.Sql.IFunction> functions = new Dictionary<string, CData.Sql.IFunction>(StringComparer.OrdinalIgnoreCase);
-
 		internal static void Register(CData.Sql.IFunction function)
 		{
-			lock (functions)
-				functions[function.GetName()] = function;
 		}
 	}
 }
@@ -118,45 +111,18 @@ namespace CData.Sql
 		SupportTransaction,
 	}
 
+	/// <summary>A user defined function; nothing in this build calls one.</summary>
 	public interface IFunction
 	{
-		object Evaluate(object[] parameters);
-		string GetName();
-		int GetReturnDataType();
-		int GetMaxArgs();
-		int GetMinArgs();
-		bool IsServerSideFunction();
-		bool IsAggregateFunction();
 	}
 
 	public interface IResultSet
 	{
 		bool Next();
 		void Close();
-		ColumnInfo[] GetMetadata();
 		object GetValue(int colIndex);
 		int GetColumnCount();
 		int GetRowsAffected();
-	}
-
-	public sealed class ColumnInfo
-	{
-		private readonly string name;
-		private readonly Type dataType;
-		private readonly int size, precision, scale;
-		private readonly bool isKey;
-
-		public ColumnInfo(string name, Type dataType, int size, int precision, int scale, bool isKey)
-		{
-			this.name = name; this.dataType = dataType; this.size = size; this.precision = precision; this.scale = scale; this.isKey = isKey;
-		}
-
-		public string GetColumnName() { return name; }
-		public Type GetDataType() { return dataType; }
-		public int GetColumnSize() { return size; }
-		public int GetPrecision() { return precision; }
-		public int GetScale() { return scale; }
-		public bool GetIsKey() { return isKey; }
 	}
 
 	public class TransformEventArgs : EventArgs

@@ -66,17 +66,15 @@ namespace System.Data.CData.ApacheHive {
     }
 
     /// <summary>
-    /// The licence is checked (CheckTrialLimits) on the prepared connection before it is opened, so
-    /// no connection is attempted without one.
+    /// Opening the connection checks the licence (CheckTrialLimits) first, so no connection is
+    /// attempted without one.
     /// </summary>
     private global::CData.Sql.IResultSet Execute() {
       if (connection == null)
         throw ExceptionFactory.Create(201);
       try {
-        HiveConnection dataConnection = connection.DataConnection;
-        connection.CheckTrialLimits();
         connection.Open();
-        return dataConnection.Execute(commandText, commandTimeout);
+        return connection.DataConnection.Execute(commandText, commandTimeout);
       } catch (DbException) {
         throw;
       } catch (Exception e) {
