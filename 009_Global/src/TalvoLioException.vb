@@ -12,9 +12,13 @@ Public Class TalvoLioException : Inherits Tools.DetailedException
 		MyBase.New(message, innerException)
 	End Sub
 
-	Public Sub New(ByVal message As String, ByVal errorCode As Integer, ByVal innerException As Exception)
-		MyBase.New(message, innerException)
-		Me.ErrorCode = errorCode
+	''' <summary>
+	''' The code is taken as Object, not Integer: with Integer, the many ("message", Nothing) calls
+	''' would fit this form as well as the one above, and neither could be chosen.
+	''' </summary>
+	Public Sub New(ByVal message As String, ByVal errorCode As Object)
+		MyBase.New(message, Nothing)
+		Me.ErrorCode = CInt(errorCode)
 	End Sub
 
 	Public Sub New(ByVal errorCode As Integer, ByVal innerException As Exception)

@@ -20,6 +20,8 @@ Public Class DataLoaderFixture
 	Public ReadOnly WorkDir As String
 	Private ReadOnly _StandIn As Process
 	Private ReadOnly _Loader As Process
+	''' <summary>What the service and the programs it starts print, a line each.</summary>
+	Public ReadOnly LoaderOutput As New Concurrent.ConcurrentQueue(Of String)
 
 	Public Sub New()
 		Using cn As New NpgsqlConnection(PgConnection)
@@ -47,7 +49,7 @@ Public Class DataLoaderFixture
 		File.WriteAllText(Path.Combine(loaderDir, "settings.json"), settings.ToString())
 
 		_StandIn = Start(Path.Combine(root, "stubs", "DataServiceStandIn", "bin", "Release", "net48", "DataServiceStandIn.exe"), $"{Port} ""{Path.Combine(WorkDir, "data")}"" {Token}")
-		_Loader = Start(Path.Combine(loaderDir, "DataLoaderServiceCore.exe"), "")
+		_Loader = Start(Path.Combine(loaderDir, "DataLoaderServiceCore.exe"), "", LoaderOutput)
 		Dim deadline = DateTime.Now.AddSeconds(60)
 		Do
 			Try
@@ -62,10 +64,11 @@ Public Class DataLoaderFixture
 		Loop
 	End Sub
 
-	Private Shared Function Start(exe As String, args As String) As Process
+	Private Shared Function Start(exe As String, args As String, Optional output As Concurrent.ConcurrentQueue(Of String) = Nothing) As Process
 		Dim info As New ProcessStartInfo("mono", $"""{exe}"" {args}") With {.UseShellExecute = False, .WorkingDirectory = Path.GetDirectoryName(exe), .RedirectStandardOutput = True}
 		info.EnvironmentVariables("MONO_IOMAP") = "all"
 		Dim p As Process = Process.Start(info)
+		If output IsNot Nothing Then AddHandler p.OutputDataReceived, Sub(sender, e) If e.Data IsNot Nothing Then output.Enqueue(e.Data)
 		p.BeginOutputReadLine()
 		Return p
 	End Function

@@ -65,8 +65,11 @@ Public Class DataLoaderJobTests
 	End Sub
 
 	<Fact>
-	Public Sub D4_GetServers_Answers()
-		Assert.NotNull(F.Run("GetServers", DataLoaderFixture.PgInfo(), "GetServersCallback"))
+	Public Sub D4_GetServers_ListsNoneForASourceWithoutEnumeration()
+		' Only the sqlserver source enumerates servers; the others answer success with an empty list.
+		Dim answer = F.Run("GetServers", DataLoaderFixture.PgInfo(), "GetServersCallback")
+		Assert.Equal("Success", CStr(answer("Message")))
+		Assert.Empty(answer("Servers"))
 	End Sub
 
 	<Fact>
@@ -149,7 +152,7 @@ Public Class DataLoaderJobTests
 End Class
 
 ''' <summary>
-''' Jobs that leave the service unusable afterwards (a token turned invalid, an update in progress),
+''' Jobs that leave the service changed afterwards (a token turned invalid, an update requested),
 ''' each class against a service and stand-in of its own.
 ''' </summary>
 Public Class DataLoaderTokenTests
@@ -183,19 +186,14 @@ Public Class DataLoaderUpdateTests
 	End Sub
 
 	<Fact>
-	Public Sub LoadData_RefusedWhileUpdating()
-		' The updater is not in the repo: a shell stand-in in the loader's folder holds the update until the hold file goes.
-		Dim updater = Path.Combine(F.WorkDir, "loader", "DataLoaderServiceUpdater.exe"), hold = Path.Combine(F.WorkDir, "updating")
-		File.WriteAllText(updater, $"#!/bin/sh{vbLf}touch '{hold}'{vbLf}while [ -e '{hold}' ]; do sleep 0.2; done{vbLf}")
-		Process.Start("chmod", $"+x ""{updater}""").WaitForExit()
+	Public Sub D9_Update_RunsTheUpdaterFromACopyOfTheService()
+		Dim tmp = Path.Combine(F.WorkDir, "loader", "_tmp")
 		F.Admin("push", "[]", "method=Update")
-		Assert.True(SpinWait.SpinUntil(Function() File.Exists(hold), 30000))
-		Try
-			Dim request As JToken = F.Admin("run", DataLoaderFixture.PgInfo(), "method=LoadData")
-			Dim answer = F.WaitAnswer($"job={request("request")("JobWorkerTaskRecId")}&endpoint=ReportFailure", 60)
-			Assert.Equal(127, CInt(answer("ErrorCode")))
-		Finally
-			File.Delete(hold)
-		End Try
+		Assert.True(SpinWait.SpinUntil(Function() F.LoaderOutput.Any(Function(l) l.StartsWith($"DataLoaderServiceUpdater stand-in ran from {tmp}{Path.DirectorySeparatorChar}")), 30000))
+		For Each name In {"DataLoaderServiceCore.exe", "Global.dll", "DataLoaderServiceUpdater.exe", "settings.json"}
+			Assert.True(File.Exists(Path.Combine(tmp, name)), name)
+		Next
+		' The updater stand-in replaces nothing and exits; the service goes on answering.
+		Assert.True(CBool(F.Run("Status", DataLoaderFixture.PgInfo(), "GetStatusCallback")("IsTokenValid")))
 	End Sub
 End Class

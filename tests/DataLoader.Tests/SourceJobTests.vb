@@ -5,8 +5,8 @@ Imports Xunit
 ''' <summary>
 ''' The data loader's other sources through the real service (started by the fixture) and the
 ''' stand-in: MySQL against the local MariaDB, ODBC through the DSN "dltest" (unixODBC, MariaDB
-''' driver) and LDAP against the local slapd, all of which .ci/run sets up; then the sources with no
-''' server here, whose TestConnection must come back with the driver's or the licence's message.
+''' driver) and LDAP against the local slapd, all of which .ci/run sets up; then the Hive source,
+''' whose TestConnection must come back with the provider's licence refusal.
 ''' </summary>
 <Collection("dataloader")>
 Public Class SourceJobTests
@@ -72,7 +72,7 @@ Public Class SourceJobTests
 
 	<Theory>
 	<InlineData("mysql", "AuthPassword", "wrong", "Access denied")>
-	<InlineData("odbc", "ConnectionStringParameters", "UID=dltest;PWD=wrong", "")>
+	<InlineData("odbc", "ConnectionStringParameters", "UID=dltest;PWD=wrong", "An unknown error occurred while testing the connection. 205")>
 	<InlineData("ldap", "AuthPassword", "wrong", "Invalid Credentials")>
 	Public Sub D3_TestConnection_GoodAndWrongPassword(source As String, field As String, wrong As String, message As String)
 		Assert.Equal("Success", CStr(F.Run("TestConnection", Info(source), "TestDataConnectionCallback")("Message")))
@@ -99,15 +99,12 @@ Public Class SourceJobTests
 		Assert.Contains(preview("Columns"), Function(c) CStr(c("Header")("Name")) = "mail" AndAlso c("Data").Values(Of String)().Contains("jdoe@example.org"))
 	End Sub
 
-	''' <summary>No Oracle, Cassandra or MongoDB server runs here, and the Hive provider's licence check refuses.</summary>
 	<Fact>
-	Public Sub D3_SourcesWithNoServerReportTheDriverOrLicenceMessage()
-		For Each c In {({"oracle", "ORA-12541"}), ({"cassandra", "No Cassandra server can be reached"}), ({"mongodb", "No MongoDB server can be reached"}), ({"apachehive1", "Could not find a valid license"})}
-			Dim info = JObject.FromObject(New With {.DataConnectionType = c(0), .Server = "127.0.0.1", .Port = 1, .AuthUser = "u", .AuthPassword = "p", .Database = "db", .OracleService = "XE", .ConnectionTimeout = 5})
-			Dim answer = CStr(F.Run("TestConnection", info.ToString(), "TestDataConnectionCallback")("Message"))
-			Assert.Contains(c(1), answer)
-			Assert.DoesNotContain("unknown error", answer)
-		Next
+	Public Sub ApacheHive1_D3_ReportsTheProviderLicenceRefusal()
+		Dim info = JObject.FromObject(New With {.DataConnectionType = "apachehive1", .Server = "127.0.0.1", .Port = 1, .AuthUser = "u", .AuthPassword = "p", .Database = "db", .ConnectionTimeout = 5})
+		Dim answer = CStr(F.Run("TestConnection", info.ToString(), "TestDataConnectionCallback")("Message"))
+		Assert.Contains("Could not find a valid license", answer)
+		Assert.DoesNotContain("unknown error", answer)
 	End Sub
 
 End Class

@@ -34,9 +34,9 @@ Public Module SingleSignOn
 
       Try
 
-        ' Reading NativeObject forces the bind with the given credentials, so a bad password is
-        ' reported here as a known error.
-        entry.RefreshCache() ' binds as NativeObject does; Mono implements no NativeObject
+        ' Refreshing the cache forces the bind with the given credentials (as reading NativeObject
+        ' does, which Mono does not implement), so a bad password is reported here as a known error.
+        entry.RefreshCache()
       Catch exNativeObject As Exception
         Throw New CustomException(exNativeObject.Message)
       End Try
@@ -110,8 +110,9 @@ Public Module SingleSignOn
       ' Set only after all three mandatory attributes are present and non-blank.
       result.IsAuthenticated = True
 
-      ' CanSignIn is optional and stays unset when the attribute is absent.
-      If searchResult.Properties.Contains(pSingleSignOnInfo.AttributeCanSignIn) AndAlso searchResult.Properties(pSingleSignOnInfo.AttributeCanSignIn).Count > 0 Then ' Mono gives Nothing for an absent one
+      ' CanSignIn is optional and stays unset when the attribute is absent (Mono gives Nothing for
+      ' an absent attribute, hence the Contains check).
+      If searchResult.Properties.Contains(pSingleSignOnInfo.AttributeCanSignIn) AndAlso searchResult.Properties(pSingleSignOnInfo.AttributeCanSignIn).Count > 0 Then
         result.CanSignIn = CType(searchResult.Properties(pSingleSignOnInfo.AttributeCanSignIn)(0), String)
       End If
 
