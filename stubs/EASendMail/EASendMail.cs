@@ -26,8 +26,6 @@ namespace EASendMail
 
     public class SmtpMail
     {
-        readonly List<string> attachments = new List<string>();
-
         public SmtpMail(string licenceCode)
         {
             LicenceCode = licenceCode;
@@ -42,10 +40,10 @@ namespace EASendMail
         public string Subject { get; set; }
         public string TextBody { get; set; }
 
+        /// <summary>The file would be read when the mail is sent, which the licence refusal prevents.</summary>
         public void AddAttachment(string path)
         {
             if (!File.Exists(path)) throw new FileNotFoundException("Attachment not found.", path);
-            attachments.Add(path);
         }
     }
 
