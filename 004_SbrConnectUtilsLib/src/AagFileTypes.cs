@@ -205,9 +205,16 @@ namespace SbrConnectUtilsLib
             EmployerErrorList = new List<BatchLodgeQueryResponseSummary>();
             EmployeeErrorList = new List<BatchLodgeQueryResponseSummary>();
 
+            if (BatchLodgeQueryResponsePayload.Data == null)
+            {
+                Status = AagEnums.AagPayloadStatus.Aag_Failed_UnknownError;
+                ErrorMessage = BatchLodgeQueryResponsePayload.ErrorMessage ?? "Unknown error occurred";
+                return;
+            }
+
             if (BatchLodgeQueryResponsePayload.Data.AtoResponse == null)
             {
-                switch(BatchLodgeQueryResponsePayload.Data.RequestState.ToUpper())
+                switch(BatchLodgeQueryResponsePayload.Data.RequestState?.ToUpper())
                 {
                     case "PENDING_INITIALISED": Status = AagEnums.AagPayloadStatus.Aag_Pending_Initialised; break;
                     case "PENDING_RECEIPTIDRECEIVED": Status = AagEnums.AagPayloadStatus.Aag_Pending_ReceiptIdReceived; break;

@@ -169,6 +169,7 @@ namespace SbrLibraries.Tests
             Assert.True(Query("{\"AtoResponse\":{\"Status\":\"SUCCESS\"}}").Status == Status.Success);
             Assert.True(Query("{\"AtoResponse\":{\"Status\":\"PENDING\"}}").Status == Status.Pending);
             Assert.Equal(Status.Aag_Failed_InvalidData, Query("{\"RequestState\":\"FAILED_INVALIDDATA\"}").Status);
+            Assert.Equal(Status.Aag_Failed_UnknownError, Query("null").Status);
 
             // An unknown gateway status is asked for again.
             var unknown = Query("{\"AtoResponse\":{\"Status\":\"SOMETHING_NEW\"}}");
