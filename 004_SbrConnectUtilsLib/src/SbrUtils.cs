@@ -408,8 +408,7 @@ namespace SbrConnectUtilsLib
             }
             payload.Payee.RemunerationIncomeTaxPayAsYouGoWithholding.AllowanceCollection = allowArray;
 
-            // There is one Deduction per item, in list order, and each item's amount is read
-            // directly as a value.
+            // There is one Deduction per item, in list order, and a null amount becomes 0.
             var deducArray = deductionItems.Count < 1 ? null : new Deduction[deductionItems.Count];
             num = 0;
             foreach (var deduc in deductionItems)
@@ -419,7 +418,7 @@ namespace SbrConnectUtilsLib
                 deducArray[num++] = new Deduction
                 {
                     TypeC = deduc.DeductionType,
-                    A = deduc.PayeeDeductionAmount.Value
+                    A = deduc.PayeeDeductionAmount == null ? decimal.Zero : deduc.PayeeDeductionAmount.Value
                 };
             }
             payload.Payee.RemunerationIncomeTaxPayAsYouGoWithholding.DeductionCollection = deducArray;
