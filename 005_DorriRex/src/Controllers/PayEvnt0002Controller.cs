@@ -407,7 +407,7 @@ namespace DorriRex.Controllers
                     },
                     EmployerConditions = payEvntEmpView.PayeeCommencementDate == null && payEvntEmpView.PayeeCessationDate == null ? null : new EmployerConditions
                     {
-                        EmploymentStartD = payEvntEmpView.PayeeCommencementDate.Value,
+                        EmploymentStartD = payEvntEmpView.PayeeCommencementDate.GetValueOrDefault(),
                         EmploymentStartDSpecified = payEvntEmpView.PayeeCommencementDate != null
                     },
 
@@ -515,7 +515,7 @@ namespace DorriRex.Controllers
                         {
                             SignatoryIdentifierT = payEvntEmpView.PayeeDeclarerIdentifier,
                             SignatureD = payEvntEmpView.PayeeDeclarationDate.Value,
-                            StatementAcceptedI = payEvntEmpView.PayeeDeclarationAcceptanceIndicator != null
+                            StatementAcceptedI = payEvntEmpView.PayeeDeclarationAcceptanceIndicator == true
                         },
                     }
                 },
@@ -527,7 +527,7 @@ namespace DorriRex.Controllers
             if (payEvntEmpView.PayeeCessationDate != null)
             {
                 payEvntEmpPayload.Payee.EmployerConditions.EmploymentEndD = payEvntEmpView.PayeeCessationDate.Value;
-                payEvntEmpPayload.Payee.EmployerConditions.EmploymentStartDSpecified = true;
+                payEvntEmpPayload.Payee.EmployerConditions.EmploymentEndDSpecified = true;
             }
 
             PayEvnt0002EmpEtpView etp;
