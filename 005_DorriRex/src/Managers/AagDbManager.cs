@@ -64,8 +64,8 @@ namespace DorriRex.Managers
         }
 
         /// <summary>
-        /// Stores the token unencrypted, unlike SetAagTokenAndExpiry, so GetRegistrationCredentials
-        /// will try to decrypt a plain value written here.
+        /// Stores the token encrypted, like SetAagTokenAndExpiry, so GetRegistrationCredentials
+        /// can decrypt the value written here.
         /// </summary>
         public void SetAagToken(string aagToken)
         { 
@@ -79,7 +79,8 @@ namespace DorriRex.Managers
     UPDATE dbo._iptblBranelorSettings SET cValue = :token1 WHERE cKey = 'AagToken'
 ELSE
     INSERT INTO dbo._iptblBranelorSettings(cKey, cValue) VALUES('AagToken', :token2)";
-                Session.CreateSQLQuery(sql).SetParameter("token1", aagToken).SetParameter("token2", aagToken).ExecuteUpdate();
+                var encryptedToken = AagCrypt.EncryptAndBase64(aagToken);
+                Session.CreateSQLQuery(sql).SetParameter("token1", encryptedToken).SetParameter("token2", encryptedToken).ExecuteUpdate();
 
                 if (tran.IsActive)
                 {
