@@ -101,6 +101,7 @@ namespace DorriRex.Managers
                 {
                     transaction.Rollback();
                 }
+                throw;
             }
             
         }
