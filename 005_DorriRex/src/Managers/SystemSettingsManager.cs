@@ -31,6 +31,11 @@ namespace DorriRex.Managers
             }
             catch
             {
+                if (_payrollSession.CreateSQLQuery("select  cValue    from _rtblSystem    where  cIdentity = :pSettingIdentity")
+                        .SetParameter("pSettingIdentity", settingIdentiy)
+                        .List<string>().Count > 0)
+                    throw;
+
                 // Seeds a missing identity with '0', yet this call still returns an empty string.
                 // Only a later read sees '0'.
                 _payrollSession.CreateSQLQuery("Insert into _rtblSystem    (cIdentity, cValue)    VALUES(:pSettingIdentity, '0')")
@@ -69,7 +74,7 @@ namespace DorriRex.Managers
         {
             // The not-exists guard keeps the master row at ordinal 199 from being duplicated on
             // repeated calls.
-            var sqlScript = "insert into [_btblLogMaster] ([iLogOrdinal],[cLogName]) select top 1 199, 'BRANELOR' from [_btblLogMaster] where not exists (select 1 from [_btblLogMaster] where [iLogOrdinal] = 199)";
+            var sqlScript = "insert into [_btblLogMaster] ([iLogOrdinal],[cLogName]) select 199, 'BRANELOR' where not exists (select 1 from [_btblLogMaster] where [iLogOrdinal] = 199)";
             _payrollSession
                 .CreateSQLQuery(sqlScript)
                 .UniqueResult();
