@@ -55,6 +55,10 @@ namespace DorriRex.Mappings
                 {
                     instance.Column("idEmployeeCodesForFrequency");
                 }
+                else if (instance.EntityType.Name == "AuditView")
+                {
+                    instance.Column("idWebApi");
+                }
                 else if (instance.EntityType.Name == "AnnualisedSalImportHeader")
                 {
                     // Never reached here, as this name does not end in "View"; it falls to the
@@ -80,7 +84,7 @@ namespace DorriRex.Mappings
                         instance.Column("idStagedEmployeeAddRate");
                         break;
                     // Never reached, since AuditView ends in "View" and takes the branch above,
-                    // giving idAudit instead.
+                    // which gives the same column.
                     case "AuditView":
                         instance.Column("idWebApi");
                         break;
