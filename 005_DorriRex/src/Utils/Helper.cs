@@ -33,9 +33,10 @@ namespace DorriRex.Utils
         {
             try
             {
-                // The check outside the lock is a fast path for factories already built; the same
-                // lookup is repeated under the lock so two callers racing on a new name build only
-                // one factory.
+                // The first check is a fast path for factories already built; the same lookup is
+                // repeated under the lock before building so two callers racing on a new name build
+                // only one factory.
+                lock (PayrollDBLock)
                 if (PayrollDbSessionFactoryDictionary?.ContainsKey(dbContext.PayrollDatabaseName) ?? false)
                 {
                     var dbFactoryDict = PayrollDbSessionFactoryDictionary.First(x => x.Key == dbContext.PayrollDatabaseName);
@@ -51,7 +52,7 @@ namespace DorriRex.Utils
 
                     ISessionFactory existingFactory;
                     // Second check under the lock: another thread may have added this name between
-                    // the unlocked check and acquiring the lock.
+                    // the first check and acquiring the lock again.
                     if (PayrollDbSessionFactoryDictionary.TryGetValue(dbContext.PayrollDatabaseName, out existingFactory))
                     {
                         return existingFactory;
@@ -132,6 +133,7 @@ namespace DorriRex.Utils
         {
             if (!string.IsNullOrEmpty(dbContext.CommonDatabaseName))
             {
+                lock (CommonDBLock)
                 if (CommonDbSessionFactoryDictionary?.ContainsKey(dbContext.CommonDatabaseName) ?? false)
                 {
                     var dbFactoryDict = CommonDbSessionFactoryDictionary.First(x => x.Key == dbContext.CommonDatabaseName);
