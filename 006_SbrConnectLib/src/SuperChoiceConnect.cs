@@ -72,8 +72,8 @@ namespace SbrConnectLib
         public HttpClient GetClient()
         {
             ServicePointManager.DefaultConnectionLimit = 5000;
-            // The handler is added again on every call, so repeated calls keep adding duplicate
-            // handlers.
+            // The handler is removed before it is added, so repeated calls keep a single copy.
+            ServicePointManager.ServerCertificateValidationCallback -= TrustAllCertificatesCallback;
             ServicePointManager.ServerCertificateValidationCallback += TrustAllCertificatesCallback;
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12 | SecurityProtocolType.Tls13;
 
