@@ -83,7 +83,7 @@ namespace SbrConnectLib
             switch ((SbrEnums.SbrHeaderStatus)Enum.ToObject(typeof(SbrEnums.SbrHeaderStatus), sbrheaderrec.Status))
             {
                 case SbrEnums.SbrHeaderStatus.Uploaded:
-                    if (sbrheaderrec.ServiceType == "PAYEVNT0003U" || sbrheaderrec.ServiceType == "PAYEVNT0004U")
+                    if (sbrheaderrec.ServiceType.TrimEnd((char[])null) == "PAYEVNT0003U" || sbrheaderrec.ServiceType.TrimEnd((char[])null) == "PAYEVNT0004U")
                         return SuperChoiceServiceTypes.SubmitUpdate;
                     return SuperChoiceServiceTypes.SubmitReport;
                 case SbrEnums.SbrHeaderStatus.InProcess:
@@ -213,10 +213,13 @@ namespace SbrConnectLib
                         {
                             messageStatus = messageStatus.EXPORTED_FOR_SUBMISSION
                         };
-                        // The record is marked as exported even when writing the file failed; the
-                        // returned exit code is the only sign of that failure.
-                        SaveResponseToSbrHeader(this.SuperChoiceParams.SbrHeaderId, response, submittingPayload);
-                        this.SavePayEvntExportMsgToPayEvent(this.SuperChoiceParams.SbrHeaderId, "PAYEVNT EXPORTED");
+                        // The record is marked as exported only when writing the file succeeded;
+                        // otherwise the error saved by the export is kept.
+                        if (exCode == BranelorExitCodes.Success)
+                        {
+                            SaveResponseToSbrHeader(this.SuperChoiceParams.SbrHeaderId, response, submittingPayload);
+                            this.SavePayEvntExportMsgToPayEvent(this.SuperChoiceParams.SbrHeaderId, "PAYEVNT EXPORTED");
+                        }
                         return exCode;
                     case SuperChoiceServiceTypes.Unknown:
                         return BranelorExitCodes.InvalidParamsError;

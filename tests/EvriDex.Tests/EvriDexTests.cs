@@ -211,6 +211,12 @@ namespace EvriDex.Tests
             Assert.Equal(new object[] { "Exported For Submission", payload },
                 gateway.Query(dir, "SELECT Response, XbrlRequest FROM SbrConnection WHERE SbrHeaderId = 2").Single());
             Assert.Equal(received, Directory.Exists(gateway.ReceivedDir) ? Directory.GetFiles(gateway.ReceivedDir).Length : 0);
+
+            // A file that cannot be written exits 11; the header keeps the error, not an export mark.
+            string failed = gateway.NewDatabase();
+            Assert.Equal(11, gateway.Run(failed, $"/sbr /o StpProcess /s 2 /f missing/export.xml {Sc} {Login}").ExitCode);
+            Assert.StartsWith("Could Not Find A Part Of The Path", (string)gateway.Query(failed, "SELECT Response FROM SbrHeader WHERE Id = 2").Single()[0]);
+            Assert.DoesNotContain(gateway.Query(failed, "SELECT Response FROM SbrConnection"), r => (string)r[0] == "Exported For Submission");
         }
 
         [Fact]
