@@ -540,7 +540,7 @@ namespace WebApiViewModels.SbrViewModels.Ato.PayEvnt0004
                 return this.countryCField;
             }
             set {
-                this.countryCField = value.ToLower();
+                this.countryCField = value == null ? null : value.ToLower();
             }
         }
         /// <remarks/>
