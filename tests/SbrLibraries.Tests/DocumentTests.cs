@@ -117,6 +117,9 @@ namespace SbrLibraries.Tests
             foreach (var name in new[] { "PersonDemographicDetails", "ElectronicContact", "EmploymentStartD", "EmploymentEndD", "IndividualNonBusiness", "AllowanceCollection", "Onboarding", "PostcodeT", "StateOrTerritoryC", "EmployerReportableA" })
                 Assert.Empty(xml.Descendants(Emp + name));
             Assert.Equal("0|nz", Value(xml, Emp, "OrdinaryTimeEarningsA") + "|" + Value(xml, Emp, "CountryC"));
+            // An address with no state and no country code leaves both out.
+            xml = XmlEmp0003(new PayEvnt0003EmpView { PayeePayrollID = "E8", PayeeFamilyName = "Abroad", PeriodStartDate = DateTime.Today, PeriodEndDate = DateTime.Today }, new List<PayEvnt0003EmpAllowanceItemView>());
+            Assert.Empty(xml.Descendants(Emp + "StateOrTerritoryC").Concat(xml.Descendants(Emp + "CountryC")));
         }
 
         [Fact]

@@ -607,7 +607,7 @@ namespace WebApiViewModels.SbrViewModels.Ato.PayEvntEmp
                 return this.stateOrTerritoryCField;
             }
             set {
-                this.stateOrTerritoryCField = value.ToUpper();
+                this.stateOrTerritoryCField = value == null ? null : value.ToUpper();
             }
         }
 
@@ -636,7 +636,7 @@ namespace WebApiViewModels.SbrViewModels.Ato.PayEvntEmp
                 return this.countryCField;
             }
             set {
-                this.countryCField = value.ToLower();
+                this.countryCField = value == null ? null : value.ToLower();
             }
         }
 
