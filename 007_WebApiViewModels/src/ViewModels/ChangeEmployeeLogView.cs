@@ -16,11 +16,9 @@ namespace WebApiViewModels.ViewModels
         [DataMember] public int? ChangeEmployeeId { get; set; }
         [DataMember] public DateTime? DateTimeLogged { get; set; }
         /// <summary>
-        /// These string attributes sit on a DateTime? property. RegularExpression and StringLength
-        /// act on its text form, and EnumDataType compares it against EChangeStatus.
+        /// Date on which the change status was set; string validation attributes do not apply to it.
         /// </summary>
-        [DataMember, EnumDataType(typeof(EChangeStatus)),
-        RegularExpression(@"([^'\""])*", ErrorMessage = "Invalid Characters"), StringLength(20)]
+        [DataMember]
         public DateTime? ChangeStatusDate { get; set; }
         [DataMember]
         public DateTime? ChangeStatusDateTime { get; set; }
