@@ -28,7 +28,7 @@ namespace WebApiViewModels.ViewModels
         /// Names longer than 50 characters fail validation with the message given here.
         /// </summary>
         [DataMember]
-        [MaxLength(50, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [MaxLength(50, ErrorMessage = "The {0} must be maximum {1} characters long")]
         public string Name { get; set; }
     }
 }
