@@ -15,7 +15,7 @@ namespace WebApiViewModels.ViewModels
         #region Lookup Columns
 
         [RegularExpression(ValidationRules.NoApostrophesOrQuoteRegex, ErrorMessage = ValidationRules.ErrorMessage)]
-        [StringLength(50, ErrorMessage = "The {0} must be maximum {2} characters long"), Required]
+        [StringLength(50, ErrorMessage = "The {0} must be maximum {1} characters long"), Required]
         [DataMember]
         public string Type { get; set; }
 
@@ -23,11 +23,11 @@ namespace WebApiViewModels.ViewModels
         /// Code and Description take any characters, including quotes; only Type is checked by the
         /// regex.
         /// </summary>
-        [StringLength(200, ErrorMessage = "The {0} must be maximum {2} characters long"), Required]
+        [StringLength(200, ErrorMessage = "The {0} must be maximum {1} characters long"), Required]
         [DataMember]
         public string Code { get; set; }
 
-        [StringLength(200, ErrorMessage = "The {0} must be maximum {2} characters long"), Required]
+        [StringLength(200, ErrorMessage = "The {0} must be maximum {1} characters long"), Required]
         [DataMember]
         public string Description { get; set; }
 
