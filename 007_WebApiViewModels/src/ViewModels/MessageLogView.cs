@@ -24,11 +24,11 @@ namespace WebApiViewModels.ViewModels
         public Guid PayrollDatabaseToken { get; set; }
 
         [DataMember]
-        [StringLength(100, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(100, ErrorMessage = "The {0} must be maximum {1} characters long")]
         public string DatabaseName { get; set; }
 
         [DataMember]
-        [StringLength(100, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(100, ErrorMessage = "The {0} must be maximum {1} characters long")]
         public string ServerName { get; set; }
 
 
@@ -57,7 +57,7 @@ namespace WebApiViewModels.ViewModels
         public int? ValidationResult { get; set; }
 
         [RegularExpression(ValidationRules.NoApostrophesOrQuoteRegex, ErrorMessage = ValidationRules.ErrorMessage)]
-        [StringLength(500, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(500, ErrorMessage = "The {0} must be maximum {1} characters long")]
         [DataMember]
         public string ErrorMessage { get; set; }
         
@@ -65,7 +65,7 @@ namespace WebApiViewModels.ViewModels
         /// Required, at most 20 characters long, and must pass the no-quotes regex.
         /// </summary>
         [RegularExpression(ValidationRules.NoApostrophesOrQuoteRegex, ErrorMessage = ValidationRules.ErrorMessage), Required]
-        [StringLength(20, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(20, ErrorMessage = "The {0} must be maximum {1} characters long")]
         [DataMember]
         public string EmpCode { get; set; }
         /// <summary>
@@ -73,7 +73,7 @@ namespace WebApiViewModels.ViewModels
         /// </summary>
         [EnumDataType(typeof(EmployeeEnums.EChangeStatus))]
         [RegularExpression(ValidationRules.NoApostrophesOrQuoteRegex, ErrorMessage = ValidationRules.ErrorMessage)]
-        [StringLength(20, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(20, ErrorMessage = "The {0} must be maximum {1} characters long")]
         [DataMember]
          public string ChangeStatus { get; set; }
 
