@@ -21,7 +21,7 @@ namespace WebApiViewModels.ViewModels
         public string SenderUserName { get; set; }
 
         [DataMember]
-        [StringLength(100, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(100, ErrorMessage = "The {0} must be maximum {1} characters long")]
         public string Subject { get; set; }
 
         [DataMember]
