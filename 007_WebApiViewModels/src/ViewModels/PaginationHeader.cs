@@ -114,9 +114,9 @@ namespace WebApiViewModels.ViewModels
 
 
             var path = Request.RequestUri.LocalPath;
-            // The check is on the original query, so a request with no query string returns the
-            // bare path without any page parameter.
-            if (queryStringNameValues.Count > 0)
+            // The check is on the built list, so the page parameter is added even when the
+            // request has no query string.
+            if (queryStringAsNameValues.Count > 0)
             {
                 var queryString = "?";
                 // Values are added as they stand, with no URL encoding.
