@@ -36,7 +36,7 @@ namespace WebApiViewModels.ViewModels
 
 
         [DataMember]
-        [MaxLength(50, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [MaxLength(50, ErrorMessage = "The {0} must be maximum {1} characters long")]
         public string Name { get; set; }
 
         #endregion
