@@ -24,11 +24,11 @@ namespace WebApiViewModels.ViewModels
         public Guid PayrollDatabaseToken { get; set; }
 
         [DataMember]
-        [MaxLength(100, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [MaxLength(100, ErrorMessage = "The {0} must be maximum {1} characters long")]
         public string DatabaseName { get; set; }
 
         [DataMember]
-        [MaxLength(100, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [MaxLength(100, ErrorMessage = "The {0} must be maximum {1} characters long")]
         public string ServerName { get; set; }
 
         [DataMember]
