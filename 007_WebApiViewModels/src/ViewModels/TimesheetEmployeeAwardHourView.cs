@@ -27,12 +27,7 @@ namespace WebApiViewModels.ViewModels
         [Required]
         public decimal? AwardHours { get; set; }
 
-        /// <summary>
-        /// StringLength is placed on a decimal here, and validating the model throws when a value
-        /// is present.
-        /// </summary>
         [DataMember]
-        [StringLength(255, ErrorMessage = "The {0} must be maximum {2} characters long")]
         public decimal? AwardRateType { get; set; }
 
         [DataMember]
