@@ -13,9 +13,9 @@ namespace WebApiViewModels.ViewModels
         public int UserTypeId { get; set; }
         
         /// <summary>
-        /// The message placeholder {2} is filled with the 50 limit, so callers see that number.
+        /// The message placeholder {1} is filled with the 50 limit, so callers see that number.
         /// </summary>
-        [DataMember, MaxLength(50, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [DataMember, MaxLength(50, ErrorMessage = "The {0} must be maximum {1} characters long")]
         public string Name { get; set; }
         
         [IgnoreDataMember]
