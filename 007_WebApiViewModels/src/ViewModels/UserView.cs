@@ -6,7 +6,7 @@ using System.Runtime.Serialization;
 namespace WebApiViewModels.ViewModels
 {
     /// <summary>
-    /// A user account. Every MaxLength and MinLength message uses {2} to report the limit.
+    /// A user account. Every MaxLength and MinLength message uses {1} to report the limit.
     /// </summary>
     public class UserView : IExtensibleDataObject
     {
@@ -17,16 +17,16 @@ namespace WebApiViewModels.ViewModels
         /// A null LoginName passes both MinLength and the regex, because neither attribute rejects
         /// null.
         /// </summary>
-        [DataMember, RegularExpression("([^'\"])*"), MinLength(2, ErrorMessage = "The {0} must be at least {2} characters long"), MaxLength(80, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [DataMember, RegularExpression("([^'\"])*"), MinLength(2, ErrorMessage = "The {0} must be at least {1} characters long"), MaxLength(80, ErrorMessage = "The {0} must be maximum {1} characters long")]
         public string LoginName { get; set; }
 
-        [DataMember, MaxLength(80, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [DataMember, MaxLength(80, ErrorMessage = "The {0} must be maximum {1} characters long")]
         public string FirstName { get; set; }
 
-        [DataMember, MaxLength(80, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [DataMember, MaxLength(80, ErrorMessage = "The {0} must be maximum {1} characters long")]
         public string LastName { get; set; }
 
-        [DataMember, MaxLength(50, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [DataMember, MaxLength(50, ErrorMessage = "The {0} must be maximum {1} characters long")]
         public string Phone { get; set; }
 
         /// <summary>
@@ -39,10 +39,10 @@ namespace WebApiViewModels.ViewModels
         [DataMember]
         public bool changePassword { get; set; }
 
-        [DataMember, MaxLength(255, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [DataMember, MaxLength(255, ErrorMessage = "The {0} must be maximum {1} characters long")]
         public string Description { get; set; }
 
-        [DataMember, MaxLength(255, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [DataMember, MaxLength(255, ErrorMessage = "The {0} must be maximum {1} characters long")]
         public string EmailAddress { get; set; }
 
         [DataMember]
