@@ -132,7 +132,7 @@ namespace Licensing {
       }
 
       public bool MoveNext() {
-		return m_size <= 0;
+		return m_size > 0;
       }
 
       public void Reset() {
