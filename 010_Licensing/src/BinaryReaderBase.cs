@@ -173,9 +173,11 @@ namespace Licensing
 
 		public static float DecodeSingleBE(byte[] data, int offset)
 		{
-			// The reversal covers the whole array, so data must be exactly the value's width. With
-			// the shared 128-byte buffer, this picks up bytes beyond the value.
-			data = ReverseBytes(data, offset);
+			// Only the value's own four bytes are copied and reversed, so bytes beyond the value
+			// in a larger buffer are ignored.
+			byte[] value = new byte[4];
+			Array.Copy(data, offset, value, 0, 4);
+			data = ReverseBytes(value, 0);
 			float result = BitConverter.ToSingle(data, 0);
 			return result;
 		}
@@ -188,7 +190,9 @@ namespace Licensing
 
 		public static double DecodeDoubleBE(byte[] data, int offset)
 		{
-			data = ReverseBytes(data, offset);
+			byte[] value = new byte[8];
+			Array.Copy(data, offset, value, 0, 8);
+			data = ReverseBytes(value, 0);
 			double result = BitConverter.ToDouble(data, 0);
 			return result;
 		}
