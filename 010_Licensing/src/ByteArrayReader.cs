@@ -21,7 +21,7 @@ namespace Licensing
 		/// </summary>
 		public ByteArrayReader(byte[] source)
 		{
-			mark = -1;
+			mark = int.MinValue;
 			position = -1;
 			if (source != null)
 			{
@@ -45,11 +45,11 @@ namespace Licensing
 		/// </summary>
 		public override void ResetToMark()
 		{
-			if (mark > -1)
+			if (mark != int.MinValue)
 			{
 				position = mark;
 			}
-			mark = -1;
+			mark = int.MinValue;
 		}
 
 		/// <summary>
