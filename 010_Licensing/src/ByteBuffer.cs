@@ -98,9 +98,9 @@ namespace Licensing
 		}
 		internal ByteBuffer PutRange(byte[] bytes, int start, int end)
 		{
-			// The third argument is passed on as an end index to AppendRange but as a count to
-			// Assign, so the two paths agree only when start is 0.
-			return length==0?Assign(bytes, start, end):AppendRange(bytes, start, end);
+			// The third argument is an end index on both paths; Assign receives it as a count of
+			// end - start.
+			return length==0?Assign(bytes, start, end - start):AppendRange(bytes, start, end);
 		}
 		internal ByteBuffer AppendText(string text)
 		{
