@@ -445,7 +445,7 @@ internal partial class CachingDataAccess : EvdeFen.Sql.IDataAccess {
     public EvdeFen.Sql.IResultSet PrepareQuery(EvdeFen.Sql.SQLQuery query) {
 	EvdeFen.Sql.IResultSet result;
 	if ((!((Object)next is null))) {
-	    next.PrepareQuery(query);
+	    return next.PrepareQuery(query);
 	}
 	result = null;
 	return result;
@@ -453,7 +453,7 @@ internal partial class CachingDataAccess : EvdeFen.Sql.IDataAccess {
     public EvdeFen.Sql.IResultSet ExecuteQuery(EvdeFen.Sql.SQLQuery query, EvdeFen.Sql.QueryParameterCollection parameters, int maxRows) {
 	EvdeFen.Sql.IResultSet result;
 	if ((!((Object)next is null))) {
-	    next.ExecuteQuery(query, parameters, maxRows);
+	    return next.ExecuteQuery(query, parameters, maxRows);
 	}
 	result = null;
 	return result;
