@@ -227,13 +227,16 @@ namespace Licensing {
             }else if (pColumn is SqlSubQueryColumn){
                 SqlSubQueryExpression pExpr = (SqlSubQueryExpression) ((SqlSubQueryColumn) pColumn).GetExpr();
                 if (pExpr != null){
+                    SqlStatement pOuterStatement = fStatement;
                     try{
-                        // The subquery is visited with this same visitor, so fStatement is left
-                        // pointing at the inner statement for any later columns and for
+                        // The subquery is visited with this same visitor, so fStatement is put
+                        // back to the outer statement afterwards for any later columns and for
                         // ResolveOriginalName below.
                         pExpr.GetQuery().Accept(this);
                     } catch (Exception pE){
                         throw new LogException("", ErrorFormatter.GetMessage(pE), pE);
+                    } finally{
+                        fStatement = pOuterStatement;
                     }
                 }
 
@@ -369,6 +372,9 @@ namespace Licensing {
         /// </summary>
         private void SetJoinColumnMeta(int pOrdinalPosition, SqlColumn pColumn, ColumnMap<string, ColumnCollection> pSchemaMap ) {
             string pAlias = pColumn.GetTable() != null ? pColumn.GetTable().GetAlias() : null;
+            if (StringUtil2.IsNullOrEmpty(pAlias)){
+                pAlias = fAlias;
+            }
             SqlTable pResolvedTable = fStatement.GetResolvedTable(pAlias);
 
 
@@ -378,8 +384,7 @@ namespace Licensing {
                 pAlias = pResolvedTable.GetValidName();
             }
 
-            // An unqualified column whose alias does not resolve gives a null pAlias here, so
-            // ToLower throws NullReferenceException.
+            // An unqualified column falls back to the visitor's fAlias, as in Visit.
             string pTableName = pAlias.ToLower();
             string pTableAlias = null;
             SqlTable pSqlTable = pColumn.GetTable();
