@@ -88,7 +88,7 @@ namespace Licensing
 							ItemReference obj = NameCheck.ME(name);
 
 							columnNames.Add(name);
-							headerRow += formatString(obj.U);
+							headerRow += formatString(obj != null ? obj.U : name);
 							this.rowText += formatString(objToString(rNode.yQ(name, true)));
 
 							columnCount++;
