@@ -215,7 +215,11 @@ namespace Licensing
             if (end == -1)
             {
                 // No terminating comma means the value runs to the end of the challenge.
-                end = challenge.Length - 1;
+                end = challenge.Length;
+                if (end > start && challenge[end - 1] == '"')
+                {
+                    end--;
+                }
             }
             string value = StringUtil.X(challenge, start, end);
             return value;
