@@ -36,8 +36,8 @@ internal sealed class FormatTemplate
     private int parenDepth = 0;
 
     /// <summary>
-    /// With keepOpen true more text can be appended through Parse before any render; Finish is then
-    /// never called by this class.
+    /// With keepOpen true more text can be appended through Parse before any render; Finish then
+    /// runs at the first render.
     /// </summary>
     public  FormatTemplate( string text,  ElementNode element,  bool keepOpen)
     {
@@ -421,6 +421,10 @@ internal sealed class FormatTemplate
     public  string Render( ExecutionContext context)
     {
         string result = "";
+        if (buffer != null)
+        {
+            Finish();
+        }
         if (context == null && hasFormatters)
         {
             throw new  MappingException("rsb:format", "Strings with formatters can only be evaluated at runtime.", element);
