@@ -163,10 +163,14 @@ namespace Licensing
             int ae = readIndex;
             int d = ae % slots.Length;
             PageFetcher.PageSlot m = slots[d];
-            // The loop has no timeout. It keeps waiting until StartPage puts this slot into state
-            // 1.
+            // The loop keeps waiting until StartPage puts this slot into state 1, or until the
+            // worker has stopped.
             while (m.State != 1)
             {
+                if (stopped)
+                {
+                    return false;
+                }
                 lock (m)
                 {
                     jwQ.r(m, 20);
@@ -541,7 +545,7 @@ namespace Licensing
                 catch (System.Exception aa)
                 {
                     // Any failure ends the worker on the next pass. Pages not yet started are then
-                    // never dispatched, and readers waiting in TryNextQuery keep waiting.
+                    // never dispatched, and readers waiting in TryNextQuery stop waiting.
                     stopped = true;
                     LogError(aa);
                 }
