@@ -1168,6 +1168,8 @@ namespace Licensing {
       // so the next use builds them again from the new properties.
       isConnected = false;
       dataAccess = null;
+      metadataAccess = null;
+      fileSystemAccess = null;
       typeConverter = null;
       valueConverter = null;
       dbOptions = null;
@@ -2800,7 +2802,7 @@ namespace Licensing {
 
                 if (substitute) {
                   returnVal[index] = EvdeFen.Sql.IndexInfo.CreateFrom(ii, tableCatalog, tableSchema,
-                                                         tableName1, columnName1, columnName1,
+                                                         tableName1, ii.GetIndexName(), columnName1,
                                                          ii.GetIsUnique(), ii.GetIsprimary(), ii.GetType(),
                                                          ii.GetSortOrder(), ii.GetOrdinal());
                 }
