@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Threading;
 using EvdeFen.Sql;
 
 namespace Licensing {
@@ -853,11 +854,15 @@ namespace Licensing {
 		 */
 		private IResultSet insert(ConnectionState2 ctx, HiveConnection conn, SqlParser query, QueryParameterCollection values) {
 			// The single insert goes through the batch list, so it also joins any matching rows
-			// already batched and runs them again with it.
+			// already batched; the list is cleared once the insert has run.
 			AddBatch(query, values);
 
 			CharBuffer insertQry = Build();
-			return _executeSql(ctx, insertQry.ToString(), true);
+			try {
+				return _executeSql(ctx, insertQry.ToString(), true);
+			} finally {
+				batchInfo.Clear();
+			}
 		}
 
 		/**
@@ -976,14 +981,16 @@ namespace Licensing {
 					TGetOperationStatusResp statusResp = ctx.Client.GetOperationStatus(
 						new TGetOperationStatusReq(handle));
 					// The first status is taken before the loop, so a statement that is already
-					// finished skips polling. The loop polls with no delay or limit until
-					// FINISHED, and only CANCELED, ERROR and CLOSED end it early.
+					// finished skips polling. The loop polls with a short delay until
+					// FINISHED, and any state other than INITIALIZED, PENDING or RUNNING ends it early.
 					while (statusResp.GetOperationState() != OperationState.FINISHED_STATE)
 					{
+						Thread.Sleep(100);
 						statusResp = ctx.Client.GetOperationStatus(statusReq);
-						if (statusResp.GetOperationState() == OperationState.CANCELED_STATE
-						   || statusResp.GetOperationState() == OperationState.ERROR_STATE
-						   || statusResp.GetOperationState() == OperationState.CLOSED_STATE) {
+						if (statusResp.GetOperationState() != OperationState.FINISHED_STATE
+						   && statusResp.GetOperationState() != OperationState.INITIALIZED_STATE
+						   && statusResp.GetOperationState() != OperationState.PENDING_STATE
+						   && statusResp.GetOperationState() != OperationState.RUNNING_STATE) {
 							ctx.Client.CloseOperation(new TCloseOperationReq(handle));
 							throw new LogException("HiveDataContext", "Error performing operation: " + statusResp.GetErrorMessage());
 						}
@@ -1049,10 +1056,12 @@ namespace Licensing {
 					new TGetOperationStatusReq(handle));
 				while (statusResp.GetOperationState() != OperationState.FINISHED_STATE)
 				{
+					Thread.Sleep(100);
 					statusResp = ctx.Client.GetOperationStatus(statusReq);
-					if (statusResp.GetOperationState() == OperationState.CANCELED_STATE
-					   || statusResp.GetOperationState() == OperationState.ERROR_STATE
-					   || statusResp.GetOperationState() == OperationState.CLOSED_STATE) {
+					if (statusResp.GetOperationState() != OperationState.FINISHED_STATE
+					   && statusResp.GetOperationState() != OperationState.INITIALIZED_STATE
+					   && statusResp.GetOperationState() != OperationState.PENDING_STATE
+					   && statusResp.GetOperationState() != OperationState.RUNNING_STATE) {
 						ctx.Client.CloseOperation(new TCloseOperationReq(handle));
 						throw new LogException("HiveDataContext", "Error performing operation: " + statusResp.GetErrorMessage());
 					}
@@ -1133,7 +1142,7 @@ namespace Licensing {
 			info.UseSsl = m_conn.GetBooleanProperty("UseSSL", false);
 			info.DisableCountDistinctRewrite = m_conn.GetBooleanProperty(HiveConnectionKeys.DisableCountDistinctRewrite, false);
 			info.UseInsertSelect = m_conn.GetBooleanProperty("UseInsertSelectSyntax", false);
-			info.AuthScheme = m_conn.GetConnectionProperty("AuthScheme");
+			info.AuthScheme = ExpressionUtil.IfNull(m_conn.GetConnectionProperty("AuthScheme"), "PLAIN");
 			// The ProtocolVersion property is one-based and is stored zero-based here, so the
 			// default of 1 gives an offset of 0, which _dataModel reads as "not set" and replaces
 			// from the server version.
