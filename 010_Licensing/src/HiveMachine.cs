@@ -547,6 +547,10 @@ namespace Licensing
             {
                 throw new LogException("", ExpressionUtil.ln(cp.GetFailedParseException()));
             }
+            if (cp.GetStatement() == null)
+            {
+                return cp;
+            }
             SqlCollection<SqlValueExpression> pars = cp.GetStatement().GetParameterList();
             for (int i = 0; i < pars.Size(); i++)
             {
