@@ -296,7 +296,7 @@ namespace Licensing
             bool empty=length<=0;
             if(!empty)
             {
-                ArrayUtilities.CopyBytes(source,0,data,0,length);
+                ArrayUtilities.CopyBytes(source,offset,data,0,length);
             }
         }
         public new int GetPayload()
@@ -678,6 +678,12 @@ namespace Licensing
                         }
                         else
                         {
+                            check=!((first&32)==32);
+                            if(!check)
+                            {
+                                DecodeInteger(buffer,5);
+                                continue;
+                            }
                             check=!((first&16)==16);
                             if(!check)
                             {
