@@ -571,7 +571,7 @@ internal class InMemoryDataAccess : IDataAccess
       SqlCriteria criteria = (SqlCriteria) expression;
 
       if (criteria.GetLeft() is SqlFormulaColumn || criteria.GetRight() is SqlFormulaColumn) {
-        Localizer.a("", "This query expression is not supported.");
+        throw Localizer.a("", "This query expression is not supported.");
       }
 
       string expr;
