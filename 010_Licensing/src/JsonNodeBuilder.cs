@@ -85,9 +85,9 @@ namespace Licensing {
 
         bool flag;
         if (isComplex) {
-          // Trim()[0] throws on an empty or all-blank value, so this branch expects a non-empty
-          // value whenever treatAsArray is on.
-          flag = value.Trim()[0] == '[' || value.Trim()[0] == '{';
+          // An empty or all-blank value is not treated as JSON and falls through to the plain-value
+          // handling below.
+          flag = value.Trim().Length > 0 && (value.Trim()[0] == '[' || value.Trim()[0] == '{');
           if (flag) {
             flag = this.allowNulls;
             if (flag) {
@@ -276,6 +276,7 @@ namespace Licensing {
         // Cleared after every call so the next path starts its search at the roots again.
         this.current = null;
       } catch (LogException ex) {
+        this.current = null;
         throw new ConversionException("Error adding XPath: " + ex.GetFullMessage());
       }
     }
