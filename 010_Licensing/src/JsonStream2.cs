@@ -309,7 +309,7 @@ namespace Licensing
 					isnew		= true;
 				}
 				this.OutputBuilder.AddColumnWithFormat(pn+"[nameElement]", (string)this.NameElementMap.q(pn), name);
-				if ( this.NameMap.ContainsKey(pn) ) {
+				if ( this.NameMap != null && this.NameMap.ContainsKey(pn) ) {
 					this.OutputBuilder.AddColumnWithFormat(pn, (string)this.NameMap.q(pn), this.IsNullValue ? null : this.ValueBuffer.ToString());
 				}
 				if ( isnew ) {
