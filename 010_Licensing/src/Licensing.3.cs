@@ -16,8 +16,8 @@ namespace Licensing
             // Reuses the shared four-byte buffer, so concurrent calls on one instance can
             // overwrite each other's bytes.
             NextBytes(buffer);
-            // Signed conversion, so unlike Random.Next this can return negative values.
-            int num = BitConverter.ToInt32(buffer, 0);
+            // The sign bit is cleared so that, like Random.Next, the value is never negative.
+            int num = BitConverter.ToInt32(buffer, 0) & 0x7FFFFFFF;
             return num;
         }
         
