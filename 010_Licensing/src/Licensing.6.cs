@@ -12,8 +12,8 @@ namespace Licensing {
       /// <summary>
       /// Pattern shared by the wrapped calls below: on a ProviderException with OAuth initiation
       /// enabled, "expiresin" is set to "1" so the next token check sees the token as expired and
-      /// refreshes it, then the call is retried by recursion. The retry has no attempt limit, so a
-      /// provider that keeps failing keeps the call recursing.
+      /// refreshes it, then the call is retried once, so a provider that keeps failing surfaces its
+      /// error.
       /// </summary>
       public override bool GetAutoCommit() {
          CheckCallKind(CallKind.Metadata);
@@ -24,7 +24,8 @@ namespace Licensing {
             // instead of retried.
             if (GetInitiateMode() != 0) {
                connection.SetProperty("expiresin", "1");
-               return GetAutoCommit();
+               CheckCallKind(CallKind.Metadata);
+               return nextAccess != null ? nextAccess.GetAutoCommit() : true;
             }
             throw e;
          }
@@ -38,7 +39,10 @@ namespace Licensing {
          } catch (ProviderException e) {
             if (GetInitiateMode() != 0) {
                connection.SetProperty("expiresin", "1");
-               SetAutoCommit(autoCommit);
+               CheckCallKind(CallKind.Metadata);
+               if (nextAccess != null) {
+                  nextAccess.SetAutoCommit(autoCommit);
+               }
             } else {
                throw e;
             }
@@ -53,7 +57,10 @@ namespace Licensing {
          } catch (ProviderException e) {
             if (GetInitiateMode() != 0) {
                connection.SetProperty("expiresin", "1");
-               BeginTransaction();
+               CheckCallKind(CallKind.Metadata);
+               if (nextAccess != null) {
+                  nextAccess.BeginTransaction();
+               }
             } else {
                throw e;
             }
@@ -68,7 +75,10 @@ namespace Licensing {
          } catch (ProviderException e) {
             if (GetInitiateMode() != 0) {
                connection.SetProperty("expiresin", "1");
-               CommitTransaction();
+               CheckCallKind(CallKind.Metadata);
+               if (nextAccess != null) {
+                  nextAccess.CommitTransaction();
+               }
             } else {
                throw e;
             }
@@ -83,7 +93,10 @@ namespace Licensing {
          } catch (ProviderException e) {
             if (GetInitiateMode() != 0) {
                connection.SetProperty("expiresin", "1");
-               RollbackTransaction();
+               CheckCallKind(CallKind.Metadata);
+               if (nextAccess != null) {
+                  nextAccess.RollbackTransaction();
+               }
             } else {
                throw e;
             }
@@ -96,7 +109,8 @@ namespace Licensing {
          } catch (ProviderException e) {
             if (GetInitiateMode() != 0) {
                connection.SetProperty("expiresin", "1");
-               return GetIsolationLevel();
+               CheckCallKind(CallKind.Metadata);
+               return nextAccess != null ? nextAccess.GetIsolationLevel() : -1;
             }
             throw e;
          }
@@ -110,7 +124,10 @@ namespace Licensing {
          } catch (ProviderException e) {
             if (GetInitiateMode() != 0) {
                connection.SetProperty("expiresin", "1");
-               SetIsolationLevel(level);
+               CheckCallKind(CallKind.Metadata);
+               if (nextAccess != null) {
+                  nextAccess.SetIsolationLevel(level);
+               }
             } else {
                throw e;
             }
@@ -141,7 +158,8 @@ namespace Licensing {
          } catch (ProviderException e) {
             if (GetInitiateMode() != 0) {
                connection.SetProperty("expiresin", "1");
-               return GetTables(catalog, schema, table);
+               CheckCallKind(CallKind.Metadata);
+               return nextAccess != null ? nextAccess.GetTables(catalog, schema, table) : new TableInfo[0];
             }
             throw e;
          }
@@ -153,7 +171,8 @@ namespace Licensing {
          } catch (ProviderException e) {
             if (GetInitiateMode() != 0) {
                connection.SetProperty("expiresin", "1");
-               return GetViews(catalog, schema, table);
+               CheckCallKind(CallKind.Metadata);
+               return nextAccess != null ? nextAccess.GetViews(catalog, schema, table) : new TableInfo[0];
             }
             throw e;
          }
@@ -165,7 +184,8 @@ namespace Licensing {
          } catch (ProviderException e) {
             if (GetInitiateMode() != 0) {
                connection.SetProperty("expiresin", "1");
-               return GetColumns(catalog, schema, table);
+               CheckCallKind(CallKind.Metadata);
+               return nextAccess != null ? nextAccess.GetColumns(catalog, schema, table) : new ColumnInfo[0];
             }
             throw e;
          }
@@ -177,7 +197,8 @@ namespace Licensing {
          } catch (ProviderException e) {
             if (GetInitiateMode() != 0) {
                connection.SetProperty("expiresin", "1");
-               return GetIndexes(catalog, schema, table);
+               CheckCallKind(CallKind.Metadata);
+               return nextAccess != null ? nextAccess.GetIndexes(catalog, schema, table) : new IndexInfo[0];
             }
             throw e;
          }
@@ -189,7 +210,8 @@ namespace Licensing {
          } catch (ProviderException e) {
             if (GetInitiateMode() != 0) {
                connection.SetProperty("expiresin", "1");
-               return GetProcedures(catalog, schema, procedure);
+               CheckCallKind(CallKind.Metadata);
+               return nextAccess != null ? nextAccess.GetProcedures(catalog, schema, procedure) : new SpInfo[0];
             }
             throw e;
          }
@@ -201,7 +223,8 @@ namespace Licensing {
          } catch (ProviderException e) {
             if (GetInitiateMode() != 0) {
                connection.SetProperty("expiresin", "1");
-               return GetProcedureParameters(catalog, schema, procedure);
+               CheckCallKind(CallKind.Metadata);
+               return nextAccess != null ? nextAccess.GetProcedureParameters(catalog, schema, procedure) : new SpParameterInfo[0];
             }
             throw e;
          }
@@ -223,7 +246,13 @@ namespace Licensing {
          } catch (ProviderException e) {
             if (GetInitiateMode() != 0) {
                connection.SetProperty("expiresin", "1");
-               return ExecuteQuery(stmt, parameters, cmdType);
+               CheckCallKind(CallKind.Query);
+               if (nextAccess != null) {
+                  IResultSet resultSet = nextAccess.ExecuteQuery(stmt, parameters, cmdType);
+                  resultSet.AddNextPageWatcher(this);
+                  return resultSet;
+               }
+               return null;
             }
             throw e;
          }
@@ -237,7 +266,10 @@ namespace Licensing {
          } catch (ProviderException e) {
             if (GetInitiateMode() != 0) {
                connection.SetProperty("expiresin", "1");
-               TestConnection();
+               CheckCallKind(CallKind.Query);
+               if (nextAccess != null) {
+                  nextAccess.TestConnection();
+               }
             } else {
                throw e;
             }
@@ -256,7 +288,10 @@ namespace Licensing {
          } catch (ProviderException e) {
             if (GetInitiateMode() != 0) {
                connection.SetProperty("expiresin", "1");
-               Connect();
+               GetSchemaResolver();
+               if (nextAccess != null) {
+                  nextAccess.Connect();
+               }
             } else {
                throw e;
             }
@@ -512,8 +547,8 @@ namespace Licensing {
          return detect ? value.IndexOf("_persist_") > -1 : true;
       }
       /// <summary>
-      /// A key is written when its own property is non-empty, but the value written is that of the
-      /// mapped key.
+      /// A key is written when its own property is non-empty, with the value of the mapped key, or
+      /// its own value when the mapped one is empty.
       /// </summary>
       private String SerializeSettings() {
          CharBuffer s = new CharBuffer();
@@ -523,7 +558,11 @@ namespace Licensing {
             String key = (String) tV.Next();
             String mappedKey = KeyMapper.Map(key);
             if (!ExpressionUtil.IsNullOrEmpty(this.GetProperty(key))) {
-               s.Append(key).Append("=").Append(this.GetProperty(mappedKey)).Append(line);
+               String value = this.GetProperty(mappedKey);
+               if (ExpressionUtil.IsNullOrEmpty(value)) {
+                  value = this.GetProperty(key);
+               }
+               s.Append(key).Append("=").Append(value).Append(line);
             }
          }
          return s.ToString();
