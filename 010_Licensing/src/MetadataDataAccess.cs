@@ -207,9 +207,9 @@ public override EvdeFen.Sql.IResultSet ExecuteQuery(EvdeFen.Sql.SQLQuery query, 
     // below run at all.
     object criteriaValue=select.GetCriteria()==null?null:select.GetCriteria().Evaluate();
     ColumnList<IPropertyBag> rows=null;
-    // Rows are built only when a criteria exists and its evaluated value is null or false. In
-    // every other case rows stay null and an empty result is returned.
-    if(select.GetCriteria()!=null&&(criteriaValue==null||criteriaValue.Equals(false))) {
+    // Rows are built when there is no criteria, or when its evaluated value is null or not false.
+    // When it evaluates to false, rows stay null and an empty result is returned.
+    if(select.GetCriteria()==null||criteriaValue==null||!criteriaValue.Equals(false)) {
         if(ExpressionUtil.qD("sys_catalogs", select.GetTableName())) {
             rows=ListCatalogRows();
         } else if(ExpressionUtil.qD("sys_schemas", select.GetTableName())) {
