@@ -283,7 +283,7 @@ internal class NavigatorAdapter
                     {
                         foreach (string path in messagePaths)
                         {
-                            if (!document.rx(path))
+                            if (!document.rx(path.IndexOf('@') > -1 && path.IndexOf('@') < path.Length - 1 ? StringUtil2.i(path, 0, path.IndexOf('@')) : path))
                             {
                                 continue;
                             }
