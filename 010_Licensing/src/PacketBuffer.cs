@@ -195,9 +195,9 @@ namespace Licensing
             // never written.
             for (count = 0; count < bytes.Length && (bytes[count] != 0); count++){}
             this.WriteSegment(bytes, 0, count);
-            // A terminator is added only when the scan stopped early, which, as written, happens
-            // when the encoded bytes contain a zero.
-            bool terminated = count == bytes.Length;
+            // A terminator is always added after the written bytes, whether or not the scan
+            // stopped early.
+            bool terminated = false;
             if (!terminated)
             {
                 this.WriteByte(0);
