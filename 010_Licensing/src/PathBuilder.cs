@@ -256,8 +256,8 @@ internal class PathBuilder
 		this.sharedStates.Clear();
 	}
 	/// <summary>
-	/// Searches from newest to oldest and goes down only into the first node whose name is a string
-	/// prefix of the path. Prefix matching can also take "/a" for "/ab".
+	/// Searches from newest to oldest and goes down into each node whose name is a string prefix of
+	/// the path, moving on when nothing matches there. Prefix matching can also take "/a" for "/ab".
 	/// </summary>
 	private bool OpenMatchingNode(ItemList2<PathNode> list, string path)
 	{
@@ -280,9 +280,9 @@ internal class PathBuilder
 				node.CloseTop();
 				return true;
 			}
-			if (path.StartsWith(node.GetName()))
+			if (path.StartsWith(node.GetName()) && this.OpenMatchingNode(node.GetChildNodes(), path))
 			{
-				return this.OpenMatchingNode(node.GetChildNodes(), path);
+				return true;
 			}
 		}
 		return false;
