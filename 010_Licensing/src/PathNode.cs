@@ -188,7 +188,7 @@ internal class PathNode
 		this.cursors.n(this.cursorIndex).PopNode();
 	}
 	/// <summary>
-	/// Prefix, attributes and cursorIndex are left as they were.
+	/// Prefix and attributes are left as they were.
 	/// </summary>
 	public void Reset()
 	{
@@ -196,6 +196,7 @@ internal class PathNode
 		this.localName = string.Empty;
 		this.textValues.Clear();
 		this.cursors.Clear();
+		this.cursorIndex = -1;
 		this.parentNode = null;
 		this.childIndex.Clear();
 		foreach (PathNode child in this.childNodes)
