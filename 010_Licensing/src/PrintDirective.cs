@@ -67,16 +67,16 @@ namespace Licensing
 				// Only "printtofeed" and "literal" are accepted, and only the value "true", in any
 				// case, turns them on. Any other value leaves the flag false without raising an
 				// error.
-				if (StringUtil2.EqualsIgnoreCase(k, "printtofeed") && v.ToLower().Equals("true"))
+				if (StringUtil2.EqualsIgnoreCase(k, "printtofeed"))
 				{
 
-					PrintToFeed = true;
+					PrintToFeed = v.ToLower().Equals("true");
 
 				}
-				else if (StringUtil2.EqualsIgnoreCase(k, "literal") && v.ToLower().Equals("true"))
+				else if (StringUtil2.EqualsIgnoreCase(k, "literal"))
 				{
 
-					IsLiteral = true;
+					IsLiteral = v.ToLower().Equals("true");
 
 				}
 				else
