@@ -109,7 +109,7 @@ namespace Licensing {
 			}
 			if (g is SqlSelectStatement) {
 				SqlCollection<SqlTable> ab = ((SqlSelectStatement)g).GetTables();
-				if (ab != null && ab.Size() > 1 && CommaJoinAllowed) {
+				if (ab != null && ab.Size() > 1 && !CommaJoinAllowed) {
 					result.q(ResultInfo.None);
 					this.RecordIssue(ab, OperationRank.Join);
 				}
@@ -358,7 +358,7 @@ namespace Licensing {
 					}
 				}
 				foreach (SqlExpression aa in l.GetParameters()) {
-					if (g is SqlFormulaColumn && !CanEvaluateExpression(aa)) {
+					if (aa is SqlFormulaColumn ? !CanEvaluateFormula(aa) : !CanEvaluateExpression(aa)) {
 						return false;
 					}
 				}
