@@ -92,8 +92,10 @@ namespace Licensing {
 			parameters = new CallParams();
 			if (script == null) {
 				script = context.z(scriptPath);
-				// The suffix only takes effect when the script is resolved here, not for an
-				// operation built from a compiled script.
+			}
+			// The suffix only takes effect for an operation built from query text, not for an
+			// operation built from a compiled script.
+			if (!string.IsNullOrEmpty(source)) {
 				NameCheck.T(source + suffix, parameters, (string[])null);
 			}
 			Process(script, context);
