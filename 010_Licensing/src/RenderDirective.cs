@@ -457,10 +457,10 @@ namespace Licensing
 						// If a catch handler throws, its exception replaces the original one.
 						rks.pendingException = et1;
 					}
-					if (!r9)
+					if (!r9 && rks.pendingException == null)
 					{
-						// When no catch handles the error, the original exception is kept. This
-						// also overwrites any exception the handler threw.
+						// When no catch handles the error, the original exception is kept, unless
+						// the handler threw its own exception.
 						rks.pendingException = et;
 					}
 
