@@ -48,10 +48,12 @@ namespace Licensing
             {
                 return rs;
             }
+            IDataAccess da = null;
             try
             {
-                IDataAccess da = GetDataAccess(_selectIntoSchema, _selectIntoTableName);
-                da.Connect();
+                IDataAccess connecting = GetDataAccess(_selectIntoSchema, _selectIntoTableName);
+                connecting.Connect();
+                da = connecting;
                 ColumnInfo[] metadata = rs.GetMetadata();
                 // The table is created first from the result metadata, so the insert that follows
                 // has columns to write to.
@@ -76,14 +78,14 @@ namespace Licensing
                     rowsAffected+=rs2.GetRowsAffected();
                     rs2.Close();
                 }
-                // Disconnect is reached only on success; the finally block closes only the source
+                // The finally block disconnects the export connection and closes the source
                 // result set.
-                da.Disconnect();
 
                 return new RowCountResult(rowsAffected);
             }
             finally
             {
+                if (da != null) da.Disconnect();
                 rs.Close();
             }
         }
