@@ -137,7 +137,7 @@ namespace Licensing
 			// it means.
 			FunctionMap.Add("ASSERT_TRUE", new SqlFunction("ASSERT_TRUE", -99, 1, 1));
 			FunctionMap.Add("ATAN", new SqlFunction("ATAN", 8, 1, 1));
-			FunctionMap.Add("ATAN2", new SqlFunction("ATAN2", 8, 1, 1));
+			FunctionMap.Add("ATAN2", new SqlFunction("ATAN2", 8, 2, 2));
 			FunctionMap.Add("AVG", "");
 			FunctionMap.Add("BASE64", new SqlFunction("BASE64", 16, 1, 1));
 			FunctionMap.Add("BIN", new SqlFunction("BIN", 16, 1, 1));
