@@ -9,7 +9,7 @@ namespace Licensing
 	internal class StubDataConnection : IDataConnection
 	{
 		/// <summary>
-		/// This field is never assigned in this class, so the try block reads a null field.
+		/// This field is never assigned in this class, so GetConnectionProperty returns null.
 		/// </summary>
 		private IPropertyBag properties;
 
@@ -32,7 +32,7 @@ namespace Licensing
 		{
 			try
 			{
-				return properties.GetValue(name);
+				return properties == null ? null : properties.GetValue(name);
 			}
 			catch (LogException)
 			{
