@@ -271,7 +271,7 @@ namespace Licensing {
                 string lastCatalog=null;
                 string lastSchema=null;
                 string lastTable=null;
-                foreach (EvdeFen.Sql.ColumnInfo column in columns) {
+                foreach (EvdeFen.Sql.ColumnInfo column in (columns ?? new EvdeFen.Sql.ColumnInfo[0])) {
                   if ((!(ExpressionUtil.AreEqual(lastTable,column.GetTableName()))||!(ExpressionUtil.AreEqual(lastSchema,column.GetSchemaName()))||!(ExpressionUtil.AreEqual(lastCatalog,column.GetCatalogName())))) {
                     this.GenerateSchemaFile(column.GetCatalogName(),column.GetSchemaName(),column.GetTableName());
                     lastCatalog=column.GetCatalogName();
