@@ -1028,6 +1028,8 @@ namespace System.Data.CData.ApacheHive {
       _Views = "";
       _ZookeeperNamespace = "";
 
+      base.Clear();
+
       // Drops all undocumented settings. The dictionary is recreated empty on next use.
       _undocumentedProperties = null;
     }
@@ -2111,7 +2113,9 @@ namespace System.Data.CData.ApacheHive {
       if (key.StartsWith("_persist_")) {
         // The value stored is whatever `value` holds at this point, which TryGetValue has just set
         // to null.
-        UndocumentedProperties.Add(key, Convert.ToString(value));
+        if (!UndocumentedProperties.ContainsKey(key)) {
+          UndocumentedProperties.Add(key, Convert.ToString(value));
+        }
         return true;
       }
 
