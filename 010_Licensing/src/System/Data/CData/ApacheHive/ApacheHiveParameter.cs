@@ -72,10 +72,10 @@ namespace System.Data.CData.ApacheHive
             ParameterName = name;
             DbType = dbType;
             // For Binary the size is taken from the array length; a non-null value that is not a
-            // byte[] throws InvalidCastException. A null value gives size 0.
+            // byte[] or DBNull throws InvalidCastException. A null or DBNull value gives size 0.
             if(DbType.Binary == dbType)
             {
-                Size = value == null ? 0 : ((byte[])value).Length;
+                Size = (value == null || value == DBNull.Value) ? 0 : ((byte[])value).Length;
             }
             Value = value;
         }
