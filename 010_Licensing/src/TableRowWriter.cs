@@ -290,7 +290,7 @@ namespace Licensing {
           columnName = NormalizePath(GetCurrentPathName().Substring(slash + 1), this.pathDelimiter) + this.pathDelimiter + name;
           flag = this.lowerCase;
           if (flag) {
-            name = name.ToLower();
+            columnName = columnName.ToLower();
           }
           exists = parentPath.IndexOf('/') > -1 && this.valueTable.ContainsKey (columnName);
         }
