@@ -468,7 +468,6 @@ namespace Licensing {
         public override void Bw(Cdv output) {
             Cdv buffer = new Cdv();
 
-            buffer.Y(Q);
             // The low four bits of the context tag select the name form. For example, a tag of
             // 128+32+7 gives form 7, a 4-byte address.
             TagNumber = (Q & 15);
@@ -499,6 +498,8 @@ namespace Licensing {
                 default: throw new Http2Exception("SubjectAltName:" + Q + " not supported.");
             }
 
+            buffer.Y(Q);
+
             output.b(buffer.qA());
         }
         public override int IL(byte[] data, int offset) {
@@ -511,7 +512,7 @@ namespace Licensing {
             Cdj element = null;
 
             // Only the low four bits of the first byte choose the element type. Forms other than
-            // 0, 1, 2, 6 and 7 leave element null, and the call below then fails.
+            // 0, 1, 2, 6 and 7 are read as raw bytes.
             int tag = l(data, offset) & 15;
             TagNumber = tag;
 
@@ -521,6 +522,7 @@ namespace Licensing {
                 case 2: element = new Cde(); break;
                 case 6: element = new Cde(); break;
                 case (7): element = new Cdh(); break;
+                default: element = new Cdh(); break;
             }
 
             // The tag is rebuilt as context-specific and primitive from the form number. A
