@@ -16,15 +16,15 @@ namespace Licensing {
       if (v == null || w == null) {
         return 0;
       }
-      for (int i = 0; i < v.Length; i++)
-      for (int j = 0; j < w.Length; j++) {
-        if (i > j) {
+      int n = Math.Min(v.Length, w.Length);
+      for (int i = 0; i < n; i++) {
+        if (v[i] > w[i]) {
           return 1;
-        } else if (i < j) {
+        } else if (v[i] < w[i]) {
           return -1;
         }
       }
-      return 0;
+      return v.Length.CompareTo(w.Length);
     }
   }
 
@@ -82,7 +82,7 @@ namespace Licensing {
   }
 
   /// <summary>
-  /// One lock guards lookups and changes. Keys, Values, Count, Clear and enumeration reach the
+  /// One lock guards lookups and changes. Keys, Values, Count and enumeration reach the
   /// inner dictionary directly, outside the lock.
   /// </summary>
   class SynchronizedDictionary<
@@ -174,7 +174,9 @@ namespace Licensing {
     }
 
     public void Clear() {
-      m_dictionary.Clear();
+      lock (m_lock) {
+        m_dictionary.Clear();
+      }
     }
 
     public bool ContainsKey(TKey key) {
