@@ -762,7 +762,7 @@ namespace Licensing {
                 this.EnsureOwnCharTable();
                 for (int i = 0; i < chars.Length; i++)
                 {
-                    this.charTable[(int)chars[i]] |= 1;
+                    this.charTable[(int)chars[i]] |= 4;
                 }
                 this.nameChars = chars;
             }
@@ -776,13 +776,10 @@ namespace Licensing {
 
         public void SetAllowLeadingDigit(bool value)
         {
-            if (value)
-            {
-                this.EnsureOwnCharTable();
-            }
+            this.EnsureOwnCharTable();
             for (int i = 48; i < 58; i++)
             {
-                this.charTable[i] |= 2;
+                this.charTable[i] = (byte)(value ? (this.charTable[i] | 2) : (this.charTable[i] & ~2));
             }
             this.allowLeadingDigit = value;
         }
@@ -2145,6 +2142,12 @@ namespace Licensing {
                         }
                         if (c == '&')
                         {
+                            if (!this.attributeHasEntities)
+                            {
+                                this.attributeHasEntities = true;
+                                this.attributeValueBuffer.M(0);
+                            }
+                            this.itemEnd = this.position - 1;
                             this.state = 15;
                             this.entityStart = this.position;
                         }
