@@ -18,7 +18,7 @@ namespace Licensing {
 
 		private int arrayDepth = -1;
 
-		protected internal RenameMap<string, string> ArrayRenames = null;
+		protected internal RenameMap<string, string> ArrayRenames = new RenameMap<string, string>();
 
 		protected internal string ParentPath = null;
 
@@ -253,6 +253,9 @@ namespace Licensing {
 
 		private void PushArrayPath(string s) {
 			arrayDepth++;
+			if (arrayOffsets == null || arrayDepth >= arrayOffsets.Length) {
+				Array.Resize(ref arrayOffsets, (arrayDepth + 1) * 2);
+			}
 			arrayOffsets[arrayDepth] = ArrayPath.b();
 			ArrayPath.cw(s);
 		}
