@@ -324,7 +324,7 @@ namespace Licensing {
 			bpa = Writer.HasCurrentPath() && text.Equals(Writer.GetCurrentPathName());
 			if (bpa) {
 				try {
-					bpa = !SeenPaths.ContainsKey(text);
+					bpa = !SeenPaths.ContainsKey(HasWildcard && text.EndsWith("/" + WildcardToken) ? StringUtil2.i(text, 0, text.Length - 1) + ElementName : text);
 					if (bpa) {
 						WriteElementValue(ElementName);
 					}
