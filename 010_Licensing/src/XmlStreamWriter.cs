@@ -14,6 +14,7 @@ internal class XmlStreamWriter : ITextWriter
 	protected internal CharBuffer contentBuffer = new CharBuffer();
 	protected internal bool skipping = false;
 	protected internal CharBuffer errorBuffer = new CharBuffer();
+	private string capturePath;
 	public void RegisterElement(string path)
 	{
 		this.elementPaths.Add(path);
@@ -42,6 +43,10 @@ internal class XmlStreamWriter : ITextWriter
 			// same value.
 			if (StringUtil2.e(text2, text))
 			{
+				if (!this.skipping)
+				{
+					this.capturePath = text;
+				}
 				this.skipping = true;
 				break;
 			}
@@ -50,7 +55,7 @@ internal class XmlStreamWriter : ITextWriter
 	public virtual void FinishElement(string a, string b, string c, bool d)
 	{
 		b = this.GetLocalName(b);
-		if (this.skipping)
+		if (this.skipping && this.pathBuilder.ToString() == this.capturePath)
 		{
 			try
 			{
