@@ -84,6 +84,7 @@ namespace EvlaVo.Controllers
                 // Dispose rolls back any open transaction and closes the session and factory even
                 // when serialisation throws.
                 payEvnt0003Controller.Dispose();
+                sbrController.Dispose();
             }
             // Form id passed for the 0003 pay event; the 0004 controller passes 2020 instead, so
             // the two must not be swapped.
@@ -192,8 +193,8 @@ namespace EvlaVo.Controllers
         /// <param name="msg">The JSON of the PayEvntExport object</param>
         public void SavePayEvntExportMsgToPayEvent(int sbrHeaderId, string msg)
         {
-            var wePayEvnt0003Controller = new WePayEvnt0003Controller(_ctx);
-            var weSbrController = new WeSbrController(_ctx);
+            using var wePayEvnt0003Controller = new WePayEvnt0003Controller(_ctx);
+            using var weSbrController = new WeSbrController(_ctx);
             var sbrHeader = weSbrController.GetSbrHeaderById(sbrHeaderId);
             // A missing header throws here instead of returning, because the pay event id comes
             // only from the header.
@@ -215,9 +216,9 @@ namespace EvlaVo.Controllers
         /// <param name="batchLodgeQueryResult">The response message received from the Access Gateway</param>
         public void SaveResponseToPayEvent(int sbrHeaderId, BatchLodgeQueryResult batchLodgeQueryResult)
         {
-            var wePayEvnt0003Controller = new WePayEvnt0003Controller(_ctx);
-            var wePayEvnt0003EmpController = new WePayEvnt0003EmpController(_ctx);
-            var weSbrController = new WeSbrController(_ctx);
+            using var wePayEvnt0003Controller = new WePayEvnt0003Controller(_ctx);
+            using var wePayEvnt0003EmpController = new WePayEvnt0003EmpController(_ctx);
+            using var weSbrController = new WeSbrController(_ctx);
             // A missing header throws before any pay event or employee row is touched.
             var sbrHeader = weSbrController.GetSbrHeaderById(sbrHeaderId);
             if (sbrHeader == null)

@@ -1,3 +1,4 @@
+using System;
 using WebApiViewModels.SbrViewModels;
 using WebApiViewModels.SbrViewModels.Ato.PayEvnt;
 using WebApiViewModels.SbrViewModels.Ato.PayEvntEmp;
@@ -13,7 +14,7 @@ namespace EvlaVo.Controllers
     /// <summary>
     /// Controller class for the WePayEvnt0003 NHibernate object
     /// </summary>
-    public class WePayEvnt0003Controller
+    public class WePayEvnt0003Controller : IDisposable
     {
         public readonly FenteVikDbContext FenteVikDbContext;
         public ISessionFactory fenteVikContext;

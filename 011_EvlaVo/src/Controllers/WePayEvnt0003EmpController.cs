@@ -1,3 +1,4 @@
+using System;
 using WebApiViewModels.SbrViewModels;
 using EvlaVo.Managers;
 using EvlaVo.Utils;
@@ -9,7 +10,7 @@ namespace EvlaVo.Controllers
     /// <summary>
     /// Controller class for the WePayEvnt0003Emp NHibernate object
     /// </summary>
-    public class WePayEvnt0003EmpController
+    public class WePayEvnt0003EmpController : IDisposable
     {
         public readonly FenteVikDbContext FenteVikDbContext;
         public ISessionFactory FenteVikContext;
