@@ -25,7 +25,7 @@ namespace EvlaVo.Managers
         public PayEvnt0004EmpDeductionItemView GetWePayEvnt0004EmpDeductionItemDetails(int idPayEvntEmpDeductionItem)
         {
             string queryText =
-                @"SELECT Id as idPayEvnt0004EmpDeductionItem, Stp2PayEvntEmpID, DeductionType, PayeeDeductionAmount from Stp2PayEvntEmpDeductionItem WHERE Stp2PayEvntEmpID = :pIdStp2PayEvntEmp";
+                @"SELECT Id as idPayEvnt0004EmpDeductionItem, Stp2PayEvntEmpID, DeductionType, PayeeDeductionAmount from Stp2PayEvntEmpDeductionItem WHERE Id = :pIdPayEvntEmpDeductionItem";
 
             var query = _session.CreateSQLQuery(queryText).AddEntity(typeof(PayEvnt0004EmpDeductionItemView))
                 .SetParameter("pIdPayEvntEmpDeductionItem", idPayEvntEmpDeductionItem);
