@@ -63,12 +63,12 @@ namespace EvlaVo.Managers
             if (position <= 1)
                 throw new Exception("position must be the location from ebms message, which starts at 2");
 
-            string queryText = string.Format(@"select top 1 id as idStp2PayEvntEmp, Stp2PayEvntID as PayEvntID, * from 
+            string queryText = string.Format(@"select top 1 Id as idPayEvnt0004Emp, Stp2PayEvntID, EmployeeID, 0 as PeriodID, PayeeTFN, ContractorABN, PayeePayrollID, PayeeFamilyName, PayeeFirstName, PayeeOtherName, PayeeDayofBirth, PayeeMonthofBirth, PayeeYearofBirth, PayeeAddressLine1, PayeeAddressLine2, PayeeSuburbOrTown, PayeeStateOrTerritory, PayeePostcode, PayeeCountryCode, PayeeEmailAddress, PayeePhoneNumber, PayeeCommencementDate, PayeeCessationDate, EmploymentBasisCode, CessationTypeCode, TaxTreatmentCode, TaxOffsetAmount, PeriodStartDate, PeriodEndDate, FinalEventIndicator,  ErrorMessage, null as PayeePreviousPayrollID from 
             (
-                select top {0} * from StpPayEvntEmp
+                select top {0} * from Stp2PayEvntEmp
                 where Stp2PayEvntID = :pIdStp2PayEvnt
                 order by id
-            )
+            ) emps
             order by 1 desc", position - 1);
 
             var query = _session.CreateSQLQuery(queryText).AddEntity(typeof(PayEvnt0004EmpView)).SetParameter("pIdStp2PayEvnt", idPayEvnt);
