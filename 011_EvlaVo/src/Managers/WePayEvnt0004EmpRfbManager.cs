@@ -25,7 +25,7 @@ namespace EvlaVo.Managers
         public PayEvnt0004EmpRfbView GetWePayEvnt0004EmpRfbDetails(int idPayEvntEmpRfb)
         {
             string queryText =
-                @"SELECT Id as idPayEvnt0004EmpRfb, Stp2PayEvntEmpID, RfbExemptionStatusCode, PayeeRfbAmount from Stp2PayEvntEmpRFB WHERE Stp2PayEvntEmpID = :pIdStp2PayEvntEmp";
+                @"SELECT Id as idPayEvnt0004EmpRfb, Stp2PayEvntEmpID, RfbExemptionStatusCode, PayeeRfbAmount from Stp2PayEvntEmpRFB WHERE Id = :pIdPayEvntEmpRfb";
 
             var query = _session.CreateSQLQuery(queryText).AddEntity(typeof(PayEvnt0004EmpRfbView))
                 .SetParameter("pIdPayEvntEmpRfb", idPayEvntEmpRfb);
