@@ -76,7 +76,7 @@ namespace EvlaVo.Mappings
 		                                inner join todays_awards on todays_awards.awardkey = employee.awardkey)
 		                                inner join leavetype on leavetype.id = empleave.leavetypeid)
 		                                INNER JOIN awardleave AS AWL ON AWL.AwardId = todays_awards.Id and AWL.LeavetypeId = leavetype.Id)
-		                                INNER JOIN awardleavehours awh on awh.awardleaveid = AWL.id)
+		                                LEFT JOIN (select awardleaveid, sum(awardleavehours.Rate) as Rate from awardleavehours group by awardleaveid) AS awh on awh.awardleaveid = AWL.id)
                                 where employee.EmployeeNo = :pEmpCode and leavetype.id <> 2
                                 group by employee.id, EmployeeNo, FirstName, LastName, TerminateDate, LeaveType.Id, LeaveType.Type, LeaveType.Description,
 		                                employee.NormalDayHoursUseAward, todays_awards.NormalDayHours, employee.NormalDayHours,awh.rate, awl.MakeUpHoursAddToThisLeave		
