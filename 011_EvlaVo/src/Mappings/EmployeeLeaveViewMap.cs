@@ -52,7 +52,6 @@ namespace EvlaVo.Mappings
                 "false as NonEntMet,  \r\n" +
                 "0 as CostCode,   \r\n" +
                 "0 as LeaveShifts,\r\n" +
-                "0 as HoursPerDay,\r\n" +
                 "-               0 as DaysPerWeek\r\n" +
                 " from\r\n" +
                 "(\r\n" +
@@ -68,7 +67,7 @@ namespace EvlaVo.Mappings
                     "inner join leavetype on leavetype.id = empleave.leavetypeid  \r\n" +
                 ")\r\n" +
                 "where employee.EmployeeNo = :pEmpCode and leavetype.id<> 2\r\n" +
-                "group by employee.id, EmployeeNo, FirstName, LastName, employe.TerminateDate, LeaveType.Id, LeaveType.Type, LeaveType.Description,\r\n" +
+                "group by employee.id, EmployeeNo, FirstName, LastName, employee.TerminateDate, LeaveType.Id, LeaveType.Type, LeaveType.Description,\r\n" +
                     "employee.NormalDayHoursUseAward, todays_awards.NormalDayHours, employee.NormalDayHours";
 
             Subselect(Query);
