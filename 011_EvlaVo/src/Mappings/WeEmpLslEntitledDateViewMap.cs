@@ -36,7 +36,7 @@ namespace EvlaVo.Mappings
 				            ON AL.LeaveTypeId = EL.LeaveTypeId) 
 		            INNER JOIN Award AS A ON A.Id = TA.Id AND A.AwardKey = TA.AwardKey AND A.Id = AL.AwardId AND E.AwardKey = A.AwardKey
             WHERE 
-	            E.EmployeeNo=:empNo AND EL.LeaveTypeId=4;                                                    
+	            E.EmployeeNo=:empNo AND EL.LeaveTypeId=4
             ";
 
             #endregion
