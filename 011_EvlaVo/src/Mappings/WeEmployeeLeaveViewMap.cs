@@ -59,10 +59,10 @@ namespace EvlaVo.Mappings
 	                            INNER JOIN todays_awards AS TA ON TA.awardkey = E.awardkey)
 	                            INNER JOIN LeaveType AS LT ON LT.id = EL.leavetypeid)
 	                            INNER JOIN awardleave AS AWL ON AWL.AwardId = TA.Id and AWL.LeavetypeId = LT.Id)
-	                            INNER JOIN awardleavehours awh on awh.awardleaveid = AWL.id
+	                            LEFT JOIN (SELECT awardleaveid, SUM(awardleavehours.rate) AS rate FROM awardleavehours GROUP BY awardleaveid) AS awh on awh.awardleaveid = AWL.id
                             WHERE LT.Id <> 2
                             GROUP BY E.id, EL.EmployeeId, E.EmployeeNo, EL.LeaveTypeId, LT.Type, TerminateDate, LT.Id,
-	                            E.NormalDayHoursUseAward, TA.NormalDayHours, E.NormalDayHours,awh.rate, awl.MakeUpHoursAddToThisLeave";
+	                            E.NormalDayHoursUseAward, TA.NormalDayHours, E.NormalDayHours, awl.MakeUpHoursAddToThisLeave";
 
 
 
