@@ -84,7 +84,7 @@ namespace EvlaVo.Utils
         /// </summary>
         public const string AccSqlEmpView = "SELECT  * FROM (                                                        \r\n" +
                                             "            SELECT (SELECT COUNT(*) FROM Employee emp WHERE E.Id>=emp.Id            \r\n" +
-                                            "                and (emp.EmployeeNo = :pEmpNo OR :pEmpNo = '\\')  \r\n " +
+                                            "                and (emp.EmployeeNo = :pEmpNo OR :pEmpNo = '')  \r\n " +
                                             "               AND ((:pTerm = 1 AND emp.TerminateDate >= :pFromDate) OR emp.TerminateDate IS NULL)             \r\n" +
                                             "                ) AS RowNum,           \r\n" +
                                             "               E.Id,                                                                \r\n" +
@@ -404,7 +404,7 @@ namespace EvlaVo.Utils
             "\t                            INNER JOIN todays_awards AS TA ON TA.awardkey = E.awardkey)\r\n" +
             "\t                            INNER JOIN LeaveType AS LT ON LT.id = EL.leavetypeid)\r\n" +
             "\t                            INNER JOIN awardleave AS AWL ON AWL.AwardId = TA.Id and AWL.LeavetypeId = LT.Id)\r\n" +
-            "\t                            INNER JOIN awardleavehours awh on awh.awardleaveid = AWL.id\r\n" +
+            "\t                            LEFT JOIN (select awardleaveid, sum(awardleavehours.rate) as rate from awardleavehours group by awardleaveid) AS awh on awh.awardleaveid = AWL.id\r\n" +
             "                            WHERE LT.Id <> 2\r\n" +
             "                            GROUP BY E.id, EL.EmployeeId, E.EmployeeNo, EL.LeaveTypeId, LT.Type, TerminateDate, LT.Id,\r\n" +
             "\t                            E.NormalDayHoursUseAward, TA.NormalDayHours, E.NormalDayHours,awh.rate, awl.MakeUpHoursAddToThisLeave";
@@ -645,9 +645,9 @@ namespace EvlaVo.Utils
                 "                SELECT DISTINCT 'JobClassification' As Type, JobTitle as Code, JobTitle as Description FROM Employee where jobTitle Is Not null AND TRIM(JobTitle) <> '' \r\n" +
                 "                UNION \r\n" +
                 "                SELECT 'Department', \r\n" +
-                "\t                IIF(D6.Name is null, '', D6.Name + '\\\\') + IIF(D5.Name is null, '', D5.Name + '\\\\') + \r\n" +
-                "\t                IIF(D4.Name is null, '', D4.Name + '\\\\') + IIF(D3.Name is null, '', D3.Name + '\\\\') + \r\n" +
-                "\t                IIF(D2.Name is null, '', D2.Name + '\\\\') + IIF(D1.Name is null, '', D1.Name) as [Code], [Code] AS [Description] \r\n" +
+                "\t                IIF(D6.Name is null, '', D6.Name + '\\') + IIF(D5.Name is null, '', D5.Name + '\\') + \r\n" +
+                "\t                IIF(D4.Name is null, '', D4.Name + '\\') + IIF(D3.Name is null, '', D3.Name + '\\') + \r\n" +
+                "\t                IIF(D2.Name is null, '', D2.Name + '\\') + IIF(D1.Name is null, '', D1.Name) as [Code], [Code] AS [Description] \r\n" +
                 "                FROM \r\n" +
                 "                ( \r\n" +
                 "                ( \r\n" +
@@ -668,9 +668,9 @@ namespace EvlaVo.Utils
                 "                where not D1.Id in (select ParentId from Department) \r\n" +
                 "                UNION \r\n" +
                 "                SELECT 'Location', \r\n" +
-                "\t                IIF(D6.Name is null, '', D6.Name + '\\\\') + IIF(D5.Name is null, '', D5.Name + '\\\\') + \r\n" +
-                "\t                IIF(D4.Name is null, '', D4.Name + '\\\\') + IIF(D3.Name is null, '', D3.Name + '\\\\') + \r\n" +
-                "\t                IIF(D2.Name is null, '', D2.Name + '\\\\') + IIF(D1.Name is null, '', D1.Name) as [Code], [Code] AS \r\n" +
+                "\t                IIF(D6.Name is null, '', D6.Name + '\\') + IIF(D5.Name is null, '', D5.Name + '\\') + \r\n" +
+                "\t                IIF(D4.Name is null, '', D4.Name + '\\') + IIF(D3.Name is null, '', D3.Name + '\\') + \r\n" +
+                "\t                IIF(D2.Name is null, '', D2.Name + '\\') + IIF(D1.Name is null, '', D1.Name) as [Code], [Code] AS \r\n" +
                 "                [Description] \r\n" +
                 "                FROM \r\n" +
                 "                ( \r\n" +
@@ -708,12 +708,12 @@ namespace EvlaVo.Utils
         /// <summary>
         /// Same result shape as TFNDByEmployeeCode, looked up by :pmEmployeeCode.
         /// </summary>
-        public const string TFNDPayee = "SELECT Id, TaxAreaCode as SupplierBranchNumber, 111 as SupplierTaxAgentNumber,    'A' as SupplierNameCode, TradingName as SupplierName, iif(Country = 'Australia', 'False', 'True') as SupplierOverseasIndicator,    'BUS' as SupplierAddressUsageCode,    EmployeeNo as EmpCode, LastName, FirstName, TaxFileNo as TFN from Employee, Company where EmployeeNo = :pmEmployeeCode";
+        public const string TFNDPayee = "SELECT Employee.Id, TaxAreaCode as SupplierBranchNumber, 111 as SupplierTaxAgentNumber,    'A' as SupplierNameCode, TradingName as SupplierName, iif(Country = 'Australia', 'False', 'True') as SupplierOverseasIndicator,    'BUS' as SupplierAddressUsageCode,    EmployeeNo as EmpCode, LastName, FirstName, TaxFileNo as TFN from Employee, Company where EmployeeNo = :pmEmployeeCode";
         /// <summary>
         /// Payer address taken from Company, with one row per Company row. Address lines 2 to 4 are
         /// always empty.
         /// </summary>
-        public const string TFNDPayeeAddress = "SELECT Id, iif(Country = 'Australia', 'False', 'True') as AddressDetailsOverseasAddressIndicatorField,    'BUS' as AddressDetailsUsageCodeField, Contact as AddressDetailsAttentionToTextField,    Address as AddressDetailsLine1TextField, '' as AddressDetailsLine2TextField,    '' as AddressDetailsLine3TextField, '' as AddressDetailsLine4TextField,    City as AddressDetailsLocalityNameTextField,    Postcode as AddressDetailsPostcodeTextField, State as AddressDetailsStateOrTerritoryCodeField,    Country as AddressDetailsCountryNameTextField, iif(Country = 'AU', 'NZ') as  AddressDetailsCountryCodeField from Company ";
+        public const string TFNDPayeeAddress = "SELECT Id, iif(Country = 'Australia', 'False', 'True') as AddressDetailsOverseasAddressIndicatorField,    'BUS' as AddressDetailsUsageCodeField, Contact as AddressDetailsAttentionToTextField,    Address as AddressDetailsLine1TextField, '' as AddressDetailsLine2TextField,    '' as AddressDetailsLine3TextField, '' as AddressDetailsLine4TextField,    City as AddressDetailsLocalityNameTextField,    Postcode as AddressDetailsPostcodeTextField, State as AddressDetailsStateOrTerritoryCodeField,    Country as AddressDetailsCountryNameTextField, iif(Country = 'Australia', 'AU', Country) as  AddressDetailsCountryCodeField from Company ";
 
         /// <summary>
         /// Single touch payroll event headers. Id is aliased to idPayEvnt so it can be matched to
@@ -909,7 +909,6 @@ namespace EvlaVo.Utils
             "                false as NonEntMet,  \r\n" +
             "                0 as CostCode,   \r\n" +
             "                0 as LeaveShifts,\r\n" +
-            "                0 as HoursPerDay,\r\n" +
             "-               0 as DaysPerWeek\r\n" +
             "                from\r\n" +
             "                (\r\n" +
@@ -925,7 +924,7 @@ namespace EvlaVo.Utils
             "                    inner join leavetype on leavetype.id = empleave.leavetypeid  \r\n" +
             "                )\r\n" +
             "                where employee.EmployeeNo = :pEmpCode and leavetype.id<> 2\r\n" +
-            "                group by employee.id, EmployeeNo, FirstName, LastName, employe.TerminateDate, LeaveType.Id, LeaveType.Type, LeaveType.Description,\r\n" +
+            "                group by employee.id, EmployeeNo, FirstName, LastName, employee.TerminateDate, LeaveType.Id, LeaveType.Type, LeaveType.Description,\r\n" +
             "                    employee.NormalDayHoursUseAward, todays_awards.NormalDayHours, employee.NormalDayHours";
 
 
@@ -966,7 +965,7 @@ namespace EvlaVo.Utils
         public const string AccSqlPayEvnt0004ByLocationId =
             "select top 1 id as idStp2PayEvntEmp, Stp2PayEvntID as PayEvntID, * from \r\n" +
             "            (\r\n" +
-            "                select top {0} * from StpPayEvntEmp\r\n" +
+            "                select top {0} * from Stp2PayEvntEmp\r\n" +
             "                where Stp2PayEvntID = :pIdStp2PayEvnt\r\n" +
             "                order by id\r\n" +
             "            )\r\n" +
