@@ -29,9 +29,9 @@ namespace EvlaVo.Utils
                 switch (lslDateView.EntitlementUnit)
                 {
                     case 0:
-                        // The cast throws when EntitlementPeriod is null, unlike the month and
-                        // year branches, which treat null as zero.
-                        entitlementDate = lslDateView.EmploymentDate?.AddDays((int)lslDateView.EntitlementPeriod);
+                        // A null EntitlementPeriod counts as zero, as in the month and
+                        // year branches.
+                        entitlementDate = lslDateView.EmploymentDate?.AddDays(lslDateView.EntitlementPeriod ?? 0);
                         break;
 
                     case 1:
@@ -49,7 +49,7 @@ namespace EvlaVo.Utils
                 {
                     // Calc from date of entitlement
                     case 0:
-                        entitlementDate = lslDateView.AwardDate?.AddDays((int)lslDateView.EntitlementPeriod);
+                        entitlementDate = lslDateView.AwardDate?.AddDays(lslDateView.EntitlementPeriod ?? 0);
                         break;
 
                     case 1:
