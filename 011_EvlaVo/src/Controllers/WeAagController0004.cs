@@ -78,6 +78,7 @@ namespace EvlaVo.Controllers
                 // Dispose rolls back any open transaction and closes the session and factory even
                 // when serialisation throws.
                 payEvnt0004Controller.Dispose();
+                sbrController.Dispose();
             }
             // Form id passed for the 0004 pay event; the 0003 controller passes 2018.
             int formId = 2020;
@@ -175,8 +176,8 @@ namespace EvlaVo.Controllers
         /// <param name="msg">The JSON of the PayEvntExport object</param>
         public void SavePayEvntExportMsgToPayEvent(int sbrHeaderId, string msg)
         {
-            var wePayEvnt0004Controller = new WePayEvnt0004Controller(_ctx);
-            var weSbrController = new WeSbrController(_ctx);
+            using var wePayEvnt0004Controller = new WePayEvnt0004Controller(_ctx);
+            using var weSbrController = new WeSbrController(_ctx);
             var sbrHeader = weSbrController.GetSbrHeaderById(sbrHeaderId);
             // A missing header throws because the pay event id comes only from the header.
             if (sbrHeader == null)
@@ -196,9 +197,9 @@ namespace EvlaVo.Controllers
         /// <param name="batchLodgeQueryResult">The response message received from the Access Gateway</param>
         public void SaveResponseToPayEvent(int sbrHeaderId, BatchLodgeQueryResult batchLodgeQueryResult)
         {
-            var wePayEvnt0004Controller = new WePayEvnt0004Controller(_ctx);
-            var wePayEvnt0004EmpController = new WePayEvnt0004EmpController(_ctx);
-            var weSbrController = new WeSbrController(_ctx);
+            using var wePayEvnt0004Controller = new WePayEvnt0004Controller(_ctx);
+            using var wePayEvnt0004EmpController = new WePayEvnt0004EmpController(_ctx);
+            using var weSbrController = new WeSbrController(_ctx);
             var sbrHeader = weSbrController.GetSbrHeaderById(sbrHeaderId);
             if (sbrHeader == null)
             {

@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 using NHibernate;
 using SbrConnectUtilsLib;
@@ -11,7 +12,7 @@ namespace EvlaVo.Controllers
     /// Builds the PAYEVNT 0004 parent report and one child report per employee, and saves returned
     /// messages against the pay event.
     /// </summary>
-    public class WePayEvnt0004Controller
+    public class WePayEvnt0004Controller : IDisposable
     {
         public readonly FenteVikDbContext FenteVikDbContext;
         public ISessionFactory fenteVikContext;

@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 using NHibernate;
 using EvlaVo.Managers;
@@ -10,7 +11,7 @@ namespace EvlaVo.Controllers
     /// Wraps one session over PAYEVNT 0004 employee records: lists, single lookups, lookups by
     /// position, and saving of returned messages.
     /// </summary>
-    public class WePayEvnt0004EmpController
+    public class WePayEvnt0004EmpController : IDisposable
     {
         public readonly FenteVikDbContext FenteVikDbContext;
 
