@@ -107,8 +107,8 @@ namespace EvlaVo.Managers
         }
 
         /// <summary>
-        /// Deletes both objects together; on failure the transaction is rolled back and no
-        /// exception reaches the caller.
+        /// Deletes both objects together; on failure the transaction is rolled back and the
+        /// exception is rethrown to the caller.
         /// </summary>
         public void DeleteSbrConnection(SbrHeader sbrHeader, SbrConnection sbrConnection)
         {
@@ -126,6 +126,7 @@ namespace EvlaVo.Managers
             {
                 if (transaction.IsActive)
                     transaction.Rollback();
+                throw;
             }
 
         }
