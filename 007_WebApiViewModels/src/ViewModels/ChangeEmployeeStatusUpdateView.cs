@@ -22,7 +22,7 @@ namespace WebApiViewModels.ViewModels
         /// Must name an EChangeStatus value, at most 20 characters long.
         /// </summary>
         [RegularExpression(ValidationRules.NoApostrophesOrQuoteRegex, ErrorMessage = ValidationRules.ErrorMessage)]
-        [StringLength(20, ErrorMessage = "The {0} must be maximum {2} characters long"), Required, EnumDataType(typeof(EmployeeEnums.EChangeStatus))]
+        [StringLength(20, ErrorMessage = "The {0} must be maximum {1} characters long"), Required, EnumDataType(typeof(EmployeeEnums.EChangeStatus))]
         [DataMember]
         public string ChangeStatus { get; set; }
 
@@ -32,12 +32,12 @@ namespace WebApiViewModels.ViewModels
         [DataMember]
         public DateTime? ChangeStatusDateTime { get; set; }
 
-        [StringLength(500, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(500, ErrorMessage = "The {0} must be maximum {1} characters long")]
         [DataMember]
         public string ErrorMessage { get; set; }
 
         [RegularExpression(ValidationRules.NoApostrophesOrQuoteRegex, ErrorMessage = ValidationRules.ErrorMessage)]
-        [StringLength(20, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(20, ErrorMessage = "The {0} must be maximum {1} characters long")]
         [DataMember]
         public string EmpCode { get; set; }
 

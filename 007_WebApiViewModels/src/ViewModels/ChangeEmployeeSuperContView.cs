@@ -26,18 +26,18 @@ namespace WebApiViewModels.ViewModels
         /// text is capped at 20 characters.
         /// </summary>
         [RegularExpression(ValidationRules.NoApostrophesOrQuoteRegex, ErrorMessage = ValidationRules.ErrorMessage)]
-        [StringLength(20, ErrorMessage = "The {0} must be maximum {2} characters long"), Required, EnumDataType(typeof(EmployeeEnums.EChangeType))]
+        [StringLength(20, ErrorMessage = "The {0} must be maximum {1} characters long"), Required, EnumDataType(typeof(EmployeeEnums.EChangeType))]
         [DataMember]
         public string ChangeType { get; set; }
 
 
         [RegularExpression(ValidationRules.NoApostrophesOrQuoteRegex, ErrorMessage = ValidationRules.ErrorMessage)]
-        [StringLength(20, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(20, ErrorMessage = "The {0} must be maximum {1} characters long")]
         [DataMember]
         public string ChangeStatus { get; set; }
 
         [RegularExpression(ValidationRules.NoApostrophesOrQuoteRegex, ErrorMessage = ValidationRules.ErrorMessage)]
-        [StringLength(20, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(20, ErrorMessage = "The {0} must be maximum {1} characters long")]
         [DataMember]
         public string EmpCode { get; set; }
 
@@ -45,7 +45,7 @@ namespace WebApiViewModels.ViewModels
         /// Required and at most 10 characters long.
         /// </summary>
         [RegularExpression(ValidationRules.NoApostrophesOrQuoteRegex, ErrorMessage = ValidationRules.ErrorMessage)]
-        [StringLength(10, ErrorMessage = "The {0} must be maximum {2} characters long"), Required]
+        [StringLength(10, ErrorMessage = "The {0} must be maximum {1} characters long"), Required]
         [DataMember]
         public virtual string FundCode { get; set; }
 
@@ -53,17 +53,17 @@ namespace WebApiViewModels.ViewModels
         public virtual DateTime? DateJoined { get; set; }
 
         [RegularExpression(ValidationRules.NoApostrophesOrQuoteRegex, ErrorMessage = ValidationRules.ErrorMessage)]
-        [StringLength(20, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(20, ErrorMessage = "The {0} must be maximum {1} characters long")]
         [DataMember]
         public string MembershipNumber { get; set; }
 
         [RegularExpression(ValidationRules.NoApostrophesOrQuoteRegex, ErrorMessage = ValidationRules.ErrorMessage)]
-        [StringLength(32, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(32, ErrorMessage = "The {0} must be maximum {1} characters long")]
         [DataMember]
         public string AccountName { get; set; }
 
         [RegularExpression(ValidationRules.NoApostrophesOrQuoteRegex, ErrorMessage = ValidationRules.ErrorMessage)]
-        [StringLength(10, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(10, ErrorMessage = "The {0} must be maximum {1} characters long")]
         [DataMember]
         public string CategoryCode { get; set; }
 
@@ -71,7 +71,7 @@ namespace WebApiViewModels.ViewModels
         public decimal? SalaryForSuper { get; set; }
 
         [RegularExpression(ValidationRules.NoApostrophesOrQuoteRegex, ErrorMessage = ValidationRules.ErrorMessage)]
-        [StringLength(10, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(10, ErrorMessage = "The {0} must be maximum {1} characters long")]
         [DataMember]
         public virtual string ContributionCode { get; set; }
 
@@ -91,7 +91,7 @@ namespace WebApiViewModels.ViewModels
         public decimal? Allocation { get; set; }
 
         [RegularExpression(ValidationRules.NoApostrophesOrQuoteRegex, ErrorMessage = ValidationRules.ErrorMessage)]
-        [StringLength(50, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(50, ErrorMessage = "The {0} must be maximum {1} characters long")]
         [DataMember]
         public string CostAccount { get; set; }
 

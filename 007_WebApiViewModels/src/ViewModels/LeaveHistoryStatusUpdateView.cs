@@ -35,7 +35,7 @@ namespace WebApiViewModels.ViewModels
         public DateTime? PickupDateTime { get; set; }
 
         [RegularExpression(ValidationRules.NoApostrophesOrQuoteRegex, ErrorMessage = ValidationRules.ErrorMessage), Required]
-        [StringLength(20, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(20, ErrorMessage = "The {0} must be maximum {1} characters long")]
         [DataMember]
         public string EmpCode { get; set; }
 

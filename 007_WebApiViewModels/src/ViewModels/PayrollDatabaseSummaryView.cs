@@ -21,11 +21,11 @@ namespace WebApiViewModels.ViewModels
         public Guid PayrollDatabaseToken { get; set; }
 
         [DataMember]
-        [StringLength(100, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(100, ErrorMessage = "The {0} must be maximum {1} characters long")]
         public string DatabaseName { get; set; }
 
         [DataMember]
-        [StringLength(100, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(100, ErrorMessage = "The {0} must be maximum {1} characters long")]
         public string ServerName { get; set; }
 
 

@@ -24,7 +24,7 @@ namespace WebApiViewModels.ViewModels
         /// Required, with a 12-character limit.
         /// </summary>
         [DataMember]
-        [StringLength(12, ErrorMessage = "The {0} must be maximum {2} characters long"), Required]
+        [StringLength(12, ErrorMessage = "The {0} must be maximum {1} characters long"), Required]
         public string AllowanceCode { get; set; }
 
         [DataMember]
@@ -34,15 +34,15 @@ namespace WebApiViewModels.ViewModels
         public int? ValueAmount { get; set; }
 
         [DataMember]
-        [StringLength(12, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(12, ErrorMessage = "The {0} must be maximum {1} characters long")]
         public string AllowanceType { get; set; }
 
         [DataMember]
-        [StringLength(50, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(50, ErrorMessage = "The {0} must be maximum {1} characters long")]
         public string CostAccount { get; set; }
 
         [DataMember]
-        [StringLength(255, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(255, ErrorMessage = "The {0} must be maximum {1} characters long")]
         public virtual string Description { get; set; }
 
         [DataMember]

@@ -21,7 +21,7 @@ namespace WebApiViewModels.ViewModels
         public int? TimesheetEmployeeId { get; set; }
 
         [DataMember]
-        [StringLength(50, ErrorMessage = "The {0} must be maximum {2} characters long"), Required]
+        [StringLength(50, ErrorMessage = "The {0} must be maximum {1} characters long"), Required]
         public string DateType { get; set; }
 
         /// <summary>
@@ -32,7 +32,7 @@ namespace WebApiViewModels.ViewModels
         public DateTime? SpecialDate { get; set; }
 
         [DataMember]
-        [StringLength(255, ErrorMessage = "The {0} must be maximum {2} characters long")]
+        [StringLength(255, ErrorMessage = "The {0} must be maximum {1} characters long")]
         public string Description { get; set; }
 
         [DataMember]
