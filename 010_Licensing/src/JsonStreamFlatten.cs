@@ -234,6 +234,9 @@ namespace Licensing {
 
         private void PushArrayPath(string segment) {
             this.indexDepth += 1;
+            if (this.indexStack == null || this.indexDepth >= this.indexStack.Length) {
+                Array.Resize(ref this.indexStack, (this.indexDepth + 1) * 2);
+            }
             // Records the buffer length before the append so PopArrayPath can truncate back to it
             // exactly.
             this.indexStack[this.indexDepth] = this.arrayBuffer.Length();
