@@ -95,14 +95,14 @@ namespace Licensing
 			if ( this.EndsWithArrayIndex && ExpressionUtil.qV(name) ) {
 				int stackIndex		= this.PathStack.s()-1;
 				string nt	= this.KeyBuffer.ToString()+"["+this.PathStack.f(stackIndex)+"]";
-				if ( this.NameMap.ContainsKey(nt) ) {
+				if ( this.NameMap != null && this.NameMap.ContainsKey(nt) ) {
 					this.OutputBuilder.AddColumnWithFormat(nt, (string)this.NameMap.q(nt), this.IsNullValue ? null : this.ValueBuffer.ToString());
 				}
 			}
 
 			if ( this.HasInnerArrayIndex ) {
 				string nd	= this.KeyBuffer.ToString();
-				if ( this.NameMap.ContainsKey(nd) ) {
+				if ( this.NameMap != null && this.NameMap.ContainsKey(nd) ) {
 					this.OutputBuilder.AddColumnWithFormat(nd, (string)this.NameMap.q(nd), this.IsNullValue ? null : this.ValueBuffer.ToString());
 					// Base handling also runs when the indexed key differs in length from the
 					// plain path.
