@@ -1,5 +1,5 @@
 // Reduced stand-ins for the query path of the provider, which stays out of this build: the files
-// HiveConnection.cs, SqlDialectRegistry.cs and System.Data.CData.ApacheHive.2.cs need the SQL engine,
+// HiveConnection.cs, SqlDialectRegistry.cs and System.Data.CData.ApacheHive.Types.cs need the SQL engine,
 // the Thrift runtime and base classes that are not in the repository. Only the members the public
 // façade calls are here. HiveConnection keeps the settings; connecting to a server is not possible in
 // this build and says so.
