@@ -197,11 +197,7 @@ namespace Licensing
             this.WriteSegment(bytes, 0, count);
             // A terminator is always added after the written bytes, whether or not the scan
             // stopped early.
-            bool terminated = false;
-            if (!terminated)
-            {
-                this.WriteByte(0);
-            }
+            this.WriteByte(0);
         }
         public void WriteByte(int value)
         {
