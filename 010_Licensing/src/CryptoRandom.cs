@@ -17,7 +17,7 @@ namespace Licensing
             // overwrite each other's bytes.
             NextBytes(buffer);
             // The sign bit is cleared so that, like Random.Next, the value is never negative.
-            int num = BitConverter.ToInt32(buffer, 0) & 0x7FFFFFFF;
+            int num = BitConverter.ToInt32(buffer, 0) & int.MaxValue;
             return num;
         }
         
