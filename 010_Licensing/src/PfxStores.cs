@@ -538,15 +538,9 @@ internal sealed class Pkcs12Store : PfxStore {
     CAj ca = new CAj();
     ca.V(decrypted);
     this.keyAlgorithm = ca.o.O.O;
-    // The RSA key is re-wrapped in a fresh structure with version 0 and only the algorithm OID and
-    // key bytes copied; the inner key bytes are what is returned.
+    // For RSA the inner key bytes are returned.
     if (this.keyAlgorithm.Equals("1.2.840.113549.1.1.1")) {
-      byte[] pk = StringUtil.q(ca.s.G);
-      ca = new CAj();
-      ca.F.R = 0;
-      ca.o.O.O = keyAlgorithm;
-      ca.s.G = pk;
-      return StringUtil.q(pk);
+      return StringUtil.q(ca.s.G);
     }
     else if (this.keyAlgorithm.Equals("1.2.840.10040.4.1")) {
       return StringUtil.q(decrypted);
