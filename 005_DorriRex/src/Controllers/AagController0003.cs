@@ -44,16 +44,16 @@ namespace DorriRex.Controllers {
 
             // The pay event controller opens its own NHibernate session, which is why it is
             // disposed in the finally even when reading throws.
-            var paMlcr = new PayEvnt0003Controller( sbrController.MeridianDbContext );
+            var payEvntController = new PayEvnt0003Controller( sbrController.MeridianDbContext );
             try
             {
                 // The employee id list and the child XML list are filled in the same order, one
                 // entry per employee, and are handed on together.
-                paMlcr.ReadPayEvntFromPayEventId( sbrHeader.SbrDocumentId , isUpdate , out parentXml , out childXmls , out PayEvntEmpIDs );
+                payEvntController.ReadPayEvntFromPayEventId( sbrHeader.SbrDocumentId , isUpdate , out parentXml , out childXmls , out PayEvntEmpIDs );
             }
             finally
             {
-                paMlcr.Dispose();
+                payEvntController.Dispose();
             }
 
             int startModulo = 2018;

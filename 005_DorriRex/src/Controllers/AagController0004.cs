@@ -38,18 +38,18 @@ namespace DorriRex.Controllers {
             // below.
             var sbrHeader = sbrController.GetSbrHeaderById( sbrHeaderId );
 
-            var paMlcr = new PayEvnt0004Controller( sbrController.MeridianDbContext );
+            var payEvntController = new PayEvnt0004Controller( sbrController.MeridianDbContext );
             // The pay event controller owns its own session, so it is disposed in the finally even
             // when reading throws.
             try
             {
                 // The employee id list and the child XML list are filled in the same order, one
                 // entry per employee.
-                paMlcr.ReadPayEvntFromPayEventId( sbrHeader.SbrDocumentId , isUpdate , out parentXml , out childXmls , out PayEvntEmpIDs );
+                payEvntController.ReadPayEvntFromPayEventId( sbrHeader.SbrDocumentId , isUpdate , out parentXml , out childXmls , out PayEvntEmpIDs );
             }
             finally
             {
-                paMlcr.Dispose();
+                payEvntController.Dispose();
             }
 
             int startModulo = 2020;

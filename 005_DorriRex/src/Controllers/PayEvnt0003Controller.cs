@@ -69,10 +69,10 @@ namespace DorriRex.Controllers
         {
             childXmls = new List<string>();
             PayEvntEmpIDs = new List<int>();
-            var paMlcr = new PayEvnt0003EmpController(MeridianDbContext);
-            var psMlcr = new PayEvnt0003EmpEtpController(MeridianDbContext);
-            var raiMlcr = new PayEvnt0003EmpAllowanceItemController(MeridianDbContext);
-            var rdiMlcr = new PayEvnt0003EmpDeductionItemController(MeridianDbContext);
+            var payEvntEmpController = new PayEvnt0003EmpController(MeridianDbContext);
+            var payEvntEmpEtpController = new PayEvnt0003EmpEtpController(MeridianDbContext);
+            var payEvntEmpAllowanceItemController = new PayEvnt0003EmpAllowanceItemController(MeridianDbContext);
+            var payEvntEmpDeductionItemController = new PayEvnt0003EmpDeductionItemController(MeridianDbContext);
             try
             {
                 var paView = GetPayEvnt0003Details(PayEventID);
@@ -82,7 +82,7 @@ namespace DorriRex.Controllers
                 {
                     if ( paView.PayerTotalPaygwAmount.Value != 0 )
                     {
-                        paView.PayerTotalPaygwAmount = paView.PayerTotalPaygwAmount.Value * -1;     // PAYM-3807
+                        paView.PayerTotalPaygwAmount = paView.PayerTotalPaygwAmount.Value * -1;
                     }
                 }
                 var paPayload = SbrUtils.GeneratePayEvntPayloadDb(paView , isUpdate);
@@ -90,13 +90,13 @@ namespace DorriRex.Controllers
 
                 // All four helper controllers open their own sessions, so they are disposed in the
                 // finally even when an employee payload fails.
-                foreach (var employee in paMlcr.GetPayEvnt0003EmpList(PayEventID))
+                foreach (var employee in payEvntEmpController.GetPayEvnt0003EmpList(PayEventID))
                 {
                     PayEvntEmpIDs.Add(employee.idPayEvntEmp);
 
-                    var employeeEtps = psMlcr.GetPayEvnt0003EmpEtpList(employee.idPayEvntEmp);
-                    var employeeDeductions = rdiMlcr.GetPayEvnt0003EmpDeductionItemList(employee.idPayEvntEmp);
-                    var employeeAllDeds = raiMlcr.GetPayEvnt0003EmpAllowanceItemList(employee.idPayEvntEmp);
+                    var employeeEtps = payEvntEmpEtpController.GetPayEvnt0003EmpEtpList(employee.idPayEvntEmp);
+                    var employeeDeductions = payEvntEmpDeductionItemController.GetPayEvnt0003EmpDeductionItemList(employee.idPayEvntEmp);
+                    var employeeAllDeds = payEvntEmpAllowanceItemController.GetPayEvnt0003EmpAllowanceItemList(employee.idPayEvntEmp);
                     var peEmpPayload = SbrUtils.GeneratePayEvntEmpPayloadDb(employee , employeeEtps , employeeAllDeds , employeeDeductions);
                     var subPayload = SbrUtils.SerializeToString(typeof(PAYEVNTEMP0003) , peEmpPayload , PAYEVNTEMP0003NameSpaces.GetNameSpaces());
 
@@ -105,10 +105,10 @@ namespace DorriRex.Controllers
             }
             finally
             {
-                paMlcr.Dispose();
-                psMlcr.Dispose();
-                raiMlcr.Dispose();
-                rdiMlcr.Dispose();
+                payEvntEmpController.Dispose();
+                payEvntEmpEtpController.Dispose();
+                payEvntEmpAllowanceItemController.Dispose();
+                payEvntEmpDeductionItemController.Dispose();
             }
         }
 
