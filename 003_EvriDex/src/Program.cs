@@ -20,7 +20,7 @@ namespace EvriDex
             {
                 LogMessage("No Command line params provided", MessageEnum.Error,
                     "No Command Line Parameters provided.");
-                Environment.Exit(1);
+                Environment.Exit((int)BranelorExitCodes.InvalidParamsError);
             }
 
             if (args[0].Trim().ToLower() == "/sbr")
@@ -170,7 +170,7 @@ namespace EvriDex
                                 {
                                     LogMessage(p.Object.DbName, MessageEnum.Error,
                                         "Invalid command line parameter combination:\r\n" + errStr);
-                                    Environment.Exit(1);
+                                    Environment.Exit((int)BranelorExitCodes.InvalidParamsError);
                                 }
 
                                 var workflow = new AagWorkflow(p.Object);
@@ -183,7 +183,7 @@ namespace EvriDex
                                 {
                                     LogMessage(p.Object.DbName, MessageEnum.Error,
                                         "Invalid command line parameter combination: the SuperChoice gateway requires login details.");
-                                    Environment.Exit(1);
+                                    Environment.Exit((int)BranelorExitCodes.InvalidParamsError);
                                 }
 
                                 var workflow = new SuperChoiceWorkFlow(p.Object);
@@ -207,30 +207,30 @@ namespace EvriDex
                         else
                         {
                             LogMessage(p.Object.DbName, MessageEnum.Error, "Invalid command line parameters");
-                            Environment.Exit(1);
+                            Environment.Exit((int)BranelorExitCodes.InvalidParamsError);
                         }
                     }
                     else
                     {
                         LogMessage(p.Object.DbName, MessageEnum.Error, "Invalid command line parameters");
-                        Environment.Exit(1);
+                        Environment.Exit((int)BranelorExitCodes.InvalidParamsError);
                     }
                 }
                 catch (UnauthorizedAccessException ex)
                 {
                     LogMessage("", MessageEnum.Error, ex.ToString());
-                    Environment.Exit(4);
+                    Environment.Exit((int)BranelorExitCodes.UnauthorisedError);
                 }
                 catch (Exception ex)
                 {
                     LogMessage("", MessageEnum.Error, ex.ToString());
-                    Environment.Exit(10);
+                    Environment.Exit((int)BranelorExitCodes.UnknownError);
                 }
             }
             else
             {
                 LogMessage("Invalid Command line params", MessageEnum.Error, "Invalid command line parameters.");
-                Environment.Exit(1);
+                Environment.Exit((int)BranelorExitCodes.InvalidParamsError);
             }
         }
 
