@@ -48,7 +48,7 @@ namespace SbrConnectLib
         {
             // The numeric status is cast straight to the enum, so an unlisted value falls through
             // to Unknown.
-            var sbrheaderstatus = (SbrEnums.SbrHeaderStatus) Enum.ToObject(typeof(SbrEnums.SbrHeaderStatus), sbrheaderrec.Status);
+            var sbrheaderstatus = (SbrEnums.SbrHeaderStatus) sbrheaderrec.Status;
             switch (sbrheaderstatus)
             {
                 case SbrEnums.SbrHeaderStatus.Created:
@@ -111,8 +111,8 @@ namespace SbrConnectLib
                 };
             }
 
-            // Option 0 is a credential check only, so no header is loaded and the ids are zeroed.
-            if (AagParams.Option == 0)
+            // A credential check loads no header, so the ids are zeroed.
+            if (AagParams.Option == SuperChoiceOption.AuthenticateCredential)
             {
                 AagParams.SbrHeaderId = 0;
                 AagParams.MessageId = "0";

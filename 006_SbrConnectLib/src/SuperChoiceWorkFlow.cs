@@ -80,7 +80,7 @@ namespace SbrConnectLib
         /// </summary>
         private static SuperChoiceServiceTypes GetSuperChoiceServiceType(WebApiViewModels.PayrollViewModels.SbrHeader sbrheaderrec)
         {
-            switch ((SbrEnums.SbrHeaderStatus)Enum.ToObject(typeof(SbrEnums.SbrHeaderStatus), sbrheaderrec.Status))
+            switch ((SbrEnums.SbrHeaderStatus)sbrheaderrec.Status)
             {
                 case SbrEnums.SbrHeaderStatus.Uploaded:
                     if (sbrheaderrec.ServiceType.TrimEnd((char[])null) == "PAYEVNT0003U" || sbrheaderrec.ServiceType.TrimEnd((char[])null) == "PAYEVNT0004U")

@@ -118,7 +118,7 @@ namespace EvlaVo.Controllers
                     sbrHeader.Response = ToTitleCase(shortError);
                     // Fixed status code for an exception, set directly rather than mapped from a
                     // gateway status.
-                    sbrHeader.Status = 10;
+                    sbrHeader.Status = (int)WebApiViewModels.Utils.SbrEnums.SbrHeaderStatus.PoorData;
 
                     // The connection row copies the header values after title casing, so both
                     // records show the same text.

@@ -107,7 +107,7 @@ namespace EvlaVo.Controllers
                     sbrHeader.DetailedResponse = ToTitleCase(detailedError);
                     sbrHeader.Response = ToTitleCase(shortError);
                     // Fixed status code for an exception, not mapped from a gateway status.
-                    sbrHeader.Status = 10;
+                    sbrHeader.Status = (int)WebApiViewModels.Utils.SbrEnums.SbrHeaderStatus.PoorData;
 
                     var sbrConnection = new SbrConnection
                     {
