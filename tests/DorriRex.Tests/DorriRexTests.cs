@@ -27,7 +27,7 @@ namespace DorriRex.Tests
             return port;
         }
 
-        // Every Meridian job (E1-E7) starts with the controllers' Helper.CreatePayrollSession: all
+        // Every Meridian lodgement run starts with the controllers' Helper.CreatePayrollSession: all
         // mappings and SQL resources must load, so the build only fails when it opens the connection.
         [Fact]
         public void PayrollSessionFactoryGetsPastMappingsAndFailsOnlyAtTheConnection()
@@ -73,8 +73,9 @@ namespace DorriRex.Tests
         static bool PolledBySuperChoiceWorkflow(SbrEnums.SbrHeaderStatus s) =>
             s == SbrEnums.SbrHeaderStatus.InProcess || s == SbrEnums.SbrHeaderStatus.PendingResponse;
 
-        // E2 saves the gateway's status on the header; E3 polls only InProcess/PendingResponse. A
-        // message still on its way must be polled again, a final outcome must not.
+        // A lodgement saves the gateway's status on the header; a poll picks up only
+        // InProcess/PendingResponse. A message still on its way must be polled again, a final
+        // outcome must not.
         [Theory]
         [InlineData(messageStatus.OUTBOUND_MESSAGE_START, true)]
         [InlineData(messageStatus.TESTING_OUTBOUND_MESSAGE_START, true)]
@@ -90,14 +91,14 @@ namespace DorriRex.Tests
             Assert.Equal(polled, PolledBySuperChoiceWorkflow(MapSuperChoiceStatus(status)));
         }
 
-        // E4 (export to a file) marks the header exported through the same status map.
+        // Exporting to a file marks the header exported through the same status map.
         [Fact]
         public void ExportedPayloadMarksTheHeaderExported()
         {
             Assert.Equal(SbrEnums.SbrHeaderStatus.PayEvntExported, MapSuperChoiceStatus(messageStatus.EXPORTED_FOR_SUBMISSION));
         }
 
-        // The messages saved on the pay event rows (E2/E3, 0003 and 0004) are cleaned this way.
+        // The messages saved on the pay event rows (after a lodgement or a poll, 0003 and 0004) are cleaned this way.
         [Fact]
         public void SuperChoiceErrorTextIsCleanedBeforeItIsSaved()
         {

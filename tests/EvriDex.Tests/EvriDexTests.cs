@@ -136,7 +136,7 @@ namespace EvriDex.Tests
             Regex.Matches(payload, "<Record_Delimiter DocumentID=\"([^\"]*)\"").Cast<Match>().Select(m => m.Groups[1].Value).ToList();
 
         [Fact]
-        public void E1_CredentialCheckAsksTheGateway()
+        public void CredentialCheckAsksTheGateway()
         {
             string dir = gateway.NewDatabase();
 
@@ -151,7 +151,7 @@ namespace EvriDex.Tests
         }
 
         [Fact]
-        public void E2_UpdateIsPostedAndTheAnswerSaved()
+        public void UpdateIsPostedAndTheAnswerSaved()
         {
             string dir = gateway.NewDatabase();
 
@@ -171,7 +171,7 @@ namespace EvriDex.Tests
         }
 
         [Fact]
-        public void E3_PollSavesTheResultOnHeaderAndEmployees()
+        public void PollSavesTheResultOnHeaderAndEmployees()
         {
             string dir = gateway.NewDatabase();
             Assert.Equal(0, gateway.Run(dir, $"/sbr /o StpProcess /s 1 {Sc} {Login}").ExitCode);
@@ -192,7 +192,7 @@ namespace EvriDex.Tests
         }
 
         [Fact]
-        public void E4_ExportWritesThePayloadWithoutTheGateway()
+        public void ExportWritesThePayloadWithoutTheGateway()
         {
             string dir = gateway.NewDatabase();
             int received = Directory.Exists(gateway.ReceivedDir) ? Directory.GetFiles(gateway.ReceivedDir).Length : 0;
