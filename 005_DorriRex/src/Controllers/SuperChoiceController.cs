@@ -158,10 +158,10 @@ namespace DorriRex.Controllers
                 {
                     // Both response texts come from the status name, so the short and detailed
                     // responses are always the same.
-                    SbrEnums.SbrHeaderStatus SBrconnectionStatus = MapSuperChoiceStatusToSageSbrHeaderStatus(response.messageStatus);
+                    SbrEnums.SbrHeaderStatus status = MapSuperChoiceStatusToSageSbrHeaderStatus(response.messageStatus);
                     sbrheader.DetailedResponse = ToTitleCase(response.messageStatus.ToString());
                     sbrheader.Response = ToTitleCase(response.messageStatus.ToString());
-                    sbrheader.Status = (int)SBrconnectionStatus;
+                    sbrheader.Status = (int)status;
 
                     XmlSerializerNamespaces ns = new XmlSerializerNamespaces();
                     // The tns prefix is registered so the stored response XML is written with the
