@@ -30,13 +30,11 @@ internal class LogException : Exception
     }
     public string GetBaseMessage()
     {
-        string value = Message;
-        return value;
+        return Message;
     }
     public string GetFullMessage()
     {
-        string value = fullMessage;
-        return value;
+        return fullMessage;
     }
     public void SetFullMessage(string value)
     {
@@ -44,8 +42,7 @@ internal class LogException : Exception
     }
     public string GetSource()
     {
-        string value = source;
-        return value;
+        return source;
     }
 }
 }

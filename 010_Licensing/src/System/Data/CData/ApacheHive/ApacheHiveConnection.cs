@@ -327,10 +327,7 @@ namespace System.Data.CData.ApacheHive {
     }
 
     public string Config(string config) {
-      ConfigParser checkBuilder = new ConfigParser(config);
-      string result = ConfigurationTest(checkBuilder);
-
-      return result;
+      return ConfigurationTest(new ConfigParser(config));
     }
 
     public static void ClearPool(ApacheHiveConnection connection) {
