@@ -93,7 +93,7 @@ namespace Licensing
 	{
 		private IResultSet results;
 		private bool closed;
-		protected EventHandler asn;
+		protected EventHandler closedHandlers;
 
 		internal DataReaderBase(IResultSet results, string schemaTableName, int behavior)
 		{
@@ -105,11 +105,11 @@ namespace Licensing
 			return new NotSupportedException("Column metadata and reading ahead need the query engine, which is not part of this build.");
 		}
 
-		internal int C() { return 0; }
-		internal int g() { return results.GetColumnCount(); }
-		internal bool K() { return closed; }
-		internal int i() { return results.GetRowsAffected(); }
-		internal bool l() { throw NotInBuild(); }
+		internal int GetDepth() { return 0; }
+		internal int GetFieldCount() { return results.GetColumnCount(); }
+		internal bool GetIsClosed() { return closed; }
+		internal int GetRecordsAffected() { return results.GetRowsAffected(); }
+		internal bool GetHasRows() { throw NotInBuild(); }
 
 		public override bool Read() { return !closed && results.Next(); }
 
@@ -121,8 +121,8 @@ namespace Licensing
 				return;
 			closed = true;
 			results.Close();
-			if (asn != null)
-				asn(this, EventArgs.Empty);
+			if (closedHandlers != null)
+				closedHandlers(this, EventArgs.Empty);
 		}
 
 		public override DataTable GetSchemaTable() { throw NotInBuild(); }
@@ -139,7 +139,7 @@ namespace Licensing
 
 		public override int GetValues(object[] values)
 		{
-			int n = Math.Min(values.Length, g());
+			int n = Math.Min(values.Length, GetFieldCount());
 			for (int k = 0; k < n; k++)
 				values[k] = GetValue(k);
 			return n;
@@ -158,8 +158,8 @@ namespace Licensing
 		public override long GetInt64(int ordinal) { return Convert.ToInt64(GetValue(ordinal), CultureInfo.InvariantCulture); }
 		public override string GetString(int ordinal) { return Convert.ToString(GetValue(ordinal), CultureInfo.InvariantCulture); }
 		public override Guid GetGuid(int ordinal) { return (Guid)GetValue(ordinal); }
-		internal TimeSpan W(int ordinal) { return (TimeSpan)GetValue(ordinal); }
-		internal BigDecimalValue q(int ordinal) { return new BigDecimalValue(GetDecimal(ordinal)); }
+		internal TimeSpan GetTimeSpanValue(int ordinal) { return (TimeSpan)GetValue(ordinal); }
+		internal BigDecimalValue GetBigDecimalValue(int ordinal) { return new BigDecimalValue(GetDecimal(ordinal)); }
 		public override long GetBytes(int ordinal, long dataOffset, byte[] buffer, int bufferOffset, int length) { throw NotInBuild(); }
 		public override long GetChars(int ordinal, long dataOffset, char[] buffer, int bufferOffset, int length) { throw NotInBuild(); }
 
@@ -171,24 +171,24 @@ namespace Licensing
 	{
 		private readonly decimal value;
 		internal BigDecimalValue(decimal value) { this.value = value; }
-		internal int X() { return (decimal.GetBits(value)[3] >> 16) & 0xFF; }
-		internal int K() { return decimal.Truncate(Math.Abs(value)).ToString(CultureInfo.InvariantCulture).TrimStart('0').Length + X(); }
-		internal bool p() { return value >= 0; }
-		internal string M() { return value.ToString(CultureInfo.InvariantCulture); }
+		internal int GetScale() { return (decimal.GetBits(value)[3] >> 16) & 0xFF; }
+		internal int GetPrecision() { return decimal.Truncate(Math.Abs(value)).ToString(CultureInfo.InvariantCulture).TrimStart('0').Length + GetScale(); }
+		internal bool IsPositive() { return value >= 0; }
+		public override string ToString() { return value.ToString(CultureInfo.InvariantCulture); }
 	}
 
 	public abstract class DataAdapterBase : DbDataAdapter
 	{
 		private int updateBatchSize = 1;
-		internal int h() { return updateBatchSize; }
-		internal void X(int size) { updateBatchSize = size; }
+		internal int GetUpdateBatchSize() { return updateBatchSize; }
+		internal void SetUpdateBatchSize(int size) { updateBatchSize = size; }
 		protected abstract ConnectionBase GetConnection();
 	}
 
 	public abstract class DbParameterBase : DbParameter
 	{
 		private DbType dbType;
-		internal bool ast;
+		internal bool dbTypeSet;
 		private ParameterDirection direction = ParameterDirection.Input;
 		private bool isNullable;
 		private string parameterName = "";
@@ -199,29 +199,29 @@ namespace Licensing
 		private object value;
 
 		/// <summary>A parameter name is marked by '@'.</summary>
-		internal static bool V(string name) { return name != null && name.StartsWith("@"); }
+		internal static bool IsParameterName(string name) { return name != null && name.StartsWith("@"); }
 
-		public override void ResetDbType() { dbType = DbType.String; ast = false; }
-		internal void F(DbType type, bool typeSet) { dbType = type; ast = typeSet; }
+		public override void ResetDbType() { dbType = DbType.String; dbTypeSet = false; }
+		internal void SetDbType(DbType type, bool typeSet) { dbType = type; dbTypeSet = typeSet; }
 
-		internal DbType X() { return dbType; }
-		internal void q(DbType type) { dbType = type; ast = true; }
-		internal ParameterDirection K() { return direction; }
-		internal void h(ParameterDirection value) { direction = value; }
-		internal bool p() { return isNullable; }
-		internal void l(bool value) { isNullable = value; }
-		internal string M() { return parameterName; }
-		internal void n(string value) { parameterName = value; }
-		internal int e() { return size; }
-		internal void Y(int value) { size = value; }
-		internal string h() { return sourceColumn; }
-		internal void g(string value) { sourceColumn = value; }
-		internal bool b() { return sourceColumnNullMapping; }
-		internal void r(bool value) { sourceColumnNullMapping = value; }
-		internal DataRowVersion q() { return sourceVersion; }
-		internal void u(DataRowVersion value) { sourceVersion = value; }
-		internal object T() { return value; }
-		internal void p(object value) { this.value = value; }
+		internal DbType GetDbType() { return dbType; }
+		internal void SetDbType(DbType type) { dbType = type; dbTypeSet = true; }
+		internal ParameterDirection GetDirection() { return direction; }
+		internal void SetDirection(ParameterDirection value) { direction = value; }
+		internal bool GetIsNullable() { return isNullable; }
+		internal void SetIsNullable(bool value) { isNullable = value; }
+		internal string GetParameterName() { return parameterName; }
+		internal void SetParameterName(string value) { parameterName = value; }
+		internal int GetSize() { return size; }
+		internal void SetSize(int value) { size = value; }
+		internal string GetSourceColumn() { return sourceColumn; }
+		internal void SetSourceColumn(string value) { sourceColumn = value; }
+		internal bool GetSourceColumnNullMapping() { return sourceColumnNullMapping; }
+		internal void SetSourceColumnNullMapping(bool value) { sourceColumnNullMapping = value; }
+		internal DataRowVersion GetSourceVersion() { return sourceVersion; }
+		internal void SetSourceVersion(DataRowVersion value) { sourceVersion = value; }
+		internal object GetValue() { return value; }
+		internal void SetValue(object value) { this.value = value; }
 	}
 
 	public abstract class DbParameterCollectionBase : DbParameterCollection

@@ -45,8 +45,6 @@ namespace Licensing
 		internal ConnectionStringPair(string key, string value) { Key = key; Value = value; }
 		internal string Key { get; private set; }
 		internal string Value { get; private set; }
-		internal string T { get { return Key; } }
-		internal string v { get { return Value; } }
 	}
 
 	/// <summary>Reads key=value pairs separated by ';'; values may be quoted with " or ' (a doubled
@@ -105,20 +103,18 @@ namespace Licensing
 			}
 			return null;
 		}
-
-		internal ConnectionStringPair tQ() { return Read(); }
 	}
 
 	internal sealed class ConnectionStringWriter
 	{
 		private readonly StringBuilder sb = new StringBuilder();
 
-		internal void F(string key, string value)
+		internal void Append(string key, string value)
 		{
 			DbConnectionStringBuilder.AppendKeyValuePair(sb, key, value ?? "");
 		}
 
-		internal string Y() { return sb.ToString(); }
+		public override string ToString() { return sb.ToString(); }
 	}
 
 	internal sealed class ConnectionInfo

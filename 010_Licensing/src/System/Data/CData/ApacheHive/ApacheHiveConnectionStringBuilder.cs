@@ -121,9 +121,8 @@ namespace System.Data.CData.ApacheHive {
         // Documented settings are emitted first, in the order of Keys, and only those that
         // ShouldSerialize reports as present in the base dictionary. Settings left at their
         // defaults and never assigned are therefore omitted.
-        var sb = new ConnectionStringWriter();
-        foreach (var key0 in Keys) {
-          string key = (string)key0;
+        var writer = new ConnectionStringWriter();
+        foreach (string key in Keys) {
           // Keys are emitted in lowercase with their spaces kept, for example "auth scheme".
           // TryGetValue strips the spaces when reading the value back.
           string lcKey = key.ToLowerInvariant();
@@ -132,21 +131,20 @@ namespace System.Data.CData.ApacheHive {
             if (TryGetValue(lcKey, out value)) {
               // Values are formatted with the invariant culture, so booleans appear as "True" or
               // "False" whatever the thread culture is.
-              sb.F(lcKey, this[lcKey] == null ? null : Convert.ToString(this[lcKey], System.Globalization.CultureInfo.InvariantCulture));
+              writer.Append(lcKey, this[lcKey] == null ? null : Convert.ToString(this[lcKey], System.Globalization.CultureInfo.InvariantCulture));
             }
           }
         }
 
         // Undocumented settings follow the documented ones, in the order of the fixed list, and
         // only those that were actually set.
-        foreach (var key1 in ProviderUndocumentedPropertyList) {
-          string key = key1;
+        foreach (string key in ProviderUndocumentedPropertyList) {
           string lcKey = key.ToLowerInvariant();
           if (UndocumentedProperties.ContainsKey(lcKey)) {
-            sb.F(lcKey, UndocumentedProperties[lcKey]);
+            writer.Append(lcKey, UndocumentedProperties[lcKey]);
           }
         }
-        return sb.Y();
+        return writer.ToString();
       }
 
       // An empty or null string goes straight to the base setter, which leaves the builder with no
@@ -161,16 +159,16 @@ namespace System.Data.CData.ApacheHive {
         // ConnectionStringWriter, then handed to the base setter. Each pair then reaches this
         // class's indexer, so an unknown keyword throws and a bad boolean value throws
         // FormatException.
-        var kvBuilder = new ConnectionStringParser(value);
-        var newStringBuilder = new ConnectionStringWriter();
+        var parser = new ConnectionStringParser(value);
+        var writer = new ConnectionStringWriter();
 
         ConnectionStringPair current;
 
-        while ((current = kvBuilder.tQ()) != null) {
-          newStringBuilder.F(current.T, current.v);
+        while ((current = parser.Read()) != null) {
+          writer.Append(current.Key, current.Value);
         }
 
-        base.ConnectionString = newStringBuilder.Y();
+        base.ConnectionString = writer.ToString();
       }
     }
 

@@ -132,7 +132,7 @@ namespace System.Data.CData.ApacheHive
         /// <param name="name">The name.</param>
         /// <returns>True if it is a parameter, otherwise false.</returns>
         public static bool IsParam(string name) {
-            return Licensing.DbParameterBase.V(name);
+            return Licensing.DbParameterBase.IsParameterName(name);
         }
 
         /// <summary>
@@ -144,17 +144,16 @@ namespace System.Data.CData.ApacheHive
             // The copy takes name, value, type and direction only. Size, source column and
             // nullability keep their defaults.
             ApacheHiveParameter clone = new ApacheHiveParameter(ParameterName, Value);
-            // F sets the type together with ast from this instance, so the clone does not rely on
-            // the type being reset.
-            clone.F(DbType, ast);
+            // SetDbType sets the type together with dbTypeSet from this instance, so the clone does
+            // not rely on the type being reset.
+            clone.SetDbType(DbType, dbTypeSet);
             clone.Direction = Direction;
             return clone;
         }
 
         object ICloneable.Clone()
         {
-            object asCloneable = Clone();
-            return asCloneable;
+            return Clone();
         }
 
         /// <summary>
@@ -162,8 +161,8 @@ namespace System.Data.CData.ApacheHive
         /// </summary>
         public override DbType DbType
         {
-            get { return X(); }
-            set { q(value); }
+            get { return GetDbType(); }
+            set { SetDbType(value); }
         }
 
         /// <summary>
@@ -172,8 +171,8 @@ namespace System.Data.CData.ApacheHive
         /// <exception cref="ArgumentException">The property is not set to one of the valid <see cref="ParameterDirection"/> values.</exception>
         public override ParameterDirection Direction
         {
-            get { return K(); }
-            set { h(value); }
+            get { return GetDirection(); }
+            set { SetDirection(value); }
         }
 
         /// <summary>
@@ -182,8 +181,8 @@ namespace System.Data.CData.ApacheHive
         /// </summary>
         public override bool IsNullable
         {
-            get { return p(); }
-            set { l(value); }
+            get { return GetIsNullable(); }
+            set { SetIsNullable(value); }
         }
 
         /// <summary>
@@ -194,8 +193,8 @@ namespace System.Data.CData.ApacheHive
         /// </returns>
         public override string ParameterName
         {
-            get { return M(); }
-            set { n(value); }
+            get { return GetParameterName(); }
+            set { SetParameterName(value); }
         }
 
         /// <summary>
@@ -204,8 +203,8 @@ namespace System.Data.CData.ApacheHive
         /// <value>The default value is inferred from the parameter value.</value>
         public override int Size
         {
-            get { return e(); }
-            set { Y(value); }
+            get { return GetSize(); }
+            set { SetSize(value); }
         }
 
         /// <summary>
@@ -214,8 +213,8 @@ namespace System.Data.CData.ApacheHive
         /// <value>The name of the source column that is mapped to the <see cref="System.Data.DataSet"/>. The default value is an empty string ("").</value>
         public override string SourceColumn
         {
-            get { return h(); }
-            set { g(value); }
+            get { return GetSourceColumn(); }
+            set { SetSourceColumn(value); }
         }
 
         /// <summary>
@@ -225,8 +224,8 @@ namespace System.Data.CData.ApacheHive
         /// </summary>
         public override bool SourceColumnNullMapping
         {
-            get { return b(); }
-            set { r(value); }
+            get { return GetSourceColumnNullMapping(); }
+            set { SetSourceColumnNullMapping(value); }
         }
 
         /// <summary>
@@ -235,8 +234,8 @@ namespace System.Data.CData.ApacheHive
         /// <value>One of the <see cref="DataRowVersion"/> values. The default is Current.</value>
         public override DataRowVersion SourceVersion
         {
-            get { return q(); }
-            set { u(value); }
+            get { return GetSourceVersion(); }
+            set { SetSourceVersion(value); }
         }
 
         /// <summary>
@@ -244,8 +243,8 @@ namespace System.Data.CData.ApacheHive
         /// </summary>
         public override object Value
         {
-            get { return T(); }
-            set { p(value); }
+            get { return GetValue(); }
+            set { SetValue(value); }
         }
     }
 }

@@ -28,7 +28,7 @@ namespace System.Data.CData.ApacheHive {
 		public ApacheHiveDataAdapter(ApacheHiveCommand command) : base() { selectCommand = command; }
 		public ApacheHiveDataAdapter(String commandText, ApacheHiveConnection connection) : base() { selectCommand = new ApacheHiveCommand(commandText, connection); }
 		public ApacheHiveDataAdapter(String commandText, String connectionString) : base() { selectCommand = new ApacheHiveCommand(commandText, new ApacheHiveConnection(connectionString)); }
-		public override Int32 UpdateBatchSize { get { return base.h(); } set { base.X(value); } }
+		public override Int32 UpdateBatchSize { get { return base.GetUpdateBatchSize(); } set { base.SetUpdateBatchSize(value); } }
 
 		public ApacheHiveCommand SelectCommand {
 			get { return selectCommand; }

@@ -11,17 +11,17 @@ namespace System.Data.CData.ApacheHive {
 		~ApacheHiveDataReader() { Close(); }
 
 		public event EventHandler Closed {
-			add			{ asn += value; }
-			remove		{ asn -= value; }
+			add			{ closedHandlers += value; }
+			remove		{ closedHandlers -= value; }
 		}
 
 		public override Object this[Int32 ordinal]		{ get { return GetValue(ordinal); } }
 		public override Object this[String name]		{ get { return this[GetOrdinal(name)]; } }
-		public override Int32 Depth					{ get { return base.C(); } }
-		public override Int32 FieldCount			{ get { return base.g(); } }
-		public override Boolean HasRows				{ get { return base.l(); } }
-		public override Boolean IsClosed			{ get { return base.K(); } }
-		public override Int32 RecordsAffected		{ get { return base.i(); } }
+		public override Int32 Depth					{ get { return base.GetDepth(); } }
+		public override Int32 FieldCount			{ get { return base.GetFieldCount(); } }
+		public override Boolean HasRows				{ get { return base.GetHasRows(); } }
+		public override Boolean IsClosed			{ get { return base.GetIsClosed(); } }
+		public override Int32 RecordsAffected		{ get { return base.GetRecordsAffected(); } }
 		public override Int32 VisibleFieldCount		{ get { return base.VisibleFieldCount; } }
 		public override Boolean Read()				{ return base.Read(); }
 		public override Boolean NextResult()		{ return base.NextResult(); }
@@ -47,8 +47,8 @@ namespace System.Data.CData.ApacheHive {
 		public Char GetChar(String name)			{ return GetChar(GetOrdinal(name)); }
 		public override DateTime GetDateTime(Int32 ordinal)	{ return base.GetDateTime(ordinal); }
 		public DateTime GetDateTime(String name)	{ return GetDateTime(GetOrdinal(name)); }
-		public TimeSpan GetTimeSpan(Int32 ordinal)	{ return base.W(ordinal); }
-		public TimeSpan GetTimeSpan(String name)	{ return base.W(GetOrdinal(name)); }
+		public TimeSpan GetTimeSpan(Int32 ordinal)	{ return base.GetTimeSpanValue(ordinal); }
+		public TimeSpan GetTimeSpan(String name)	{ return base.GetTimeSpanValue(GetOrdinal(name)); }
 		public override Decimal GetDecimal(Int32 ordinal)	{ return base.GetDecimal(ordinal); }
 		public Decimal GetDecimal(String name)		{ return GetDecimal(GetOrdinal(name)); }
 		public override Double GetDouble(Int32 ordinal)	{ return base.GetDouble(ordinal); }
@@ -76,16 +76,16 @@ namespace System.Data.CData.ApacheHive {
 		public Int64 GetBytes(String name, Int64 dataOffset, Byte[] buffer, Int32 bufferOffset, Int32 length) { return GetBytes(GetOrdinal(name), dataOffset, buffer, bufferOffset, length); }
 		public override Int64 GetChars(Int32 ordinal, Int64 dataOffset, Char[] buffer, Int32 bufferOffset, Int32 length) { return base.GetChars(ordinal, dataOffset, buffer, bufferOffset, length); }
 		public Int64 GetChars(String name, Int64 dataOffset, Char[] buffer, Int32 bufferOffset, Int32 length) { return GetChars(GetOrdinal(name), dataOffset, buffer, bufferOffset, length); }
-		public CDataBigDecimal GetBigDecimal(Int32 ordinal) { return new CDataBigDecimal(q(ordinal)); }
+		public CDataBigDecimal GetBigDecimal(Int32 ordinal) { return new CDataBigDecimal(GetBigDecimalValue(ordinal)); }
 		public CDataBigDecimal GetBigDecimal(String name) { return GetBigDecimal(GetOrdinal(name)); }
 	}
 
 	public class CDataBigDecimal {
 		private BigDecimalValue _bigDecimal;
 		internal CDataBigDecimal(BigDecimalValue bigDecimal) { _bigDecimal = bigDecimal; }
-		public Int32 GetScale() { return _bigDecimal.X(); }
-		public Int32 GetPrecision() { return _bigDecimal.K(); }
-		public Boolean IsPositive() { return _bigDecimal.p(); }
-		public override String ToString() { return _bigDecimal.M(); }
+		public Int32 GetScale() { return _bigDecimal.GetScale(); }
+		public Int32 GetPrecision() { return _bigDecimal.GetPrecision(); }
+		public Boolean IsPositive() { return _bigDecimal.IsPositive(); }
+		public override String ToString() { return _bigDecimal.ToString(); }
 	}
 }
