@@ -45,7 +45,7 @@ Namespace DataLoaderServiceCore
 
                 ' Set before the first HTTPS request, i.e. the version check and the socket
                 ' connection.
-                ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12 'SO-1332
+                ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
                 Dim vVersion As String = "unknown"
 
@@ -65,7 +65,7 @@ Namespace DataLoaderServiceCore
 
                 'always point to global ws url if it is empty in reg
                 If (String.IsNullOrEmpty(Configuration.WsUrl)) Then
-                    Configuration.WsUrl = "https://ws.dataservice.example/" 'SO-1059
+                    Configuration.WsUrl = "https://ws.dataservice.example/"
                 End If
                 'initialize region ws url to same as global ws url if not exists (for backward compatibility)
                 If (String.IsNullOrEmpty(Configuration.RegionWsUrl)) Then
@@ -81,7 +81,7 @@ Namespace DataLoaderServiceCore
                 _MainLoopWait = New AutoResetEvent(False)
 
                 'start timer to check token validity every 1 hour
-                Dim vCheckTokenValidityTimer As New Timers.Timer(3600000) 'SO-807
+                Dim vCheckTokenValidityTimer As New Timers.Timer(3600000) ' 1 hour
                 AddHandler vCheckTokenValidityTimer.Elapsed, Sub() CheckTokenValidity()
 
                 'start timer to check for token change every second
@@ -112,18 +112,18 @@ Namespace DataLoaderServiceCore
                 ' rechecking auto-update and the token first.
                 Do
 
-                    'SO-803/SO-804: check if autoupdate was enabled while waiting for a valid token / connection
+                    'check if autoupdate was enabled while waiting for a valid token / connection
                     CheckAutoUpdate()
-                    Dim vTokenIsNoPrompted As Boolean = False
-                    'SO-3116 : don't start the connection to the WS until a valid token exists
+                    Dim vInvalidTokenReported As Boolean = False
+                    'don't start the connection to the WS until a valid token exists
                     Do While (Not MachineInfo.HasToken()) OrElse
                         (Not MachineInfo.GetTokenValidFlag()) OrElse
                         (Not MachineInfo.IsTokenValid())
 
                         ' Print only once per wait. The flag is reset on each outer pass.
-                        If (PortableSettings.IsPortable() And Not vTokenIsNoPrompted) Then
+                        If (PortableSettings.IsPortable() And Not vInvalidTokenReported) Then
                             Console.WriteLine($"[{DateTime.Now.ToUniversalTime().ToString("yyyy-MM-dd HH:mm:ss")} UTC] Token is not valid")
-                            vTokenIsNoPrompted = True
+                            vInvalidTokenReported = True
                         End If
                         Thread.Sleep(3000)
                     Loop
