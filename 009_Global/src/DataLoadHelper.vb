@@ -283,7 +283,7 @@ Public Module DataLoadHelper
         Catch ex As Exception
             ' Every failure to open is rethrown as code 205, with the original exception kept
             ' as the inner one.
-            Throw New TalvoLioException(205, ex) ' Do not translate 205 message for telemetry purpose
+            Throw New TalvoLioException(Enums.ErrorCodes.DataProcessor.CouldNotConnectToDatabase, ex) ' Do not translate 205 message for telemetry purpose
         End Try
     End Sub
 

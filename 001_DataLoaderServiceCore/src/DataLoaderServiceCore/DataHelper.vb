@@ -43,7 +43,7 @@ Public Module DataHelper
                     If ex.Message IsNot Nothing Then
                         pResult.OutputLog.Write(ex.Message, Enums.FormattingOptions.Bold)
                     End If
-                    pResult.ExitCode = 102
+                    pResult.ExitCode = Enums.ErrorCodes.DataLoader.WritingDataToWebServiceFailed
                     Throw
                 Else
                     Threading.Thread.Sleep(60000)

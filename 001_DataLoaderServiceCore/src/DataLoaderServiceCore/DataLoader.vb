@@ -655,10 +655,10 @@ Public Class DataLoader
             DataLoadTable = lRequest.GetResponseAsText().Trim(""""c)
             ' DataLoadTable is assigned before the comparison. On a mismatch, later reports still
             ' use the name the server returned.
-            If DataLoadTable <> DataLoadInfo.DataLoadTable Then Throw New TalvoLioException("DataLoadTable name does not match.", 101)
+            If DataLoadTable <> DataLoadInfo.DataLoadTable Then Throw New TalvoLioException("DataLoadTable name does not match.", Enums.ErrorCodes.DataLoader.InitializationFailed)
             Result.OutputLog.Write("OK")
         Catch ex As Exception When TypeOf ex IsNot TalvoLioException
-            Throw New TalvoLioException(101, ex)
+            Throw New TalvoLioException(Enums.ErrorCodes.DataLoader.InitializationFailed, ex)
         End Try
     End Sub
 

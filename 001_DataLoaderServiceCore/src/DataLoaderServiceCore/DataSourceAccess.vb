@@ -85,9 +85,9 @@ Public Module DataSourceAccess
 			Else
 				dataLoader.Result.OutputLog.NewLine("Error in loading process.", True, FormattingOptions.None, False, False)
 				If dataLoader.DataLoadTable Is Nothing Then
-					Throw New Exception(103, ex)
+					Throw New Exception(Enums.ErrorCodes.DataLoader.AccessDataLoadInitializationFailed, ex)
 				Else
-					Throw New Exception(104, ex)
+					Throw New Exception(Enums.ErrorCodes.DataLoader.AccessDataLoadLoopFailed, ex)
 				End If
 			End If
 		End Try
@@ -121,7 +121,7 @@ Public Module DataSourceAccess
 				lSourceCommand.CommandTimeout = pDataLoadInfo.CommandTimeout
 				DataLoadHelper.TryOpenConnection(lSourceConnection)
 				' MaxRows overrides the 200 limit when set. Only Nothing falls back to 200.
-				toReturn = DataLoadHelper.GetDataTableFromCommand(lSourceCommand, If(pDataLoadInfo.MaxRows, 200), pResult, True, True)
+				toReturn = DataLoadHelper.GetDataTableFromCommand(lSourceCommand, If(pDataLoadInfo.MaxRows, PREVIEW_ROW_COUNT), pResult, True, True)
 			End Using
 		End Using
 		Return toReturn

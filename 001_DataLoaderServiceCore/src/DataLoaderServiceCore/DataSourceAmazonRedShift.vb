@@ -114,9 +114,9 @@ Public Module DataSourceAmazonRedShift
 			Else
 				dataLoader.Result.OutputLog.NewLine("Error in loading process.", True, FormattingOptions.None, False, False)
 				If dataLoader.DataLoadTable Is Nothing Then
-					Throw New Exception(130, ex)
+					Throw New Exception(Enums.ErrorCodes.DataLoader.AmazonRedshiftDataLoadInitializationFailed, ex)
 				Else
-					Throw New Exception(131, ex)
+					Throw New Exception(Enums.ErrorCodes.DataLoader.AmazonRedshifteDataLoadLoopFailed, ex)
 				End If
 			End If
 		End Try
@@ -152,7 +152,7 @@ Public Module DataSourceAmazonRedShift
 	Public Function PreviewData(pDataLoadInfo As DataLoadInfo, ByRef pResult As DataLoaderResult) As DataTable
 		' MaxRows is nullable. Only Nothing falls back to 200, so a set value of 0 is passed
 		' through.
-		Return AmazonRedshiftHelper.GetDataTable(pDataLoadInfo, If(pDataLoadInfo.MaxRows, 200), pResult)
+		Return AmazonRedshiftHelper.GetDataTable(pDataLoadInfo, If(pDataLoadInfo.MaxRows, PREVIEW_ROW_COUNT), pResult)
 	End Function
 
 	Public Function GetTables(pDataLoadInfo As DataLoadInfo) As List(Of String)

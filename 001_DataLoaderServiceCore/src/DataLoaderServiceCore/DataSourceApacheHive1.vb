@@ -95,9 +95,9 @@ Public Module DataSourceApacheHive1
 			Else
 				dataLoader.Result.OutputLog.NewLine("Error in loading process.", True, FormattingOptions.None, False, False)
 				If dataLoader.DataLoadTable Is Nothing Then
-					Throw New Exception(128, ex)
+					Throw New Exception(Enums.ErrorCodes.DataLoader.ApacheHiveDataLoadInitializationFailed, ex)
 				Else
-					Throw New Exception(129, ex)
+					Throw New Exception(Enums.ErrorCodes.DataLoader.ApacheHiveDataLoadLoopFailed, ex)
 				End If
 			End If
 		End Try
@@ -116,7 +116,7 @@ Public Module DataSourceApacheHive1
 
 	Public Function PreviewData(pDataLoadInfo As DataLoadInfo, ByRef pResult As DataLoaderResult) As DataTable
 		' The default of 200 applies only when MaxRows is Nothing.
-		Return ApacheHive1Helper.GetDataTable(pDataLoadInfo, If(pDataLoadInfo.MaxRows, 200), pResult)
+		Return ApacheHive1Helper.GetDataTable(pDataLoadInfo, If(pDataLoadInfo.MaxRows, PREVIEW_ROW_COUNT), pResult)
 	End Function
 
 	Public Function GetTables(pDataLoadInfo As DataLoadInfo) As List(Of String)

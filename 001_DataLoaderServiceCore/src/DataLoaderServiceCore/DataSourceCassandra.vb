@@ -128,10 +128,10 @@ Public Module DataSourceCassandra
 
 			' The error code depends on whether DataLoadTable was set before the failure.
 			If dataLoader.DataLoadTable Is Nothing Then
-				Throw New Exception(125, ex)
+				Throw New Exception(Enums.ErrorCodes.DataLoader.CassandraDataLoadInitializationFailed, ex)
 			End If
 
-			Throw New Exception(126, ex)
+			Throw New Exception(Enums.ErrorCodes.DataLoader.CassandraDataLoadLoopFailed, ex)
 		End Try
 	End Function
 
@@ -152,7 +152,7 @@ Public Module DataSourceCassandra
 
 	Public Function PreviewData(pDataLoadInfo As DataLoadInfo, ByRef pResult As DataLoaderResult) As DataTable
 		' MaxRows falls back to 200 rows when it is unset.
-		Return CassandraHelper.GetDataTable(pDataLoadInfo, If(pDataLoadInfo.MaxRows, 200), pResult)
+		Return CassandraHelper.GetDataTable(pDataLoadInfo, If(pDataLoadInfo.MaxRows, PREVIEW_ROW_COUNT), pResult)
 	End Function
 
 	Public Function GetTables(pDataLoadInfo As DataLoadInfo) As List(Of String)

@@ -89,10 +89,10 @@ Public Module DataSourceLDAP
 			dataLoader.Result.OutputLog.NewLine("Error in loading process.", True)
 
 			If dataLoader.DataLoadTable Is Nothing Then
-				Throw New Exception(105, ex)
+				Throw New Exception(Enums.ErrorCodes.DataLoader.LDAPDataLoadInitializationFailed, ex)
 			End If
 
-			Throw New Exception(106, ex)
+			Throw New Exception(Enums.ErrorCodes.DataLoader.LDAPDataLoadLoopFailed, ex)
 		End Try
 	End Function
 
@@ -112,7 +112,7 @@ Public Module DataSourceLDAP
 		Dim dataTable As DataTable = Nothing
 		Using directoryEntry = CreateLdapDirectoryEntry(pDataLoadInfo)
 			Dim directorySearcher As New DirectorySearcher(directoryEntry) With {
-				.SizeLimit = If(pDataLoadInfo.MaxRows, 200)}
+				.SizeLimit = If(pDataLoadInfo.MaxRows, PREVIEW_ROW_COUNT)}
 			Using directorySearcher
 				If Not String.IsNullOrEmpty(pDataLoadInfo.LDAPFilter) Then
 					directorySearcher.Filter = pDataLoadInfo.LDAPFilter

@@ -125,10 +125,10 @@ Public Module DataSourceMongoDB
             dataLoader.Result.OutputLog.NewLine("Error in loading process.")
 
             If dataLoader.DataLoadTable Is Nothing Then
-                Throw New Exception("119", ex)
+                Throw New Exception(CStr(Enums.ErrorCodes.DataLoader.MongoDBDataLoadInitializationFailed), ex)
             End If
 
-            Throw New Exception("120", ex)
+            Throw New Exception(CStr(Enums.ErrorCodes.DataLoader.MongoDBDataLoadLoopFailed), ex)
 
         End Try
 
@@ -150,7 +150,7 @@ Public Module DataSourceMongoDB
 
     Public Function PreviewData(pDataLoadInfo As DataLoadInfo, ByRef pResult As DataLoaderResult) As DataTable
         ' When MaxRows is Nothing, the preview is capped at 200 rows.
-        Return MongoDBHelper.GetDataTable(pDataLoadInfo, If(pDataLoadInfo.MaxRows, 200), pResult)
+        Return MongoDBHelper.GetDataTable(pDataLoadInfo, If(pDataLoadInfo.MaxRows, PREVIEW_ROW_COUNT), pResult)
     End Function
 
     Public Function GetTables(pDataLoadInfo As DataLoadInfo) As List(Of String)

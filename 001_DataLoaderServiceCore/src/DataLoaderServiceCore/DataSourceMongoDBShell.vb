@@ -76,10 +76,10 @@ Public Module DataSourceMongoDBShell
 			dataLoader.Result.OutputLog.NewLine("Error in loading process.", True)
 
 			If dataLoader.DataLoadTable Is Nothing Then
-				Throw New Exception(119, ex)
+				Throw New Exception(Enums.ErrorCodes.DataLoader.MongoDBDataLoadInitializationFailed, ex)
 			End If
 
-			Throw New Exception(120, ex)
+			Throw New Exception(Enums.ErrorCodes.DataLoader.MongoDBDataLoadLoopFailed, ex)
 		End Try
 
 	End Function

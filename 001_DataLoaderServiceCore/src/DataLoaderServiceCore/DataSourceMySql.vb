@@ -106,9 +106,9 @@ Public Module DataSourceMySql
 
 			dataLoader.Result.OutputLog.NewLine("Error in loading process.", True)
 			If dataLoader.DataLoadTable Is Nothing Then
-				Throw New Exception(CStr(107), ex)
+				Throw New Exception(CStr(Enums.ErrorCodes.DataLoader.MySQLDataLoadInitializationFailed), ex)
 			Else
-				Throw New Exception(CStr(108), ex)
+				Throw New Exception(CStr(Enums.ErrorCodes.DataLoader.MySQLDataLoadLoopFailed), ex)
 			End If
 		End Try
 	End Function
@@ -139,7 +139,7 @@ Public Module DataSourceMySql
 
 	Public Function PreviewData(pDataLoadInfo As DataLoadInfo, ByRef pResult As DataLoaderResult) As DataTable
 		' With no MaxRows the preview is capped at 200 rows.
-		Return [Global].MySqlHelper.GetDataTable(pDataLoadInfo, If(pDataLoadInfo.MaxRows, 200), pResult)
+		Return [Global].MySqlHelper.GetDataTable(pDataLoadInfo, If(pDataLoadInfo.MaxRows, PREVIEW_ROW_COUNT), pResult)
 	End Function
 
 	Public Function GetTables(pDataLoadInfo As DataLoadInfo) As List(Of String)

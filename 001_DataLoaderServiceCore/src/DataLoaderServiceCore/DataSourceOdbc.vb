@@ -84,9 +84,9 @@ Public Module DataSourceOdbc
 
 			dataLoader.Result.OutputLog.NewLine("Error in loading process.", True)
 			If dataLoader.DataLoadTable Is Nothing Then
-				Throw New Exception(CStr(109), ex)
+				Throw New Exception(CStr(Enums.ErrorCodes.DataLoader.ODBCDataLoadInitializationFailed), ex)
 			Else
-				Throw New Exception(CStr(110), ex)
+				Throw New Exception(CStr(Enums.ErrorCodes.DataLoader.ODBCDataLoadLoopFailed), ex)
 			End If
 		End Try
 	End Function
@@ -112,7 +112,7 @@ Public Module DataSourceOdbc
 			' no MaxRows the preview is capped at 200 rows.
 			Using mySqlCmd As New OdbcCommand(pDataLoadInfo.Query, odbcCon) With {.CommandTimeout = CInt(pDataLoadInfo.CommandTimeout)}
 				DataLoadHelper.TryOpenConnection(odbcCon)
-				Return DataLoadHelper.GetDataTableFromCommand(mySqlCmd, If(pDataLoadInfo.MaxRows, 200), pResult, True)
+				Return DataLoadHelper.GetDataTableFromCommand(mySqlCmd, If(pDataLoadInfo.MaxRows, PREVIEW_ROW_COUNT), pResult, True)
 			End Using
 		End Using
 	End Function

@@ -120,10 +120,10 @@ Public Module DataSourceOracle
             dataLoader.Result.OutputLog.NewLine("Error in loading process.")
 
             If dataLoader.DataLoadTable Is Nothing Then
-                Throw New Exception("111", ex)
+                Throw New Exception(CStr(Enums.ErrorCodes.DataLoader.OracleDataLoadInitializationFailed), ex)
             End If
 
-            Throw New Exception("112", ex)
+            Throw New Exception(CStr(Enums.ErrorCodes.DataLoader.OracleDataLoadLoopFailed), ex)
 
         End Try
 
@@ -159,7 +159,7 @@ Public Module DataSourceOracle
 
     Public Function PreviewData(pDataLoadInfo As DataLoadInfo, ByRef pResult As DataLoaderResult) As DataTable
         ' When MaxRows is Nothing, the preview is limited to 200 rows.
-        Return OracleHelper.GetDataTable(pDataLoadInfo, If(pDataLoadInfo.MaxRows, 200), pResult)
+        Return OracleHelper.GetDataTable(pDataLoadInfo, If(pDataLoadInfo.MaxRows, PREVIEW_ROW_COUNT), pResult)
     End Function
 
     Public Function GetTables(pDataLoadInfo As DataLoadInfo) As List(Of String)

@@ -175,10 +175,10 @@ Public Module DataSourcePostgreSQL
             dataLoader.Result.OutputLog.NewLine("Error in loading process.")
 
             If dataLoader.DataLoadTable Is Nothing Then
-                Throw New Exception("123", ex)
+                Throw New Exception(CStr(Enums.ErrorCodes.DataLoader.PostgreSQLDataLoadInitializationFailed), ex)
             End If
 
-            Throw New Exception("124", ex)
+            Throw New Exception(CStr(Enums.ErrorCodes.DataLoader.PostgreSQLDataLoadLoopFailed), ex)
 
         End Try
 
@@ -212,7 +212,7 @@ Public Module DataSourcePostgreSQL
 
     Public Function PreviewData(pDataLoadInfo As DataLoadInfo, ByRef pResult As DataLoaderResult) As DataTable
         ' When MaxRows is Nothing, the preview is limited to 200 rows.
-        Return PostgreSqlHelper.GetDataTable(pDataLoadInfo, If(pDataLoadInfo.MaxRows, 200), pResult, False)
+        Return PostgreSqlHelper.GetDataTable(pDataLoadInfo, If(pDataLoadInfo.MaxRows, PREVIEW_ROW_COUNT), pResult, False)
     End Function
 
     Public Function GetTables(pDataLoadInfo As DataLoadInfo) As List(Of String)

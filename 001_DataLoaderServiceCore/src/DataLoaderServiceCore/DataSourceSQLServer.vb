@@ -118,11 +118,11 @@ Public Module DataSourceSQLServer
 
       If dataLoader.DataLoadTable Is Nothing Then
 
-        Throw New Exception(CStr(113), ex)
+        Throw New Exception(CStr(Enums.ErrorCodes.DataLoader.SQLServerDataLoadInitializationFailed), ex)
 
       End If
 
-      Throw New Exception(CStr(114), ex)
+      Throw New Exception(CStr(Enums.ErrorCodes.DataLoader.SQLServerDataLoadLoopFailed), ex)
 
     End Try
   End Function
@@ -180,7 +180,7 @@ Public Module DataSourceSQLServer
 
   Public Function PreviewData(pDataLoadInfo As DataLoadInfo, ByRef pResult As DataLoaderResult) As DataTable
     ' MaxRows is nullable. When it is Nothing, the preview is limited to 200 rows.
-    Return [Global].SqlServerHelper.GetDataTable(pDataLoadInfo, If(pDataLoadInfo.MaxRows, 200), pResult)
+    Return [Global].SqlServerHelper.GetDataTable(pDataLoadInfo, If(pDataLoadInfo.MaxRows, PREVIEW_ROW_COUNT), pResult)
   End Function
 
   Public Function GetTables(pDataLoadInfo As DataLoadInfo) As List(Of String)

@@ -183,7 +183,7 @@ Public Class Socket
                             ' Code 150 comes from the registration reply. The function returns
                             ' False straight away, without the stop and pause below and without
                             ' further attempts.
-                            Case 150
+                            Case Enums.ErrorCodes.DataLoader.SecurityTokenAlreadyUsed
                                 LogWindowsEvent("Security token is already used by another DataLoader.", , EventLogEntryType.Error)
                                 MachineInfo.SetTokenValidFlag(False)
                                 Return False
@@ -394,7 +394,7 @@ Public Class Socket
             If _Updating Then
                 Try
                     WebServiceRequest("DataLoader/ReportFailure", "POST", requestInfo.TalvoLioSessionKey,
-                                      pContent:=New With {requestInfo.JobWorkerTaskRecId, .Message = "DataLoader is currently auto-updating. Please try again in a minute.", .ErrorCode = 127, .Details = Nothing})
+                                      pContent:=New With {requestInfo.JobWorkerTaskRecId, .Message = "DataLoader is currently auto-updating. Please try again in a minute.", .ErrorCode = Enums.ErrorCodes.DataLoader.CannotProcessDataBecauseAutoUpdating, .Details = Nothing})
                 Catch exc As Exception
                     LogWindowsEvent("Error sending updating status.", exc, EventLogEntryType.Error)
                 End Try
@@ -405,7 +405,7 @@ Public Class Socket
             If Not MachineInfo.HasToken OrElse Not MachineInfo.IsTokenValid Then
                 Try
                     WebServiceRequest("DataLoader/ReportFailure", "POST", requestInfo.TalvoLioSessionKey,
-                                  pContent:=New With {requestInfo.JobWorkerTaskRecId, .Message = "DataLoader security token is not valid.", .ErrorCode = 118, .Details = Nothing})
+                                  pContent:=New With {requestInfo.JobWorkerTaskRecId, .Message = "DataLoader security token is not valid.", .ErrorCode = Enums.ErrorCodes.DataLoader.TokenIsNotValid, .Details = Nothing})
                 Catch exc As Exception
                     LogWindowsEvent("Error sending invalid token status.", exc, EventLogEntryType.Error)
                 End Try
