@@ -22,7 +22,7 @@ Public Class DataLoaderJobTests
 	End Function
 
 	<Fact>
-	Public Sub D1_StartsRegistersAndReportsStatus()
+	Public Sub StartsRegistersAndReportsStatus()
 		Dim status As JToken = F.Admin("status", Nothing)
 		Assert.Contains(status("registrations"), Function(r) CStr(r("Token")) = DataLoaderFixture.Token)
 		Dim answer = F.Run("Status", DataLoaderFixture.PgInfo(), "GetStatusCallback")
@@ -32,7 +32,7 @@ Public Class DataLoaderJobTests
 	<Theory>
 	<InlineData("postgresql")>
 	<InlineData("amazonredshift")>
-	Public Sub D2_LoadData_SendsEveryRowAndReportsSuccess(source As String)
+	Public Sub LoadData_SendsEveryRowAndReportsSuccess(source As String)
 		Dim table = "people_" & source
 		Dim answer = LoadData(DataLoaderFixture.PgInfo("DataConnectionType", source, "DataLoadTable", table), "ReportSuccess")
 		Assert.NotNull(answer)
@@ -42,14 +42,14 @@ Public Class DataLoaderJobTests
 	End Sub
 
 	<Fact>
-	Public Sub D2_LoadData_BadQueryReportsFailure()
+	Public Sub LoadData_BadQueryReportsFailure()
 		Dim answer = LoadData(DataLoaderFixture.PgInfo("Query", "SELECT * FROM no_such_table", "DataLoadTable", "bad_query"), "ReportFailure")
 		Assert.NotNull(answer)
 		Assert.Equal(123, CInt(answer("ExitCode")))
 	End Sub
 
 	<Fact>
-	Public Sub D2_LoadData_RepeatedTableIsDropped()
+	Public Sub LoadData_RepeatedTableIsDropped()
 		Assert.NotNull(LoadData(DataLoaderFixture.PgInfo("Query", "SELECT 1 AS one", "DataLoadTable", "repeat_me"), "ReportSuccess"))
 		Dim request As JToken = F.Admin("run", DataLoaderFixture.PgInfo("Query", "SELECT 1 AS one", "DataLoadTable", "repeat_me"), "method=LoadData")
 		Assert.NotNull(F.WaitAnswer($"request={request("guid")}&endpoint=AcknowledgeDataLoad", 30))
@@ -58,14 +58,14 @@ Public Class DataLoaderJobTests
 	End Sub
 
 	<Fact>
-	Public Sub D3_TestConnection_GoodAndWrongPassword()
+	Public Sub TestConnection_GoodAndWrongPassword()
 		Assert.Equal("Success", CStr(F.Run("TestConnection", DataLoaderFixture.PgInfo(), "TestDataConnectionCallback")("Message")))
 		Dim wrong = F.Run("TestConnection", DataLoaderFixture.PgInfo("AuthPassword", "wrong"), "TestDataConnectionCallback")
 		Assert.NotEqual("Success", CStr(wrong("Message")))
 	End Sub
 
 	<Fact>
-	Public Sub D4_GetServers_ListsNoneForASourceWithoutEnumeration()
+	Public Sub GetServers_ListsNoneForASourceWithoutEnumeration()
 		' Only the sqlserver source enumerates servers; the others answer success with an empty list.
 		Dim answer = F.Run("GetServers", DataLoaderFixture.PgInfo(), "GetServersCallback")
 		Assert.Equal("Success", CStr(answer("Message")))
@@ -73,27 +73,27 @@ Public Class DataLoaderJobTests
 	End Sub
 
 	<Fact>
-	Public Sub D5_GetDatabases()
+	Public Sub GetDatabases()
 		Dim answer = F.Run("GetDatabases", DataLoaderFixture.PgInfo(), "GetDatabasesCallback")
 		Assert.Contains("dltest", answer("Databases").Values(Of String)())
 	End Sub
 
 	<Fact>
-	Public Sub D6_GetTablesAndColumns()
+	Public Sub GetTablesAndColumns()
 		Assert.Contains("""public"".""people""", F.Run("GetTables", DataLoaderFixture.PgInfo(), "GetTablesCallback")("Tables").Values(Of String)())
 		Dim columns = F.Run("GetTableColumns", DataLoaderFixture.PgInfo("Table", "public.people"), "GetTableColumnsCallback")("DataTableColumnInfos")
 		Assert.Equal({"id", "name", "born", "salary"}, columns.Select(Function(c) CStr(c("ColumnName"))).ToArray())
 	End Sub
 
 	<Fact>
-	Public Sub D7_PreviewData_StopsAtMaxRows()
+	Public Sub PreviewData_StopsAtMaxRows()
 		Dim answer = F.Run("PreviewData", DataLoaderFixture.PgInfo("MaxRows", 3), "PreviewDataCallback")
 		Dim table As JToken = JObject.Parse(CStr(answer("Data"))).First.First
 		Assert.Equal(3, table("Columns")(0)("Data").Count())
 	End Sub
 
 	<Fact>
-	Public Sub D8_Logs()
+	Public Sub Logs()
 		LoadData(DataLoaderFixture.PgInfo("Query", "SELECT 2 AS two", "DataLoadTable", "for_the_log"), "ReportSuccess")
 		Assert.Contains(F.Run("GetLog", DataLoaderFixture.PgInfo(), "GetLogCallback")("Entries"), Function(e) CStr(e("Type")) = "postgresql" AndAlso CStr(e("Status")) = "ok")
 		Assert.Contains("Data Loader is now ready and listening.", CStr(F.Run("GetSystemLog", DataLoaderFixture.PgInfo(), "GetSystemLogCallback")("MessageRest")))
@@ -101,7 +101,7 @@ Public Class DataLoaderJobTests
 	End Sub
 
 	<Fact>
-	Public Sub D9_AbortUnknownTaskAndConnectionCheck()
+	Public Sub AbortUnknownTaskAndConnectionCheck()
 		F.Admin("push", "[424243]", "method=AbortTask")
 		Dim abort = F.WaitAnswer("job=424243&endpoint=ReportFailure", 30)
 		Assert.Equal(4, CInt(abort("ErrorCode")))
@@ -111,7 +111,7 @@ Public Class DataLoaderJobTests
 	End Sub
 
 	<Fact>
-	Public Sub D10_SecondaryTokens_AddListRemove()
+	Public Sub SecondaryTokens_AddListRemove()
 		Dim token = Guid.NewGuid().ToString()
 		F.Admin("tokens", Nothing, "add=" & token)
 		Dim info = $"{{""AuthPassword"":""{token}""}}"
@@ -122,7 +122,7 @@ Public Class DataLoaderJobTests
 	End Sub
 
 	<Fact>
-	Public Sub D11_SingleSignOn_BindsAgainstLdap()
+	Public Sub SingleSignOn_BindsAgainstLdap()
 		Dim good = SingleSignOn("secret")
 		Assert.True(CBool(good("IsAuthenticated")))
 		Assert.Equal({"John", "Doe", "jdoe@example.org"}, {CStr(good("FirstName")), CStr(good("LastName")), CStr(good("Email"))})
@@ -165,7 +165,7 @@ Public Class DataLoaderTokenTests
 	End Sub
 
 	<Fact>
-	Public Sub D1_NoticesAnInvalidToken()
+	Public Sub NoticesAnInvalidToken()
 		Dim connection As String = F.Admin("status", Nothing)("registrations").Last()("ConnectionId")
 		F.Admin("tokens", Nothing, "remove=" & DataLoaderFixture.Token)
 		Dim request As JToken = F.Admin("run", DataLoaderFixture.PgInfo(), "method=LoadData")
@@ -186,7 +186,7 @@ Public Class DataLoaderUpdateTests
 	End Sub
 
 	<Fact>
-	Public Sub D9_Update_RunsTheUpdaterFromACopyOfTheService()
+	Public Sub Update_RunsTheUpdaterFromACopyOfTheService()
 		Dim tmp = Path.Combine(F.WorkDir, "loader", "_tmp")
 		F.Admin("push", "[]", "method=Update")
 		Assert.True(SpinWait.SpinUntil(Function() F.LoaderOutput.Any(Function(l) l.StartsWith($"DataLoaderServiceUpdater stand-in ran from {tmp}{Path.DirectorySeparatorChar}")), 30000))

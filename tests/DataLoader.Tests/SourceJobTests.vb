@@ -53,7 +53,7 @@ Public Class SourceJobTests
 	<InlineData("mysql", 5)>
 	<InlineData("odbc", 5)>
 	<InlineData("ldap", 1)>
-	Public Sub D2_LoadData_RowsArrive(source As String, count As Integer)
+	Public Sub LoadData_RowsArrive(source As String, count As Integer)
 		Dim table = "src_" & source
 		Dim answer = LoadData(Info(source, "DataLoadTable", table), "ReportSuccess")
 		Assert.NotNull(answer)
@@ -64,7 +64,7 @@ Public Class SourceJobTests
 	End Sub
 
 	<Fact>
-	Public Sub MySql_D2_BadQueryReportsTheMySqlFailure()
+	Public Sub MySql_BadQueryReportsTheMySqlFailure()
 		Dim answer = LoadData(Info("mysql", "Query", "SELECT * FROM no_such_table", "DataLoadTable", "src_bad"), "ReportFailure")
 		Assert.Equal(107, CInt(answer("ExitCode")))
 		Assert.Contains("no_such_table' doesn't exist", CStr(answer("Log")))
@@ -74,7 +74,7 @@ Public Class SourceJobTests
 	<InlineData("mysql", "AuthPassword", "wrong", "Access denied")>
 	<InlineData("odbc", "ConnectionStringParameters", "UID=dltest;PWD=wrong", "An unknown error occurred while testing the connection. 205")>
 	<InlineData("ldap", "AuthPassword", "wrong", "Invalid Credentials")>
-	Public Sub D3_TestConnection_GoodAndWrongPassword(source As String, field As String, wrong As String, message As String)
+	Public Sub TestConnection_GoodAndWrongPassword(source As String, field As String, wrong As String, message As String)
 		Assert.Equal("Success", CStr(F.Run("TestConnection", Info(source), "TestDataConnectionCallback")("Message")))
 		Dim answer = CStr(F.Run("TestConnection", Info(source, field, wrong), "TestDataConnectionCallback")("Message"))
 		Assert.NotEqual("Success", answer)
@@ -84,7 +84,7 @@ Public Class SourceJobTests
 	<Theory>
 	<InlineData("mysql", "`dltest`.`src9`", "dltest")>
 	<InlineData("odbc", "src9", Nothing)>
-	Public Sub D5_D6_D7_ListsAndPreview(source As String, table As String, database As String)
+	Public Sub ListsDatabasesTablesAndPreview(source As String, table As String, database As String)
 		If database IsNot Nothing Then Assert.Contains(database, F.Run("GetDatabases", Info(source), "GetDatabasesCallback")("Databases").Values(Of String)())
 		Assert.Contains(table, F.Run("GetTables", Info(source), "GetTablesCallback")("Tables").Values(Of String)())
 		Dim columns = F.Run("GetTableColumns", Info(source, "Table", "src9"), "GetTableColumnsCallback")("DataTableColumnInfos")
@@ -94,13 +94,13 @@ Public Class SourceJobTests
 	End Sub
 
 	<Fact>
-	Public Sub Ldap_D7_PreviewReadsTheEntries()
+	Public Sub Ldap_PreviewReadsTheEntries()
 		Dim preview As JToken = JObject.Parse(CStr(F.Run("PreviewData", Info("ldap"), "PreviewDataCallback")("Data"))).First.First
 		Assert.Contains(preview("Columns"), Function(c) CStr(c("Header")("Name")) = "mail" AndAlso c("Data").Values(Of String)().Contains("jdoe@example.org"))
 	End Sub
 
 	<Fact>
-	Public Sub ApacheHive1_D3_ReportsTheProviderLicenceRefusal()
+	Public Sub ApacheHive1_ReportsTheProviderLicenceRefusal()
 		Dim info = JObject.FromObject(New With {.DataConnectionType = "apachehive1", .Server = "127.0.0.1", .Port = 1, .AuthUser = "u", .AuthPassword = "p", .Database = "db", .ConnectionTimeout = 5})
 		Dim answer = CStr(F.Run("TestConnection", info.ToString(), "TestDataConnectionCallback")("Message"))
 		Assert.Contains("Could not find a valid license", answer)
