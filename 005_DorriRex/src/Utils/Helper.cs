@@ -33,16 +33,6 @@ namespace DorriRex.Utils
         {
             try
             {
-                // The first check is a fast path for factories already built; the same lookup is
-                // repeated under the lock before building so two callers racing on a new name build
-                // only one factory.
-                lock (PayrollDBLock)
-                if (PayrollDbSessionFactoryDictionary?.ContainsKey(dbContext.PayrollDatabaseName) ?? false)
-                {
-                    var dbFactoryDict = PayrollDbSessionFactoryDictionary.First(x => x.Key == dbContext.PayrollDatabaseName);
-                    return dbFactoryDict.Value;
-                }
-
                 lock (PayrollDBLock)
                 {
                     if (PayrollDbSessionFactoryDictionary == null)
@@ -51,8 +41,8 @@ namespace DorriRex.Utils
                     }
 
                     ISessionFactory existingFactory;
-                    // Second check under the lock: another thread may have added this name between
-                    // the first check and acquiring the lock again.
+                    // Looked up under the lock, so two callers racing on a new name build only one
+                    // factory.
                     if (PayrollDbSessionFactoryDictionary.TryGetValue(dbContext.PayrollDatabaseName, out existingFactory))
                     {
                         return existingFactory;
@@ -133,13 +123,6 @@ namespace DorriRex.Utils
         {
             if (!string.IsNullOrEmpty(dbContext.CommonDatabaseName))
             {
-                lock (CommonDBLock)
-                if (CommonDbSessionFactoryDictionary?.ContainsKey(dbContext.CommonDatabaseName) ?? false)
-                {
-                    var dbFactoryDict = CommonDbSessionFactoryDictionary.First(x => x.Key == dbContext.CommonDatabaseName);
-                    return dbFactoryDict.Value;
-                }
-
                 lock (CommonDBLock)
                 {
                     if (CommonDbSessionFactoryDictionary == null)
