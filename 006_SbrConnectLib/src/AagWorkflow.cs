@@ -55,7 +55,7 @@ namespace SbrConnectLib
                 {
                     // The update service types go to SubmitUpdate, which makes the payload builder
                     // produce an update.
-                    if (sbrheaderrec.ServiceType == "PAYEVNT0003U" || sbrheaderrec.ServiceType == "PAYEVNT0004U")
+                    if (sbrheaderrec.ServiceType.TrimEnd() == "PAYEVNT0003U" || sbrheaderrec.ServiceType.TrimEnd() == "PAYEVNT0004U")
                     {
                         return SuperChoiceServiceTypes.SubmitUpdate;
                     }
