@@ -46,6 +46,7 @@ Public Module DataHelper
                     pResult.ExitCode = Enums.ErrorCodes.DataLoader.WritingDataToWebServiceFailed
                     Throw
                 Else
+                    If webEx IsNot Nothing AndAlso webEx.Response IsNot Nothing Then webEx.Response.Close()
                     Threading.Thread.Sleep(60000)
                 End If
             End Try
@@ -168,10 +169,10 @@ Public Module DataHelper
             ' The lock lets only one caller wait for a free slot at a time. The count is
             ' incremented before the worker starts, so the slot is reserved.
             SyncLock _SyncLock
-                If Not CanStartNewThread() Then
+                Do While Not CanStartNewThread()
                     _ARE.WaitOne()
                     _ARE.Reset()
-                End If
+                Loop
                 Interlocked.Increment(ThreadCount)
             End SyncLock
             Dim worker = New BackgroundWorker
@@ -208,8 +209,8 @@ Public Module DataHelper
         End Sub
 
         Public Sub WaitUntilFinished()
+            _MRE.Reset()
             If Interlocked.Read(ThreadCount) > 0 Then
-                _MRE.Reset()
                 _MRE.WaitOne()
             End If
             If [Error] IsNot Nothing Then Throw [Error]
