@@ -429,7 +429,12 @@ Public Class DataLoader
                 lPelneliaTable = PelneliaTable.FromDataTable(lData)
             End If
         Catch ex As Exception
-            WebServiceRequest("DataLoader/PreviewDataErrorCallback", "POST", New With {DataLoadInfo.TalvoLioSessionKey, DataLoadInfo.TalvoLioHubRequestId, ex.Message})
+            Try
+                WebServiceRequest("DataLoader/PreviewDataErrorCallback", "POST", New With {DataLoadInfo.TalvoLioSessionKey, DataLoadInfo.TalvoLioHubRequestId, ex.Message})
+            Catch ex2 As Exception
+                Logging.Server.AddLogEntry(DataLoadInfo.TalvoLioSessionKey, "Error sending result of DataPreviewError.", ex2, LogSeverity.Error)
+                LogWindowsEvent("GetDataPreview (error) result was not sent to TalvoLio.", ex2, Diagnostics.EventLogEntryType.Error)
+            End Try
             Return
         End Try
 
@@ -447,8 +452,8 @@ Public Class DataLoader
             Try
                 WebServiceRequest("DataLoader/PreviewDataErrorCallback", "POST", New With {DataLoadInfo.TalvoLioSessionKey, DataLoadInfo.TalvoLioHubRequestId, ex.Message})
             Catch ex2 As Exception
-                Logging.Server.AddLogEntry(DataLoadInfo.TalvoLioSessionKey, "Error sending result of DataPreviewError.", ex, LogSeverity.Error)
-                LogWindowsEvent("GetDataPreview (error) result was not sent to TalvoLio.", ex, Diagnostics.EventLogEntryType.Error)
+                Logging.Server.AddLogEntry(DataLoadInfo.TalvoLioSessionKey, "Error sending result of DataPreviewError.", ex2, LogSeverity.Error)
+                LogWindowsEvent("GetDataPreview (error) result was not sent to TalvoLio.", ex2, Diagnostics.EventLogEntryType.Error)
             End Try
         End Try
     End Sub
@@ -517,7 +522,7 @@ Public Class DataLoader
                             ' The message starts two characters past the second ']', which skips
                             ' the "] " separator. In "[t] [info] hello" the second ']' is at index
                             ' 9, so the substring starts at 11 and gives "hello".
-                            lItem.Message = lLines(lIt).Substring(lLines(lIt).IndexOf("]", lLines(lIt).IndexOf("]") + 1) + 2)
+                            lItem.Message = lLines(lIt).Substring(Math.Min(lLines(lIt).IndexOf("]", lLines(lIt).IndexOf("]") + 1) + 2, lLines(lIt).Length))
                             lEntries.Add(lItem)
                             If lEntries.Count = 300 Then Exit For
                         End If
