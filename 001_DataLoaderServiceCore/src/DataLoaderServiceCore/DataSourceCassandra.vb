@@ -78,7 +78,7 @@ Public Module DataSourceCassandra
 										values(j + 1) = reader(j).ToDateTimeOffset
 									ElseIf reader.GetFieldType(j) Is GetType(LocalTime) Then
 										Dim _localTime = CType(reader(j), LocalTime)
-										values(j + 1) = TimeSpan.FromMilliseconds(_localTime.TotalNanoseconds / 1000)
+										values(j + 1) = TimeSpan.FromMilliseconds(_localTime.TotalNanoseconds / 1000000)
 									Else
 										values(j + 1) = reader(j)
 									End If
@@ -139,6 +139,7 @@ Public Module DataSourceCassandra
 		Try
 			CassandraHelper.TestConnection(pDataLoadInfo)
 		Catch ex As AuthenticationException
+			Throw
 		Catch ex As DriverException
 			' Warning already logged
 			Throw
@@ -159,6 +160,7 @@ Public Module DataSourceCassandra
 		Try
 			Return CassandraHelper.GetTables(pDataLoadInfo)
 		Catch ex As AuthenticationException
+			Throw
 		Catch ex As DriverException
 			' Warning already logged
 			Throw
@@ -172,6 +174,7 @@ Public Module DataSourceCassandra
 		Try
 			Return CassandraHelper.GetTableColumns(pDataLoadInfo)
 		Catch ex As AuthenticationException
+			Throw
 		Catch ex As DriverException
 			' Warning already logged
 			Throw
