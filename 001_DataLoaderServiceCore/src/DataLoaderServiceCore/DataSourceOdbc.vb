@@ -139,22 +139,30 @@ Public Module DataSourceOdbc
 				End If
 			End If
 
+			Dim parentKey As Microsoft.Win32.RegistryKey = selectKey
 			selectKey = selectKey.OpenSubKey("SOFTWARE")
+			parentKey.Close()
 			If selectKey Is Nothing Then
 				Throw New Exception("SOFTWARE node not found.")
 			End If
 
+			parentKey = selectKey
 			selectKey = selectKey.OpenSubKey("ODBC")
+			parentKey.Close()
 			If selectKey Is Nothing Then
 				Throw New Exception("ODBC node not found.")
 			End If
 
+			parentKey = selectKey
 			selectKey = selectKey.OpenSubKey("ODBC.INI")
+			parentKey.Close()
 			If selectKey Is Nothing Then
 				Throw New Exception("ODBC.INI node not found.")
 			End If
 
+			parentKey = selectKey
 			selectKey = selectKey.OpenSubKey("ODBC Data Sources")
+			parentKey.Close()
 			' A missing "ODBC Data Sources" key yields an empty list, while missing parent keys
 			' throw.
 			If selectKey IsNot Nothing Then
