@@ -113,7 +113,7 @@ Public Class MachineInfo
     Else
       Dim lTokenString As String = DirectCast(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\TalvoLio\DataLoaderService", "SecondaryTokens", ""), String)
 
-      Dim lTokens As String() = lTokenString.Split(";")
+      Dim lTokens As String() = If(lTokenString, String.Empty).Split(";")
 
       Return lTokens.Where(Function(t) As Boolean
                              Return Not String.IsNullOrEmpty(t)
