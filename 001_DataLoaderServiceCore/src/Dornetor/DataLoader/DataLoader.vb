@@ -104,6 +104,13 @@ Namespace Dornetor.DataLoader
 
                 Result.OutputLog.NewLine($"Data transfer process completed ({LogBuilder.FormatTimeSpan(sw.Elapsed)}).", FormattingOptions.None, True, False, False)
             Catch e As Exception
+                ' Upload batches already started are allowed to finish before the failure is
+                ' reported.
+                Try
+                    WaitUntilFinished()
+                Catch
+                End Try
+
                 ' One wrapping layer is removed, so the real cause decides the exit code and
                 ' message.
                 If e.InnerException IsNot Nothing AndAlso
@@ -112,10 +119,12 @@ Namespace Dornetor.DataLoader
                 End If
 
                 Dim ie As DornetorException = TryCast(e, DornetorException)
+                Dim parsedCode As Integer
                 If ie IsNot Nothing Then
                     Result.ExitCode = ie.ErrorCode
                     Result.OutputLog.NewLine(e.Message, FormattingOptions.Bold, True, False, False)
-                ElseIf Integer.TryParse(e.Message, Result.ExitCode) AndAlso Result.ExitCode <> 0 Then
+                ElseIf Integer.TryParse(e.Message, parsedCode) AndAlso parsedCode <> 0 Then
+                    Result.ExitCode = parsedCode
                     Result.OutputLog.NewLine(ErrorCodes.GetMessage(Result.ExitCode), FormattingOptions.Bold, True, False, False)
                 ElseIf _MustAbort Then
                     Result.ExitCode = 4
@@ -250,10 +259,10 @@ Namespace Dornetor.DataLoader
             ' only one caller at a time wait for a slot.
             SyncLock _SyncLock
                 ' At full capacity, the caller waits until a finishing worker signals _ARE.
-                If Not CanStartNewThread() Then
+                Do While Not CanStartNewThread()
                     _ARE.WaitOne()
                     _ARE.Reset()
-                End If
+                Loop
                 Interlocked.Increment(_ThreadCount)
             End SyncLock
 
@@ -301,8 +310,8 @@ Namespace Dornetor.DataLoader
         End Function
 
         Public Sub WaitUntilFinished()
+            _MRE.Reset()
             If Interlocked.Read(_ThreadCount) > 0 Then
-                _MRE.Reset()
                 _MRE.WaitOne()
             End If
 
@@ -764,8 +773,8 @@ Namespace Dornetor.DataLoader
                                                                                      .RequestId = Me.DataLoadInfo.TalvoLioHubRequestId,
                                                                                      .Result = ex.Message})
                 Catch ex2 As Exception
-                    Logging.Server.AddLogEntry(DataLoadInfo.TalvoLioSessionKey, "Error sending result of DataPreviewError.", ex, 3)
-                    Core.LogWindowsEvent("GetDataPreview (error) result was not sent to TalvoLio.", ex, EventLogEntryType.Error)
+                    Logging.Server.AddLogEntry(DataLoadInfo.TalvoLioSessionKey, "Error sending result of DataPreviewError.", ex2, 3)
+                    Core.LogWindowsEvent("GetDataPreview (error) result was not sent to TalvoLio.", ex2, EventLogEntryType.Error)
                 End Try
             End Try
         End Sub
@@ -859,7 +868,7 @@ Namespace Dornetor.DataLoader
 
                     For i = appLog.Count - 1 To 0 Step -1
                         Dim log As EventLogEntry = appLog(i)
-                        If log.Source = source_name Or log.Source = ".NET Runtime" Then
+                        If log.Source = source_name OrElse (log.Source = ".NET Runtime" AndAlso log.Message.Contains(search_name)) Then
                             Dim logEntry As New DataLoaderSystemLogEntry()
                             logEntry.Date = log.TimeGenerated.ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ss.fffffffZ")
                             logEntry.Source = log.Source
