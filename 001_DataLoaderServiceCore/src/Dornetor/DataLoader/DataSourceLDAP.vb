@@ -36,7 +36,10 @@ Namespace Dornetor.DataLoader
 
                     ' The full search result is read into memory here. The batching below only
                     ' splits rows that are already loaded.
-                    Dim dt As DataTable = dirSearcher.FindAll().ToDataTable()
+                    Dim dt As DataTable
+                    Using searchResults As SearchResultCollection = dirSearcher.FindAll()
+                        dt = searchResults.ToDataTable()
+                    End Using
                     dataLoader.Result.OutputLog.WriteElapsedTime()
 
                     Dim initializeParams As InitializeDataLoadParameters = New InitializeDataLoadParameters() With {.TableMetaData = DataLoadHelper.GetTableMetaData(dt)}
@@ -111,7 +114,9 @@ Namespace Dornetor.DataLoader
                             dirSearcher.PropertiesToLoad.Add(ldapFieldName)
                         Next
                     End If
-                    Return dirSearcher.FindAll().ToDataTable()
+                    Using searchResults As SearchResultCollection = dirSearcher.FindAll()
+                        Return searchResults.ToDataTable()
+                    End Using
                 End Using
             End Using
         End Function
