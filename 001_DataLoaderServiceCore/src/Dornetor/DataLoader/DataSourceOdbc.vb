@@ -88,21 +88,21 @@ Public Module DataSourceOdbc
                     Throw New DornetorException("LocalMachine(64) not found.")
                 End If
             End If
-            ' Each step replaces rkData with the child key. A missing node throws a
-            ' DornetorException naming it, and that exception is logged and rethrown below.
-            rkData = rkData.OpenSubKey("SOFTWARE")
+            ' Each step replaces rkData with the child key and closes the parent. A missing node
+            ' throws a DornetorException naming it, and that exception is logged and rethrown below.
+            rkData = OpenSubKeyAndCloseParent(rkData, "SOFTWARE")
             If rkData Is Nothing Then
                 Throw New DornetorException("SOFTWARE node not found.")
             End If
-            rkData = rkData.OpenSubKey("ODBC")
+            rkData = OpenSubKeyAndCloseParent(rkData, "ODBC")
             If rkData Is Nothing Then
                 Throw New DornetorException("ODBC node not found.")
             End If
-            rkData = rkData.OpenSubKey("ODBC.INI")
+            rkData = OpenSubKeyAndCloseParent(rkData, "ODBC.INI")
             If rkData Is Nothing Then
                 Throw New DornetorException("ODBC.INI node not found.")
             End If
-            rkData = rkData.OpenSubKey("ODBC Data Sources")
+            rkData = OpenSubKeyAndCloseParent(rkData, "ODBC Data Sources")
             ' A missing "ODBC Data Sources" key is not an error and returns an empty list. The
             ' value names there are the DSN names.
             If rkData IsNot Nothing Then
@@ -124,6 +124,14 @@ Public Module DataSourceOdbc
         End Try
 
         Return dataSourcesName
+    End Function
+
+    Private Function OpenSubKeyAndCloseParent(parent As Microsoft.Win32.RegistryKey, name As String) As Microsoft.Win32.RegistryKey
+        Try
+            Return parent.OpenSubKey(name)
+        Finally
+            parent.Close()
+        End Try
     End Function
 
     Public Function GetTables(pDataLoadInfo As DataLoadInfo) As List(Of String)
