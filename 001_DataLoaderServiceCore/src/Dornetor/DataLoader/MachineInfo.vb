@@ -130,7 +130,7 @@ Public Class MachineInfo
         Else
             ' A missing value gives the "" default. Splitting "" produces one empty entry, which
             ' the filter below drops, so the result is an empty list.
-            Dim secondaryTokens() As String = DirectCast(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\TalvoLio\DataLoaderService", "SecondaryTokens", ""), String).Split(";"c)
+            Dim secondaryTokens() As String = If(DirectCast(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\TalvoLio\DataLoaderService", "SecondaryTokens", ""), String), "").Split(";"c)
             result = secondaryTokens.Where(Function(t) Not String.IsNullOrEmpty(t)).ToList()
         End If
         Return result
