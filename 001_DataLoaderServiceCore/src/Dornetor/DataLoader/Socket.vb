@@ -559,6 +559,7 @@ Public Class Socket
             ' The load is counted before the loader is built and uncounted in Finally. Update
             ' therefore sees it as running for its whole lifetime, including when it fails.
             Interlocked.Increment(_ProcessesRunning)
+            Dim lAdded As Boolean = False
             Try
                 Dim lDataLoader = New DataLoader(lInfo)
 
@@ -566,7 +567,10 @@ Public Class Socket
                 ' The entry exists only while LoadData runs. AbortTask and GetTaskLog look loaders
                 ' up here by JobWorkerTaskRecId. Dictionary.Add throws if that id is already
                 ' present, and the outer Catch logs it.
-                _DataLoaders.Add(lInfo.JobWorkerTaskRecId, lDataLoader)
+                SyncLock _DataLoaders
+                    _DataLoaders.Add(lInfo.JobWorkerTaskRecId, lDataLoader)
+                End SyncLock
+                lAdded = True
                 Dim lDataLoaderResult = lDataLoader.LoadData()
                 Logging.Client.UpdateLogEntry(lDataLoader.UniqueKey, lDataLoaderResult)
 
@@ -579,7 +583,11 @@ Public Class Socket
                     Core.Update()
                 End If
 
-                _DataLoaders.Remove(lInfo.JobWorkerTaskRecId)
+                If lAdded Then
+                    SyncLock _DataLoaders
+                        _DataLoaders.Remove(lInfo.JobWorkerTaskRecId)
+                    End SyncLock
+                End If
             End Try
 
         Catch ex As Exception
@@ -927,7 +935,11 @@ Public Class Socket
                 ' A running load returns its live log. A table among the last 50 processed is
                 ' reported as ended. Anything else, including loads older than that window, is
                 ' reported as unknown.
-                If _DataLoaders.TryGetValue(lInfo.JobWorkerTaskRecId, lDataLoader) Then
+                Dim lFound As Boolean
+                SyncLock _DataLoaders
+                    lFound = _DataLoaders.TryGetValue(lInfo.JobWorkerTaskRecId, lDataLoader)
+                End SyncLock
+                If lFound Then
                     lMsg = lDataLoader.GetTaskLog()
                 ElseIf _ProcessedDataLoads.Contains(lInfo.DataLoadTable) Then
                     lMsg = "Task is no longer running on the DataLoader."
@@ -1003,7 +1015,11 @@ Public Class Socket
             Dim lDataLoader As DataLoader = Nothing
             ' Only loads started by LoadData in this process are found. Any other id is treated as
             ' already ended, and a SilentError failure is reported for it.
-            If _DataLoaders.TryGetValue(pJobWorkerTaskRecId, lDataLoader) Then
+            Dim lFound As Boolean
+            SyncLock _DataLoaders
+                lFound = _DataLoaders.TryGetValue(pJobWorkerTaskRecId, lDataLoader)
+            End SyncLock
+            If lFound Then
                 lDataLoader.AbortTask()
             Else
                 'The task was already terminated and the notification arrived late. In this case, we will report a failure ourselves.
