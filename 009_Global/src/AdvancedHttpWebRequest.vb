@@ -150,8 +150,8 @@ Public Class AdvancedHttpWebRequest
                 Case "referer"
                     _WebRequest.Referer = value
                 Case "transfer-encoding"
-                    _WebRequest.TransferEncoding = value
                     _WebRequest.SendChunked = True
+                    _WebRequest.TransferEncoding = value
                 Case "user-agent"
                     _WebRequest.UserAgent = value
                 Case Else
@@ -242,8 +242,9 @@ Public Class AdvancedHttpWebRequest
         If contentType IsNot Nothing Then
             _WebRequest.ContentType = contentType
         End If
-        ' This leaves any previously stored body in place, and GetResponse still writes it.
+        ' Any previously stored body is dropped, so GetResponse writes none.
         _WebRequest.ContentLength = 0
+        Me.Content = Nothing
     End Sub
 
     ''' <summary>
@@ -278,11 +279,21 @@ Public Class AdvancedHttpWebRequest
         ' itself is returned to the caller.
         If {301, 302, 303, 307, 308}.Contains(__HttpWebResponse.StatusCode) AndAlso Not String.IsNullOrWhiteSpace(__HttpWebResponse.Headers("Location")) AndAlso _AllowedRedirections > 0 Then
             Dim redirect = __HttpWebResponse.Headers("Location")
-            If redirect.StartsWith("/") Then
-                redirect = __HttpWebResponse.ResponseUri.GetLeftPart(UriPartial.Authority) & redirect
+            Dim __HttpWebRequest As AdvancedHttpWebRequest
+            Try
+                redirect = New Uri(__HttpWebResponse.ResponseUri, redirect).AbsoluteUri
+                ' The body is not copied, while the method and headers (except Host) are.
+                __HttpWebRequest = Me.Clone(redirect, False)
+            Catch
+                __HttpWebResponse.Dispose()
+                Throw
+            End Try
+            If __HttpWebResponse.StatusCode = HttpStatusCode.SeeOther Then
+                If Not String.Equals(Me.Method, "HEAD", StringComparison.OrdinalIgnoreCase) Then
+                    __HttpWebRequest.Method = "GET"
+                End If
+                Me.Content = Nothing
             End If
-            ' The body is not copied, while the method and headers (except Host) are.
-            Dim __HttpWebRequest = Me.Clone(redirect, False)
             ' If scheme, host or port differ, credentials and cookies are not forwarded to the
             ' other server.
             If Uri.Compare(__HttpWebRequest._WebRequest.RequestUri, __HttpWebResponse.ResponseUri, UriComponents.SchemeAndServer, UriFormat.SafeUnescaped, StringComparison.OrdinalIgnoreCase) <> 0 Then
