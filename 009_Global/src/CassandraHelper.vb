@@ -121,14 +121,14 @@ Public Module CassandraHelper
 												lRow(lTable.Columns(lFieldIndex).ColumnName) = CType(lReader(lFieldIndex), LocalDate).ToDateTimeOffset()
 											ElseIf lReader.GetFieldType(lFieldIndex) Is GetType(LocalTime) Then
 												Dim lLocalTime As LocalTime = CType(lReader(lFieldIndex), LocalTime)
-												lRow(lTable.Columns(lFieldIndex).ColumnName) = TimeSpan.FromMilliseconds(lLocalTime.TotalNanoseconds / 1000)
+												lRow(lTable.Columns(lFieldIndex).ColumnName) = TimeSpan.FromTicks(lLocalTime.TotalNanoseconds \ 100)
 											Else
 												lRow(lTable.Columns(lFieldIndex).ColumnName) = lReader(lFieldIndex)
 											End If
 										End If
 									Next
 									lTable.Rows.Add(lRow)
-									If lTable.Rows.Count > pDataLoadInfo.MaxRows Then
+									If lTable.Rows.Count >= pDataLoadInfo.MaxRows Then
 										Exit While
 									End If
 								End While
