@@ -157,7 +157,7 @@ Public Module DataLoadHelper
             myColumn.SetInternalType(myInternalType)
 
             ' A DBNull flag does not match True, so only an explicit True marks the column.
-            If mySchemaTable.Columns.Contains("IsUnique") OrElse mySchemaTable.Columns.Contains("IsKey") Then If True.Equals(mySchemaRow("IsUnique")) OrElse True.Equals(mySchemaRow("IsKey")) Then myColumn.ExtendedProperties.Add("UniqueKey", True)
+            If (mySchemaTable.Columns.Contains("IsUnique") AndAlso True.Equals(mySchemaRow("IsUnique"))) OrElse (mySchemaTable.Columns.Contains("IsKey") AndAlso True.Equals(mySchemaRow("IsKey"))) Then myColumn.ExtendedProperties.Add("UniqueKey", True)
 
             myTable.Columns.Add(myColumn)
 
