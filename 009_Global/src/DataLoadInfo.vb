@@ -265,10 +265,14 @@ Public Class DataLoadInfo
 
 			Case "access"
 				If File.Exists(Me.FilePath) Then
-					lConnectionString = String.Format("Provider=Microsoft.ACE.OLEDB.12.0;Data Source={0};", Me.FilePath)
+					Dim lConnectionStringBuilder As New Global.System.Data.OleDb.OleDbConnectionStringBuilder() With {
+						.Provider = "Microsoft.ACE.OLEDB.12.0",
+						.DataSource = Me.FilePath
+					}
 					If Not (String.IsNullOrEmpty(Me.AuthPassword)) Then
-						lConnectionString += String.Format("Jet OLEDB:Database Password={0};", Me.AuthPassword)
+						lConnectionStringBuilder("Jet OLEDB:Database Password") = Me.AuthPassword
 					End If
+					lConnectionString = lConnectionStringBuilder.ConnectionString
 				Else
 
 					If Not Me.FilePath.StartsWith("\\") Then
