@@ -11,6 +11,7 @@ Public Class DynamicJsonObject
     ''' Created on the first FromString call and then shared by every caller.
     ''' </summary>
     Private Shared _Serializer As JavaScriptSerializer = Nothing
+    Private Shared ReadOnly _SerializerLock As New Object()
     Private _Dictionary As IDictionary(Of String, Object)
 
     Public Property Dictionary As IDictionary(Of String, Object)
@@ -107,14 +108,18 @@ Public Class DynamicJsonObject
     ''' Parses one string into an object
     ''' </summary>
     Public Shared Function FromString(str As String) As Object
-        If _Serializer Is Nothing Then
-            ' Raised to the largest limit so long JSON text is not rejected for its length.
-            _Serializer = New JavaScriptSerializer With {.MaxJsonLength = Int32.MaxValue}
-            _Serializer.RegisterConverters(New JavaScriptConverter() {New DynamicJsonConverter()})
-
-        End If
+        Dim serializer As JavaScriptSerializer
+        SyncLock _SerializerLock
+            If _Serializer Is Nothing Then
+                ' Raised to the largest limit so long JSON text is not rejected for its length.
+                Dim created As New JavaScriptSerializer With {.MaxJsonLength = Int32.MaxValue}
+                created.RegisterConverters(New JavaScriptConverter() {New DynamicJsonConverter()})
+                _Serializer = created
+            End If
+            serializer = _Serializer
+        End SyncLock
         Try
-            Return _Serializer.Deserialize(str, GetType(Object))
+            Return serializer.Deserialize(str, GetType(Object))
         Catch ex As Exception
             ' Keeps the input text with the error under the key "String".
             Throw New TalvoLioException("Error converting String to .Net object.", ex) From {
