@@ -150,10 +150,10 @@ Namespace Enums
         End Function
 
         Public Shared Function GetEnumNameByCode(exitCode As Integer) As String
-            ' The map is built once, on the first call, by reflection over the constants. Later
-            ' calls only read it.
+            ' The map is built by reflection over the constants on first use and is only published
+            ' once complete. Later calls only read it.
             If _EnumNamesByCode Is Nothing Then
-                _EnumNamesByCode = New Dictionary(Of Integer, String)
+                Dim lEnumNamesByCode = New Dictionary(Of Integer, String)
 
                 Dim lType = GetType(ErrorCodes)
                 For Each lTmpFieldInfo In lType.GetFields()
@@ -161,7 +161,7 @@ Namespace Enums
                     ' value already in the map makes Dictionary.Add throw ArgumentException. A
                     ' constant whose literal is not an Integer makes DirectCast throw
                     ' InvalidCastException. So every top-level value must be a distinct Integer.
-                    _EnumNamesByCode.Add(DirectCast(lTmpFieldInfo.GetValue(Nothing), Integer), lTmpFieldInfo.Name)
+                    lEnumNamesByCode.Add(DirectCast(lTmpFieldInfo.GetValue(Nothing), Integer), lTmpFieldInfo.Name)
                 Next
                 ' Only one level of public nested types is scanned. Constants in a non-public
                 ' structure, or in a structure nested deeper, never get a name here.
@@ -172,12 +172,13 @@ Namespace Enums
                             ' reuses a value already in the map is silently left out, and the name
                             ' registered first stays. The order of GetNestedTypes is not
                             ' guaranteed, so which of two colliding names wins is not fixed.
-                            _EnumNamesByCode.Add(DirectCast(lTmpFieldInfo.GetValue(Nothing), Integer), lTmpFieldInfo.Name)
+                            lEnumNamesByCode.Add(DirectCast(lTmpFieldInfo.GetValue(Nothing), Integer), lTmpFieldInfo.Name)
                         Catch e As Exception
 
                         End Try
                     Next
                 Next
+                _EnumNamesByCode = lEnumNamesByCode
             End If
 
             Dim lEnumName As String = Nothing
