@@ -767,7 +767,7 @@ Public Class InternalType
             ' as a date.
             If TimeSpan.TryParse(valueText, culture, dtTime) Then Return InternalType.Time
 
-            If System.DateTime.TryParse(valueText, culture, Globalization.DateTimeStyles.None, dtDateTime) Then
+            If System.DateTime.TryParse(valueText, culture, Globalization.DateTimeStyles.NoCurrentDateDefault, dtDateTime) Then
                 Try
                     ' A value whose OLE Automation date falls between 0 and 2 days counts as a
                     ' time of day. ToOADate can overflow for very early values; that exception is
@@ -976,10 +976,10 @@ Public Class InternalType
                 Return If(CBool(value), "1", "0")
         End Select
 
-        ' Integer types are written through CLng. Other numbers have commas turned into dots
-        ' before CDec.
+        ' Integer types are written through CLng. Other numbers are written in invariant form; a
+        ' string without a dot has commas read as the decimal separator.
         If IsInteger() Then Return CLng(value).ToString()
-        If IsNumber() Then Return CDec(value.ToString().Replace(",", ".")).ToString()
+        If IsNumber() Then Return If(TypeOf value Is String, Decimal.Parse(If(value.ToString().Contains("."), value.ToString(), value.ToString().Replace(",", ".")), Globalization.NumberStyles.Number Or Globalization.NumberStyles.AllowExponent, Globalization.CultureInfo.InvariantCulture), Convert.ToDecimal(value, Globalization.CultureInfo.InvariantCulture)).ToString(Globalization.CultureInfo.InvariantCulture)
 
         ' Every other type, dates included, is written as a literal by
         ' SqlTools.ToSafeUnicodeString.
