@@ -1,5 +1,6 @@
 Imports System.Text
 Imports System.Data.SqlClient
+Imports System.Globalization
 
 Public Module SqlTools
 
@@ -24,7 +25,7 @@ Public Module SqlTools
 	End Function
 
 	Function Stringify(ByVal obj As Object) As String
-		If IsDBNull(obj) Then Return Nothing
+		If obj Is Nothing OrElse IsDBNull(obj) Then Return Nothing
 		' A String is itself IEnumerable (of Char), so it is excluded explicitly; without that,
 		' "abc" would come out as [a,b,c].
 		If (Not TypeOf obj Is String) AndAlso TypeOf obj Is IEnumerable Then
@@ -139,8 +140,16 @@ Public Module SqlTools
 			sb.Append(" = ")
 			If prm.Value Is Nothing Then
 				sb.Append("NULL")
-			ElseIf (TypeOf prm.Value Is String OrElse TypeOf prm.Value Is Date OrElse TypeOf prm.Value Is DateTimeOffset) Then
-				sb.Append(ToSafeString(prm.SqlValue.ToString))
+			ElseIf TypeOf prm.Value Is Boolean Then
+				sb.Append(If(CBool(prm.Value), "1", "0"))
+			ElseIf (TypeOf prm.Value Is String OrElse TypeOf prm.Value Is Date OrElse TypeOf prm.Value Is DateTimeOffset OrElse TypeOf prm.Value Is Guid) Then
+				If prm.SqlDbType = SqlDbType.NVarChar OrElse prm.SqlDbType = SqlDbType.NChar OrElse prm.SqlDbType = SqlDbType.NText Then
+					sb.Append(ToSafeUnicodeString(prm.SqlValue.ToString))
+				Else
+					sb.Append(ToSafeString(prm.SqlValue.ToString))
+				End If
+			ElseIf TypeOf prm.Value Is Double OrElse TypeOf prm.Value Is Single OrElse TypeOf prm.Value Is Decimal Then
+				sb.Append(Convert.ToString(prm.Value, CultureInfo.InvariantCulture))
 			Else
 				sb.Append(prm.SqlValue.ToString)
 			End If
