@@ -37,7 +37,10 @@ Public Module DataSourceLDAP
 
 					' The whole result set is read into memory, and the table metadata is taken
 					' from the complete DataTable before InitializeDataLoad.
-					Dim dt = ToDataTable(directorySearcher.FindAll)
+					Dim dt As DataTable
+					Using searchResults As SearchResultCollection = directorySearcher.FindAll
+						dt = ToDataTable(searchResults)
+					End Using
 					dataLoader.Result.OutputLog.Write("OK")
 					initializeDataLoadParameters.TableMetaData = DataLoadHelper.GetTableMetaData(dt)
 					dataLoader.InitializeDataLoad(initializeDataLoadParameters)
@@ -124,7 +127,9 @@ Public Module DataSourceLDAP
 					Next
 				End If
 
-				dataTable = ToDataTable(directorySearcher.FindAll)
+				Using searchResults As SearchResultCollection = directorySearcher.FindAll
+					dataTable = ToDataTable(searchResults)
+				End Using
 			End Using
 		End Using
 
