@@ -430,13 +430,17 @@ Public Class Socket
             ' This counter decides when a pending update may run. It must go up before the loader
             ' starts, so that Update never sees zero while a load is in progress.
             Interlocked.Increment(_ProcessesRunning)
+            Dim added As Boolean = False
             Try
                 Dim dataLoaderObj = New DataLoader(requestInfo)
                 Logging.Client.AddLogEntry(requestInfo, dataLoaderObj.UniqueKey)
                 ' Registered under its task id so AbortTask and GetTaskLog can find the running
                 ' loader. It is removed in the Finally below, so an abort after the load ends
                 ' reports "already ended".
-                _DataLoaders.Add(requestInfo.JobWorkerTaskRecId, dataLoaderObj)
+                SyncLock _DataLoaders
+                    _DataLoaders.Add(requestInfo.JobWorkerTaskRecId, dataLoaderObj)
+                End SyncLock
+                added = True
                 Dim dataLoaderResult As DataLoaderResult = dataLoaderObj.LoadData()
                 Logging.Client.UpdateLogEntry(dataLoaderObj.UniqueKey, dataLoaderResult)
             Finally
@@ -444,7 +448,11 @@ Public Class Socket
                 If _MustUpdate AndAlso Interlocked.Read(_ProcessesRunning) <= 0 Then
                     Core.Update()
                 End If
-                _DataLoaders.Remove(requestInfo.JobWorkerTaskRecId)
+                If added Then
+                    SyncLock _DataLoaders
+                        _DataLoaders.Remove(requestInfo.JobWorkerTaskRecId)
+                    End SyncLock
+                End If
             End Try
         Catch exc As Exception
             LogWindowsEvent("Error loading data.", exc, EventLogEntryType.Error)
@@ -661,7 +669,11 @@ Public Class Socket
             Else
                 Dim _DataLoader As DataLoader = Nothing
                 'Find correct DataLoader
-                If _DataLoaders.TryGetValue(requestInfo.JobWorkerTaskRecId, _DataLoader) Then
+                Dim found As Boolean
+                SyncLock _DataLoaders
+                    found = _DataLoaders.TryGetValue(requestInfo.JobWorkerTaskRecId, _DataLoader)
+                End SyncLock
+                If found Then
 
                     json = _DataLoader.GetTaskLog()
 
@@ -753,7 +765,11 @@ Public Class Socket
             Dim _DataLoader As DataLoader = Nothing
 
             'Find correct DataLoader
-            If _DataLoaders.TryGetValue(pJobWorkerTaskRecId, _DataLoader) Then
+            Dim found As Boolean
+            SyncLock _DataLoaders
+                found = _DataLoaders.TryGetValue(pJobWorkerTaskRecId, _DataLoader)
+            End SyncLock
+            If found Then
                 _DataLoader.AbortTask()
             Else
                 Try
