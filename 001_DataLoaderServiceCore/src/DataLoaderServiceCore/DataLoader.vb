@@ -546,10 +546,10 @@ Public Class DataLoader
 
                 For lIt As Integer = lApplicationLog.Count - 1 To 0 Step -1
                     Dim lItem As EventLogEntry = lApplicationLog(lIt)
-                    ' ".NET Runtime" entries are included along with the service's own source.
-                    ' Entries from all other sources are skipped and do not count toward the
-                    ' limit.
-                    If lItem.Source = lName Or lItem.Source = ".NET Runtime" Then
+                    ' ".NET Runtime" entries that name the service are included along with the
+                    ' service's own source. Entries from all other sources are skipped and do not
+                    ' count toward the limit.
+                    If lItem.Source = lName OrElse (lItem.Source = ".NET Runtime" AndAlso lItem.Message.Contains(lShortName)) Then
                         Dim lEntry As New DataLoaderSystemLogEntry
 
                         lEntry.Date = lItem.TimeGenerated.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ss.fffffffZ")
