@@ -750,9 +750,14 @@ Namespace Dornetor.DataLoader
                     data = PelneliaTable.FromDataTable(dt, False, False)
                 End If
             Catch ex As Exception
-                WebServiceRequest("DataLoader/PreviewDataErrorCallback", "POST", New With {.SessionKey = Me.DataLoadInfo.TalvoLioSessionKey,
-                                                                                     .RequestId = Me.DataLoadInfo.TalvoLioHubRequestId,
-                                                                                     .Result = ex.Message})
+                Try
+                    WebServiceRequest("DataLoader/PreviewDataErrorCallback", "POST", New With {.SessionKey = Me.DataLoadInfo.TalvoLioSessionKey,
+                                                                                         .RequestId = Me.DataLoadInfo.TalvoLioHubRequestId,
+                                                                                         .Result = ex.Message})
+                Catch ex2 As Exception
+                    Logging.Server.AddLogEntry(DataLoadInfo.TalvoLioSessionKey, "Error sending result of DataPreviewError.", ex2, 3)
+                    Core.LogWindowsEvent("GetDataPreview (error) result was not sent to TalvoLio.", ex2, EventLogEntryType.Error)
+                End Try
                 Return
             End Try
 
@@ -848,7 +853,7 @@ Namespace Dornetor.DataLoader
                             logEntry.Level = lines(i).Split("[]".ToCharArray())(3)
                             ' The message starts two characters after the second "]", which skips
                             ' the "] " separator.
-                            logEntry.Message = lines(i).Substring(lines(i).IndexOf("]", lines(i).IndexOf("]") + 1) + 2)
+                            logEntry.Message = lines(i).Substring(Math.Min(lines(i).IndexOf("]", lines(i).IndexOf("]") + 1) + 2, lines(i).Length))
 
                             desc.Add(logEntry)
 
