@@ -96,6 +96,8 @@ Public Class DataLoaderJobTests
 	Public Sub Logs()
 		LoadData(DataLoaderFixture.PgInfo("Query", "SELECT 2 AS two", "DataLoadTable", "for_the_log"), "ReportSuccess")
 		Assert.Contains(F.Run("GetLog", DataLoaderFixture.PgInfo(), "GetLogCallback")("Entries"), Function(e) CStr(e("Type")) = "postgresql" AndAlso CStr(e("Status")) = "ok")
+		' A line with nothing after its level must not fail the whole system log.
+		File.AppendAllText(Path.Combine(F.WorkDir, "loader", "dataloader.log"), "[2026-12-17 00:00:00 UTC][Information]" & vbCrLf)
 		Assert.Contains("Data Loader is now ready and listening.", CStr(F.Run("GetSystemLog", DataLoaderFixture.PgInfo(), "GetSystemLogCallback")("MessageRest")))
 		Assert.Contains("Task has not been found.", CStr(F.Run("GetTaskLog", DataLoaderFixture.PgInfo("JobWorkerTaskRecId", 424242), "GetTaskLogCallback")("json")))
 	End Sub
