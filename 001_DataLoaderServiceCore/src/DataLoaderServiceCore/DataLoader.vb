@@ -114,15 +114,15 @@ Public Class DataLoader
             If IsNumeric(ex.Message) Then
                 Result.ExitCode = CInt(ex.Message)
             ElseIf _MustAbort Then
-                Result.ExitCode = 4
+                Result.ExitCode = Enums.ErrorCodes.TaskAborted
             Else
                 Result.OutputLog.NewLine($"{ex.Message}")
-                Result.ExitCode = 1
+                Result.ExitCode = Enums.ErrorCodes.UnknownError
             End If
 
             ' Exit code 4 means a user cancel, whether it came from the abort flag or from a
             ' message reading "4". In that case the inner exception message is not logged.
-            If Result.ExitCode = 4 Then
+            If Result.ExitCode = Enums.ErrorCodes.TaskAborted Then
                 Result.OutputLog.NewLine("Refresh canceled by user.")
             ElseIf ex.InnerException IsNot Nothing Then
                 Result.OutputLog.NewLine(ex.InnerException.Message)

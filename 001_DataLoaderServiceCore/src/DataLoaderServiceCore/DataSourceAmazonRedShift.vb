@@ -80,7 +80,7 @@ Public Module DataSourceAmazonRedShift
 																								' outer Catch unwrapped.
 																								If dataLoader.MustAbort Then
 																									lSourceCommand.Cancel()
-																									Throw New Exception(4)
+																									Throw New Exception(Enums.ErrorCodes.TaskAborted)
 																								End If
 																								SendData(dataToLoad, dataLoader.DataLoadTable, dataLoader.DataLoadInfo.TalvoLioSessionKey, dataLoader.Result, dataLoadingProgress)
 																								' A new list is started instead of clearing this

@@ -69,7 +69,7 @@ Public Module DataSourceApacheHive1
 								' is rethrown unwrapped by the outer Catch.
 								If dataLoader.MustAbort Then
 									lSourceCommand.Cancel()
-									Throw New Exception(4)
+									Throw New Exception(Enums.ErrorCodes.TaskAborted)
 								End If
 								SendData(dataToLoad, dataLoader.DataLoadTable, dataLoader.DataLoadInfo.TalvoLioSessionKey, dataLoader.Result, dataLoadingProgress)
 								' A fresh list leaves the batch given to SendData untouched.

@@ -97,7 +97,7 @@ Public Module DataSourceCassandra
 									' The query is cancelled before the abort exception unwinds
 									' the reader and command.
 									command.Cancel()
-									Throw New Exception(4)
+									Throw New Exception(Enums.ErrorCodes.TaskAborted)
 								End If
 
 								SendData(rowsBatch, dataLoader.DataLoadTable, dataLoader.DataLoadInfo.TalvoLioSessionKey, dataLoader.Result, threadedDataLoading)

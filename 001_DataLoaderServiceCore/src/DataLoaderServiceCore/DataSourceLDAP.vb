@@ -62,7 +62,7 @@ Public Module DataSourceLDAP
 						' less sends everything in the final send.
 						If rowsBatch.Count = dataLoader.DataLoadInfo.UploadBatchSize Then
 							If dataLoader.MustAbort() Then
-								Throw New Exception(4)
+								Throw New Exception(Enums.ErrorCodes.TaskAborted)
 							End If
 
 							SendData(rowsBatch, dataLoader.DataLoadTable, dataLoader.DataLoadInfo.TalvoLioSessionKey, dataLoader.Result, threadedDataLoading)

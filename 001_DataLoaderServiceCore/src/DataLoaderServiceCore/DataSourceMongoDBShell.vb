@@ -31,7 +31,7 @@ Public Module DataSourceMongoDBShell
 											   ' Abort is checked only when a batch is sent, and
 											   ' the pending batch is then dropped.
 											   If dataLoader.MustAbort() Then
-												   Throw New Exception(4)
+												   Throw New Exception(Enums.ErrorCodes.TaskAborted)
 											   End If
 
 											   SendData(rowsBatch, dataLoader.DataLoadTable, dataLoader.DataLoadInfo.TalvoLioSessionKey, dataLoader.Result, threadedDataLoading)

@@ -774,7 +774,7 @@ Public Class Socket
             Else
                 Try
                     WebServiceRequest("DataLoader/ReportFailure", "POST", _Connection.ConnectionId,
-                          pContent:=New With {.JobWorkerTaskRecId = pJobWorkerTaskRecId, .Message = "Data load already ended.", .ErrorCode = 4})
+                          pContent:=New With {.JobWorkerTaskRecId = pJobWorkerTaskRecId, .Message = "Data load already ended.", .ErrorCode = Enums.ErrorCodes.TaskAborted})
                 Catch exc As Exception
                     Logging.Server.AddLogEntry("nosessionkey", "An error occurred reporting the failure of the DataLoader process.", exc, Enums.LogSeverity.Error)
                 End Try
