@@ -429,12 +429,7 @@ Public Class DataLoader
                 lPelneliaTable = PelneliaTable.FromDataTable(lData)
             End If
         Catch ex As Exception
-            Try
-                WebServiceRequest("DataLoader/PreviewDataErrorCallback", "POST", New With {DataLoadInfo.TalvoLioSessionKey, DataLoadInfo.TalvoLioHubRequestId, ex.Message})
-            Catch ex2 As Exception
-                Logging.Server.AddLogEntry(DataLoadInfo.TalvoLioSessionKey, "Error sending result of DataPreviewError.", ex2, LogSeverity.Error)
-                LogWindowsEvent("GetDataPreview (error) result was not sent to TalvoLio.", ex2, Diagnostics.EventLogEntryType.Error)
-            End Try
+            SendPreviewError(ex.Message)
             Return
         End Try
 
@@ -449,12 +444,19 @@ Public Class DataLoader
         Catch ex As Exception
             Logging.Server.AddLogEntry(DataLoadInfo.TalvoLioSessionKey, "Error sending result of DataPreview.", ex, LogSeverity.Error)
             LogWindowsEvent("GetDataPreview result was not sent to TalvoLio.", ex, Diagnostics.EventLogEntryType.Error)
-            Try
-                WebServiceRequest("DataLoader/PreviewDataErrorCallback", "POST", New With {DataLoadInfo.TalvoLioSessionKey, DataLoadInfo.TalvoLioHubRequestId, ex.Message})
-            Catch ex2 As Exception
-                Logging.Server.AddLogEntry(DataLoadInfo.TalvoLioSessionKey, "Error sending result of DataPreviewError.", ex2, LogSeverity.Error)
-                LogWindowsEvent("GetDataPreview (error) result was not sent to TalvoLio.", ex2, Diagnostics.EventLogEntryType.Error)
-            End Try
+            SendPreviewError(ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Tells TalvoLio that the preview failed; a failure to send that is only logged.
+    ''' </summary>
+    Private Sub SendPreviewError(pMessage As String)
+        Try
+            WebServiceRequest("DataLoader/PreviewDataErrorCallback", "POST", New With {DataLoadInfo.TalvoLioSessionKey, DataLoadInfo.TalvoLioHubRequestId, .Message = pMessage})
+        Catch ex As Exception
+            Logging.Server.AddLogEntry(DataLoadInfo.TalvoLioSessionKey, "Error sending result of DataPreviewError.", ex, LogSeverity.Error)
+            LogWindowsEvent("GetDataPreview (error) result was not sent to TalvoLio.", ex, Diagnostics.EventLogEntryType.Error)
         End Try
     End Sub
 

@@ -750,14 +750,7 @@ Namespace Dornetor.DataLoader
                     data = PelneliaTable.FromDataTable(dt, False, False)
                 End If
             Catch ex As Exception
-                Try
-                    WebServiceRequest("DataLoader/PreviewDataErrorCallback", "POST", New With {.SessionKey = Me.DataLoadInfo.TalvoLioSessionKey,
-                                                                                         .RequestId = Me.DataLoadInfo.TalvoLioHubRequestId,
-                                                                                         .Result = ex.Message})
-                Catch ex2 As Exception
-                    Logging.Server.AddLogEntry(DataLoadInfo.TalvoLioSessionKey, "Error sending result of DataPreviewError.", ex2, 3)
-                    Core.LogWindowsEvent("GetDataPreview (error) result was not sent to TalvoLio.", ex2, EventLogEntryType.Error)
-                End Try
+                SendPreviewError(ex.Message)
                 Return
             End Try
 
@@ -773,14 +766,21 @@ Namespace Dornetor.DataLoader
                 Core.LogWindowsEvent("GetDataPreview result was not sent to TalvoLio.", ex, EventLogEntryType.Error)
                 ' If the preview could not be sent, the platform is still told through the error
                 ' callback.
-                Try
-                    WebServiceRequest("DataLoader/PreviewDataErrorCallback", "POST", New With {.SessionKey = Me.DataLoadInfo.TalvoLioSessionKey,
+                SendPreviewError(ex.Message)
+            End Try
+        End Sub
+
+        ''' <summary>
+        ''' Tells TalvoLio that the preview failed; a failure to send that is only logged.
+        ''' </summary>
+        Private Sub SendPreviewError(message As String)
+            Try
+                WebServiceRequest("DataLoader/PreviewDataErrorCallback", "POST", New With {.SessionKey = Me.DataLoadInfo.TalvoLioSessionKey,
                                                                                      .RequestId = Me.DataLoadInfo.TalvoLioHubRequestId,
-                                                                                     .Result = ex.Message})
-                Catch ex2 As Exception
-                    Logging.Server.AddLogEntry(DataLoadInfo.TalvoLioSessionKey, "Error sending result of DataPreviewError.", ex2, 3)
-                    Core.LogWindowsEvent("GetDataPreview (error) result was not sent to TalvoLio.", ex2, EventLogEntryType.Error)
-                End Try
+                                                                                     .Result = message})
+            Catch ex As Exception
+                Logging.Server.AddLogEntry(DataLoadInfo.TalvoLioSessionKey, "Error sending result of DataPreviewError.", ex, 3)
+                Core.LogWindowsEvent("GetDataPreview (error) result was not sent to TalvoLio.", ex, EventLogEntryType.Error)
             End Try
         End Sub
 
