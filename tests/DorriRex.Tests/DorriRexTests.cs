@@ -10,6 +10,7 @@ using DorriRex.Controllers;
 using DorriRex.Utils;
 using FluentNHibernate.Cfg;
 using FluentNHibernate.Cfg.Db;
+using WebApiViewModels.SbrViewModels;
 using WebApiViewModels.SuperChoice;
 using WebApiViewModels.Utils;
 using Xunit;
@@ -106,6 +107,16 @@ namespace DorriRex.Tests
             Assert.Equal("Value 'x' is not valid", c.ParseSuperChoiceErrorMessage("cvc-type.3.1.3: Value &apos;x&apos; is not valid"));
             Assert.Equal("<tns:Payer> \"A\" & B", c.ParseSuperChoiceErrorMessage(" &lt;tns:Payer&gt; q1:&quot;A&quot; &amp; B "));
             Assert.Equal("Outbound Message Failed", c.ToTitleCase("OUTBOUND_MESSAGE_FAILED"));
+        }
+
+        // A payee's PAYEVNTEMP 0002 message: a foreign resident's gross, foreign tax and withholding each come from their own field.
+        [Fact]
+        public void ForeignResidentPaymentTakesItsOwnAmounts()
+        {
+            var view = new PayEvnt0002EmpView { PayeeGrossPaymentsForeignEmployment = 1000m, PayeeForeignEmploymentIncomeForeignTaxPaid = 50m, PayeeTotalFeiPaygwAmount = 300m };
+            var paid = PayEvnt0002Controller.GeneratePayEvntEmpPayloadDb(view, new List<PayEvnt0002EmpEtpView>(), new List<PayEvnt0002EmpAllowanceItemView>(), new List<PayEvnt0002EmpDeductionItemView>())
+                .Payee.RemunerationIncomeTaxPayAsYouGoWithholding.PaymentToForeignResident;
+            Assert.Equal("1000|50|300", $"{paid.GrossA}|{paid.ForeignWithholdingA}|{paid.TaxWithheldA}");
         }
     }
 }

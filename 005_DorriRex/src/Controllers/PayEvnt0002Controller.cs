@@ -460,11 +460,11 @@ namespace DorriRex.Controllers
                             GrossA = payEvntEmpView.PayeeWorkingHolidayMakerGrossPayment.Value,
                             TaxWithheldA = payEvntEmpView.PayeeWorkingHolidayMakerPaygwAmount.Value
                         },
-                        PaymentToForeignResident = payEvntEmpView.PayeeTotalFeiPaygwAmount == null && payEvntEmpView.PayeeForeignEmploymentIncomeForeignTaxPaid == null&& payEvntEmpView.PayeeTotalFeiJpdaPaygwAmount == null? null : new PaymentToForeignResident
+                        PaymentToForeignResident = payEvntEmpView.PayeeTotalFeiPaygwAmount == null && payEvntEmpView.PayeeForeignEmploymentIncomeForeignTaxPaid == null&& payEvntEmpView.PayeeGrossPaymentsForeignEmployment == null? null : new PaymentToForeignResident
                         {
-                            GrossA = payEvntEmpView.PayeeTotalFeiPaygwAmount.Value,
+                            GrossA = payEvntEmpView.PayeeGrossPaymentsForeignEmployment.Value,
                             ForeignWithholdingA = payEvntEmpView.PayeeForeignEmploymentIncomeForeignTaxPaid.Value,
-                            TaxWithheldA = payEvntEmpView.PayeeTotalFeiJpdaPaygwAmount.Value
+                            TaxWithheldA = payEvntEmpView.PayeeTotalFeiPaygwAmount.Value
                         },
                         EmploymentTerminationPaymentCollection = etps.Count < 1 ? null : new EmploymentTerminationPayment[etps.Count],
                         UnusedAnnualOrLongServiceLeavePayment = payEvntEmpView.PayeeLumpSumPaymentA == null && payEvntEmpView.PayeeLumpSumPaymentB == null && 
