@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.ComponentModel.DataAnnotations;
 using System.Linq;
 using System.Xml.Linq;
 using Newtonsoft.Json;
@@ -97,6 +98,15 @@ namespace SbrLibraries.Tests
             Assert.Equal("50", Value(child, Emp, "EmployerContributionsYearToDateA"));
             Assert.Equal("F", Value(child, Emp, "PaymentBasisC"));
             Assert.Empty(child.Descendants(Emp + "ElectronicContact"));
+        }
+
+        // The 0004 employee view of a payee still employed has no cessation date, and its own rules accept it.
+        [Fact]
+        public void CurrentEmployee0004ViewIsValid()
+        {
+            var emp = new PayEvnt0004EmpView { PayeeFamilyName = "Smith", PayeeCommencementDate = new DateTime(2020, 1, 6), TaxOffsetAmount = 0m, PeriodStartDate = new DateTime(2024, 7, 1), PeriodEndDate = new DateTime(2024, 7, 7) };
+            var results = new List<ValidationResult>();
+            Assert.True(Validator.TryValidateObject(emp, new ValidationContext(emp), results, true), string.Join("; ", results.Select(r => r.ErrorMessage)));
         }
 
         [Fact]

@@ -129,11 +129,9 @@ namespace WebApiViewModels.SbrViewModels
         public virtual System.Nullable<DateTime> PayeeCommencementDate { get; set; }
 
         /// <summary>
-        /// Required, so a null cessation date fails validation and callers must always supply a
-        /// value.
+        /// Left null while the payee is still employed.
         /// </summary>
         [DataMember]
-        [Required]
         public virtual System.Nullable<DateTime> PayeeCessationDate { get; set; }
 
         /// <summary>
