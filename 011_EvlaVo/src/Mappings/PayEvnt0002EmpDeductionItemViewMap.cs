@@ -18,7 +18,7 @@ namespace EvlaVo.Mappings
         /// </summary>
         public PayEvnt0002EmpDeductionItemViewMap()
         {
-            String lSql = @"SELECT Id as idPayEvntEmpAllowanceItem, EmpPayEvntEmpID as PayEvntEmpID, AllowanceType, OtherAllowanceType, PayeeAllowanceAmount from EmpPayEvntEmpAllowanceItem WHERE EmpPayEvntEmpID = :pIdPayEvntEmp";
+            String lSql = @"SELECT Id as idPayEvntEmpDeductionItem, EmpPayEvntEmpID as PayEvntEmpID, DeductionType, PayeeDeductionAmount from EmpPayEvntEmpDeductionItem WHERE EmpPayEvntEmpID = :pIdPayEvntEmp";
 
             // each class has its own properties so we need to hve a different reader for each class
 

@@ -18,8 +18,8 @@ namespace EvlaVo.Mappings
         {
             // Aliases must match the view's property names. :pIdPayEvntEmp must be supplied, and
             // no match gives an empty list.
-            string Query = "SELECT Id as idPayEvntEmpDeductionItem, EmpPayEvntEmpID as PayEvntEmpID, DeductionType, PayeeDeductionAmount " +
-                            "from EmpPayEvntEmpDeductionItem WHERE EmpPayEvntEmpID = :pIdPayEvntEmp";
+            string Query = "SELECT Id as idPayEvntEmpAllowanceItem, EmpPayEvntEmpID as PayEvntEmpID, AllowanceType, OtherAllowanceType, PayeeAllowanceAmount " +
+                            "from EmpPayEvntEmpAllowanceItem WHERE EmpPayEvntEmpID = :pIdPayEvntEmp";
 
             Subselect(Query);
             

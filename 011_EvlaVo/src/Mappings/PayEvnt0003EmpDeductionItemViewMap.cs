@@ -18,7 +18,7 @@ namespace EvlaVo.Mappings
         {
             // Column aliases must keep the exact property names of the view. :pIdPayEvntEmp limits
             // the rows to one employee record.
-            string Query = "SELECT Id as idPayEvntEmpAllowanceItem, EmpPayEvntEmpID as PayEvntEmpID, AllowanceType, OtherAllowanceType, PayeeAllowanceAmount from EmpPayEvntEmpAllowanceItem WHERE EmpPayEvntEmpID = :pIdPayEvntEmp";
+            string Query = "SELECT Id as idPayEvntEmpDeductionItem, EmpPayEvntEmpID as PayEvntEmpID, DeductionType, PayeeDeductionAmount from EmpPayEvntEmpDeductionItem WHERE EmpPayEvntEmpID = :pIdPayEvntEmp";
 
             Subselect(Query);
             
