@@ -13,12 +13,12 @@ namespace DorriRex
     public class EmployeeMaintenance
     {
         /// <summary>
-        /// Changed employees are those with an audit row whose table name is _iptblEmployee. The
-        /// fromDate and toDate arguments are not used in the query.
+        /// Changed employees are those with an audit row whose table name is _iptblEmployee,
+        /// updated from fromDate to toDate.
         /// </summary>
-        public static ChangeEmployeeView GetEmployeeChanges(ISession session, DateTime fromDate, DateTime toDate)
+        public static IList<ChangeEmployeeView> GetEmployeeChanges(ISession session, DateTime fromDate, DateTime toDate)
         {
-            session.CreateSQLQuery($@"select  E.cEmpCode 'Employee Code',
+            return session.CreateSQLQuery($@"select  E.cEmpCode 'Employee Code',
 		E.cSurname 'Surname',
 		E.cFirstName 'FirstName',
 		T.cTitle 'Title',
@@ -98,10 +98,8 @@ namespace DorriRex
                        from _etblAudit A
                        join _iptblEmployee E
                          on E.idEmployee = A.cTableID 
-                        and A.cTableName = '_iptblEmployee');").SetResultTransformer(new NHibernate.Transform.AliasToBeanResultTransformer(typeof(ChangeEmployeeView))).List<ChangeEmployeeView>();
-
-            // The query result is discarded and the method always returns null.
-            return null;
+                        and A.cTableName = '_iptblEmployee'
+                        and A.dUpdateDate between :pFromDate and :pToDate);").SetParameter("pFromDate", fromDate).SetParameter("pToDate", toDate).SetResultTransformer(new NHibernate.Transform.AliasToBeanResultTransformer(typeof(ChangeEmployeeView))).List<ChangeEmployeeView>();
         }
     }
 }
