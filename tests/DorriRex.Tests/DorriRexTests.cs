@@ -109,14 +109,17 @@ namespace DorriRex.Tests
             Assert.Equal("Outbound Message Failed", c.ToTitleCase("OUTBOUND_MESSAGE_FAILED"));
         }
 
-        // A payee's PAYEVNTEMP 0002 message: a foreign resident's gross, foreign tax and withholding each come from their own field.
+        // PAYEVNT and PAYEVNTEMP 0002 messages: a foreign resident's gross, foreign tax and withholding, the super
+        // guarantee and the payer's declaration each come from their own field of the view.
         [Fact]
-        public void ForeignResidentPaymentTakesItsOwnAmounts()
+        public void PayEvent0002MessagesTakeEachValueFromItsOwnField()
         {
-            var view = new PayEvnt0002EmpView { PayeeGrossPaymentsForeignEmployment = 1000m, PayeeForeignEmploymentIncomeForeignTaxPaid = 50m, PayeeTotalFeiPaygwAmount = 300m };
+            var view = new PayEvnt0002EmpView { PayeeGrossPaymentsForeignEmployment = 1000m, PayeeForeignEmploymentIncomeForeignTaxPaid = 50m, PayeeTotalFeiPaygwAmount = 300m, SuperGuaranteeAmount = 95m };
             var paid = PayEvnt0002Controller.GeneratePayEvntEmpPayloadDb(view, new List<PayEvnt0002EmpEtpView>(), new List<PayEvnt0002EmpAllowanceItemView>(), new List<PayEvnt0002EmpDeductionItemView>())
-                .Payee.RemunerationIncomeTaxPayAsYouGoWithholding.PaymentToForeignResident;
-            Assert.Equal("1000|50|300", $"{paid.GrossA}|{paid.ForeignWithholdingA}|{paid.TaxWithheldA}");
+                .Payee.RemunerationIncomeTaxPayAsYouGoWithholding;
+            Assert.Equal("1000|50|300|95", $"{paid.PaymentToForeignResident.GrossA}|{paid.PaymentToForeignResident.ForeignWithholdingA}|{paid.PaymentToForeignResident.TaxWithheldA}|{paid.SuperannuationContribution.EmployerContributionsSuperannuationGuaranteeA}");
+            var declaration = PayEvnt0002Controller.GeneratePayEvntPayloadDb(new PayEvnt0002View { RpPayerDeclarerIdentifier = "Jo Payer", RpPayerDeclarationDate = new DateTime(2024, 7, 12) }).Rp.Declaration;
+            Assert.Equal("Jo Payer|2024-07-12|False", $"{declaration.SignatoryIdentifierT}|{declaration.SignatureD:yyyy-MM-dd}|{declaration.StatementAcceptedI}");
         }
     }
 }

@@ -241,9 +241,8 @@ namespace DorriRex.Controllers
         #region Generate Payevnt, Employee PayloadsDB
 
         /// <summary>
-        /// Maps the pay run view into the parent report. The declaration date is taken from the
-        /// local clock when the mapping runs, not from the view. Calling the method twice can
-        /// therefore give different XML.
+        /// Maps the pay run view into the parent report, with the payer's declaration as the view
+        /// holds it.
         /// </summary>
         public static PAYEVNT0002 GeneratePayEvntPayloadDb(PayEvnt0002View payEvntView)
         {
@@ -290,9 +289,9 @@ namespace DorriRex.Controllers
                     },
                     Declaration = new PayEvnt.Declaration
                     {
-                        SignatoryIdentifierT = "Jordan K",
-                        SignatureD = DateTime.Now,
-                        StatementAcceptedI = true
+                        SignatoryIdentifierT = payEvntView.RpPayerDeclarerIdentifier,
+                        SignatureD = payEvntView.RpPayerDeclarationDate,
+                        StatementAcceptedI = payEvntView.RpPayerDeclarationAcceptanceIndicator
                     }
                 },
                 Int = inoe(payEvntView.IntRegisteredAgentAbn) ? null :new Int{
@@ -490,7 +489,7 @@ namespace DorriRex.Controllers
                             OrdinaryTimeEarningsASpecified = payEvntEmpView.OteAmount != null,   
                             EmployerReportableA = payEvntEmpView.ReportableEmployerSuperContribution == null ? 0.00m : payEvntEmpView.ReportableEmployerSuperContribution.Value, 
                             EmployerReportableASpecified = payEvntEmpView.ReportableEmployerSuperContribution != null, 
-                            EmployerContributionsSuperannuationGuaranteeA = 100.00m,                                                      
+                            EmployerContributionsSuperannuationGuaranteeA = payEvntEmpView.SuperGuaranteeAmount == null ? 0.00m : payEvntEmpView.SuperGuaranteeAmount.Value,                                                      
                             EmployerContributionsSuperannuationGuaranteeASpecified = true,
                         },
 
