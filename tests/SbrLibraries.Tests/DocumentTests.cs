@@ -100,11 +100,11 @@ namespace SbrLibraries.Tests
             Assert.Empty(child.Descendants(Emp + "ElectronicContact"));
         }
 
-        // The 0004 employee view of a payee still employed has no cessation date, and its own rules accept it.
+        // A 0004 employee view with no cessation date (still employed) and no tax offset passes its own rules.
         [Fact]
         public void CurrentEmployee0004ViewIsValid()
         {
-            var emp = new PayEvnt0004EmpView { PayeeFamilyName = "Smith", PayeeCommencementDate = new DateTime(2020, 1, 6), TaxOffsetAmount = 0m, PeriodStartDate = new DateTime(2024, 7, 1), PeriodEndDate = new DateTime(2024, 7, 7) };
+            var emp = new PayEvnt0004EmpView { PayeeFamilyName = "Smith", PayeeCommencementDate = new DateTime(2020, 1, 6), PeriodStartDate = new DateTime(2024, 7, 1), PeriodEndDate = new DateTime(2024, 7, 7) };
             var results = new List<ValidationResult>();
             Assert.True(Validator.TryValidateObject(emp, new ValidationContext(emp), results, true), string.Join("; ", results.Select(r => r.ErrorMessage)));
         }

@@ -154,10 +154,9 @@ namespace WebApiViewModels.SbrViewModels
         public virtual string TaxTreatmentCode { get; set; }
 
         /// <summary>
-        /// Nullable with Required, so null fails but 0 passes.
+        /// Left null when the payee claims no tax offset.
         /// </summary>
         [DataMember]
-        [Required]
         public virtual System.Nullable<decimal> TaxOffsetAmount { get; set; }
 
         /// <summary>
